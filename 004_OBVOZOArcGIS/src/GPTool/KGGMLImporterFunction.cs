@@ -1,0 +1,351 @@
+using System;
+using System.Linq;
+using System.IO;
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Geoprocessing;
+using ESRI.ArcGIS.esriSystem;
+using OBVOZO.ArcGIS.KibanConverter;
+
+namespace OBVOZO.ArcGIS.GPTool
+{
+    /// <summary>
+    /// COM-visible geoprocessing tool that imports GML sheets in XML or ZIP files into a
+    /// geodatabase workspace; the fixed GUID is its registered class identity, so changing it
+    /// breaks existing registrations.
+    /// </summary>
+    [ClassInterface(ClassInterfaceType.None), Guid("0A71C4B7-FFE6-4101-87EA-CB0AF9AFB54C"), ComVisible(true)]
+    public class KGGMLImporterFunction : IGPFunction
+    {
+        IArray m_Parameters = null;
+        string m_ToolName = "ImportKGGML";
+        string m_MetaDataFile = "ImportKGGML.xml";
+        IGPUtilities3 m_GPUtilities = null;
+
+        public KGGMLImporterFunction()
+        {
+            //GPUtilitiesオブジェクトを取得
+            Type type = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            // The GPUtilities object is created through its ProgID at construction and is shared
+            // by Validate and Execute for the whole life of the instance.
+            m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(type);
+        }
+
+        ~KGGMLImporterFunction()
+        {
+            // The finalizer hands the COM reference back; the field must not be used after this
+            // runs.
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
+        }
+  
+        #region IGPFunction メンバ
+
+        public string Name
+        {
+            get 
+            {
+                return m_ToolName;
+            }
+        }
+
+        public string DisplayName
+        {
+            get
+            {
+                return "数値地図（国土基本情報) (GML) のインポート (Import KG(GML))";
+            }
+        }
+
+        /// <summary>
+        /// Drops inputs whose file names repeat, checks each remaining input, rejects personal
+        /// geodatabases and folders as output, and enables parameters 3 and 4 only when merge
+        /// (parameter 2) is checked.
+        /// </summary>
+        public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+        {
+            //引数を取得
+            if (m_Parameters == null)
+            {
+                // ParameterInfo is read once and cached, because InternalValidate below needs the
+                // parameter definitions.
+                m_Parameters = ((IGPFunction)this).ParameterInfo;
+            }
+
+            IGPMessages message = new GPMessagesClass();
+            message.InitializeMessages(paramvalues.Count);
+
+            Importer importer = new Importer();
+
+            IGPParameter pGpIn = (IGPParameter)paramvalues.get_Element(0);
+            IGPValue pIn = m_GPUtilities.UnpackGPValue(pGpIn);
+            IGPValueTable pGValueTable = (IGPValueTable)pIn;
+            if (pGValueTable != null && pGValueTable.RecordCount > 0)
+            {
+                //重複する入力値を削除
+                for (int i = 0; i < pGValueTable.RecordCount; ++i)
+                {
+                    // Duplicates are matched on file name only, so the same name in two folders
+                    // counts as a duplicate.
+                    string path = pGValueTable.GetValue(i, 0).GetAsText();
+                    bool found = false;
+                    for (int j = 0; j < pGValueTable.RecordCount; ++j)
+                    {
+                        if (i == j)
+                            continue;
+                        string path2 = pGValueTable.GetValue(j, 0).GetAsText();
+                        if (System.IO.Path.GetFileName(path2) == System.IO.Path.GetFileName(path))
+                        {
+                            //重複するファイル名を削除
+                            pGValueTable.RemoveRecord(i);
+                            // RemoveRecord shifts later records down one place, so i steps back to
+                            // re-examine the record that moved into slot i.
+                            --i;
+                            found = true;
+                            break;
+                        }
+                    }
+                    if (found)
+                        continue;
+
+                    //入力ファイルを検査する
+                    string ext = System.IO.Path.GetExtension(path).ToLower();
+                    if (ext == ".xml")
+                    {
+                        string mesh;
+                        string jpgen;
+                        // The mesh and jpgen outputs are ignored; the call serves only as a
+                        // validity check.
+                        if (!importer.CheckXmlFile(path, out mesh, out jpgen))
+                        {
+                            message.ReplaceError(0, -1, "無効な入力ファイルが指定されています:" + path);
+                            return message;
+                        }
+                    }
+                    else if (ext == ".zip")
+                    {
+                        string[] meshs = new string[] {};
+                        string[] jpgens = new string[] {};
+                        string[] paths = new string[] {};
+                        if (!importer.CheckZipFile(path, out meshs, out paths, out jpgens))
+                        {
+                            message.ReplaceError(0, -1, "無効な入力ファイルが指定されています:" + path);
+                            return message;
+                        }
+                    }
+                    else
+                    { 
+                        //無効な入力ファイルだが、ここでは何もしない
+                        return message;
+                    }
+                }
+                if (pGValueTable.RecordCount > 0)
+                {
+                    pGpIn = (IGPParameter)paramvalues.get_Element(1);
+                    // Trim makes an all-blank output count as empty, which skips the workspace
+                    // check.
+                    string output = pGpIn.Value.GetAsText().Trim();
+                    pIn = pGValueTable.GetValue(0,0);
+
+                    if (string.IsNullOrEmpty(output))
+                    {
+                    }
+                    else
+                    {
+                        //出力ワークスペース　GeoDatabase ワークスペースかを検査する
+                        IDEWorkspace pOut = (IDEWorkspace)m_GPUtilities.UnpackGPValue(pGpIn);
+                        string progName = pOut.WorkspaceFactoryProgID;
+
+                        // An AccessWorkspace factory means a personal geodatabase, which is
+                        // refused.
+                        if (progName.Contains("AccessWorkspace"))
+                        {
+                            //パーソナルジオデータベース
+                            message.ReplaceError(1, -1, "パーソナルジオデータベースには出力できません:" + output);
+                            return message;
+                        }
+                        else if (string.IsNullOrEmpty(progName) || progName.Contains("ShapefileWorkspace"))
+                        {
+                            // An empty ProgID or a shapefile workspace means a plain folder rather
+                            // than a geodatabase.
+                            message.ReplaceError(1, -1, "フォルダーには出力できません:" + output);
+                            return message;
+                        }
+                    }
+                }
+            }
+
+            //複数結合にチェックがあれば、座標系を有効にする
+            pGpIn = (IGPParameter)paramvalues.get_Element(2);
+            pIn = m_GPUtilities.UnpackGPValue(pGpIn);
+            IGPBoolean pInput = (IGPBoolean)pIn;
+
+            pGpIn = (IGPParameter)paramvalues.get_Element(3);
+            IGPParameterEdit pDEM5mParam = (IGPParameterEdit)pGpIn;
+            // The 5 m mesh merge option applies only when merging, so it follows the merge
+            // checkbox.
+            pDEM5mParam.Enabled = pInput.Value;
+           
+            pGpIn = (IGPParameter)paramvalues.get_Element(4);
+            IGPParameterEdit pGpCoordParam = (IGPParameterEdit)pGpIn;
+            pGpCoordParam.Enabled = pInput.Value;
+
+            // Built-in checks run last, and their messages replace the ones gathered above.
+            IGPMessages msg = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+            IGPMessage msg2 = (IGPMessage)msg;
+            if (msg2.IsError())
+                return msg;
+
+            return msg;
+        }
+
+        public void Execute(IArray paramvalues, ITrackCancel TrackCancel, IGPEnvironmentManager envMgr, IGPMessages message)
+        {
+            // Execute validates again without updating values, because it can be called without a
+            // prior Validate.
+            IGPMessages errmessage = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, false, false, envMgr);
+            IGPMessage errmessage2 = (IGPMessage)errmessage;
+            if (errmessage2.IsError())
+                return;
+
+            try
+            {
+                //プロセスオブジェクトを作る
+                using (Importer importer = new Importer(message))
+                {
+
+                    //引数取得
+                    IGPParameter pGpIn = (IGPParameter)paramvalues.get_Element(0);
+                    IGPValue pIn = m_GPUtilities.UnpackGPValue(pGpIn);
+                    IGPValueTable pTable = (IGPValueTable)pIn;
+
+                    //出力ワークスペース
+                    pGpIn = (IGPParameter)paramvalues.get_Element(1);
+                    string output = pGpIn.Value.GetAsText();
+                    pIn = m_GPUtilities.UnpackGPValue(pGpIn);
+                    IDEWorkspace pWorkspace = (IDEWorkspace)pIn;
+
+                    if (!importer.SetOutputWorkspace(pWorkspace, pIn.GetAsText()))
+                    {
+                        throw new Exception("無効な出力ワークスペースが指定されました");
+                    }
+
+                    //複数結合
+                    pGpIn = (IGPParameter)paramvalues.get_Element(2);
+                    pIn = m_GPUtilities.UnpackGPValue(pGpIn);
+                    IGPBoolean pInput = (IGPBoolean)pIn;
+                    // The 5 m flag is reset to false unless merge is on, so a stale checkbox value
+                    // is ignored.
+                    importer.IsMerge = pInput.Value;
+
+                    //標高メッシュ(5m) 結合
+                    importer.IsMergeDEM5m = false;
+                    if (importer.IsMerge)
+                    {
+                        pGpIn = (IGPParameter)paramvalues.get_Element(3);
+                        pIn = m_GPUtilities.UnpackGPValue(pGpIn);
+                        pInput = (IGPBoolean)pIn;
+                        importer.IsMergeDEM5m = pInput.Value;
+                    }
+
+
+                    if (TrackCancel != null)
+                    {
+                        TrackCancel.CancelOnClick = true;
+                        TrackCancel.CancelOnKeyPress = true;
+                    }
+
+                    int n = 0;
+                    int m = 0;
+                    for (int rec = 0; rec < pTable.RecordCount; ++rec)
+                    {
+                        n = m;
+                        string fileName = pTable.GetValue(rec, 0).GetAsText();
+                        // AddFile returns a running total; if the total stays the same after a
+                        // file, for example 3 before and 3 after, that file added nothing and the
+                        // run is aborted.
+                        m = importer.AddFile(fileName);
+                        if (n == m)
+                        {
+                            //処理する属性がない => 入力ファイルが無効
+                            throw new Exception("無効な入力ファイルが指定されました:" + fileName);
+                        }
+                    }
+
+                    //地理座標系
+                    importer.GeographicCoordinate = "";
+                    if (importer.IsMerge)
+                    {
+                        pGpIn = (IGPParameter)paramvalues.get_Element(4);
+                        pIn = m_GPUtilities.UnpackGPValue(pGpIn);
+                        // The coordinate system is passed on only when merging; otherwise it
+                        // remains an empty string.
+                        importer.GeographicCoordinate = pIn.GetAsText();
+                    }
+
+                    importer.Execute(TrackCancel);
+
+                }
+            }
+            catch (System.Exception ex)
+            {
+                // Any failure cancels the tracker and logs the full exception text as a tool
+                // error.
+                if (TrackCancel != null) TrackCancel.Cancel();
+                message.AddError(-1, ex.ToString());
+            }
+        }
+
+        public IName FullName
+        {
+            get 
+            {
+                IGPFunctionFactory funcFact = new GPFunctionFactory();
+                return (IName)funcFact.GetFunctionName(m_ToolName);
+            }
+        }
+
+        public object GetRenderer(IGPParameter pParam)
+        {
+            return null;
+        }
+        
+        public int HelpContext
+        {
+            get 
+            {
+                return 0;
+            }
+        }
+
+        public string HelpFile
+        {
+            get 
+            {
+                return "";
+            } 
+        }
+
+        public bool IsLicensed()
+        {
+            return true;
+        }
+
+        public string MetadataFile
+        {
+            get 
+            { 
+                return m_MetaDataFile; 
+            }
+        }
+
+        public UID DialogCLSID
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        #endregion
+    }
+}
