@@ -1,0 +1,13 @@
+namespace ESRI.ArcGIS.esriSystem { class _a {} }
+namespace ESRI.ArcGIS.Geometry { class _a {} }
+namespace ESRI.ArcGIS.Geodatabase { class _a {} }
+namespace ESRI.ArcGIS.Geoprocessing { class _a {} }
+namespace ESRI.ArcGIS.Carto { class _a {} }
+namespace ESRI.ArcGIS.Display { class _a {} }
+namespace ESRI.ArcGIS.DataSourcesFile { class _a {} }
+namespace ESRI.ArcGIS.DataSourcesGDB { class _a {} }
+namespace ESRI.ArcGIS.DataSourcesRaster { class _a {} }
+namespace ESRI.ArcGIS.ADF { class _a {} }
+namespace ESRI.ArcGIS.ADF.CATIDs { class _a {} }
+namespace ESRI.ArcGIS.Catalog { class _a {} }
+namespace ESRI.ArcGIS.Framework { class _a {} }
