@@ -39,7 +39,7 @@ namespace OBVOZO.ArcGIS.GPTool
         public ChisekiExporterFunction()
         {
             // GPUtilities is created from its ProgID as a COM object; the finalizer releases it.
-            Type type = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            Type type = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(type);
 
         }
@@ -47,7 +47,7 @@ namespace OBVOZO.ArcGIS.GPTool
         {
             // Releases the COM reference held since construction. This runs on the finalizer
             // thread, at a time decided by the garbage collector.
-            Marshal.ReleaseComObject(m_GPUtilities);
+            if (Marshal.IsComObject(m_GPUtilities)) Marshal.ReleaseComObject(m_GPUtilities);
         }
         #endregion
 
@@ -478,18 +478,18 @@ namespace OBVOZO.ArcGIS.GPTool
                 if (!string.IsNullOrEmpty(strTXT)) attributeList.Add("TXT", strTXT);
 
                 // ワークスペース(ファイル型フォルダ、ジオデータベース)のタイプを計算します。
-                OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum inType = OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.FileFolder;
+                OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum inType = OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.IN_SHP;
                 if (pWorkspace.Type == esriWorkspaceType.esriLocalDatabaseWorkspace)
                 {
                     // In a local database workspace, a path that exists as a directory is taken as
                     // a file geodatabase; any other path is taken as a personal geodatabase.
                     inType = (Directory.Exists(pWorkspace.PathName) == true)
-                        ? OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.FileGeodatabase
-                        : OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.PGeodatabase;
+                        ? OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.IN_FGDB
+                        : OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.IN_GDB;
                 }
                 else if (pWorkspace.Type == esriWorkspaceType.esriRemoteDatabaseWorkspace)
                 {
-                    inType = OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.Database;
+                    inType = OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.IN_SDE;
                 }
 
                 // 出力ファイル名
@@ -511,7 +511,7 @@ namespace OBVOZO.ArcGIS.GPTool
                 }
 
                 // エクスポート処理を実行する。
-                if (inType == OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.Database)
+                if (inType == OBVOZO.ArcGIS.ChisekiConverter.InTypeEnum.IN_SDE)
                 {
                     // A remote database is reached through its connection properties, not a path;
                     // every other workspace type passes PathName.

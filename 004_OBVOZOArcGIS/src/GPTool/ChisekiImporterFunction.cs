@@ -11,6 +11,7 @@ using ESRI.ArcGIS.esriSystem;
 using System.Resources;
 using System.IO;
 using OBVOZO.ArcGIS.ChisekiConverter;
+using OBVOZO.ArcGIS.GPJPDataCnv;
 
 namespace OBVOZO.ArcGIS.GPTool
 {
@@ -28,7 +29,7 @@ namespace OBVOZO.ArcGIS.GPTool
         private String m_strIn = "";
         public ChisekiImporterFunction()
         {
-            System.Type factoryType = System.Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            System.Type factoryType = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)System.Activator.CreateInstance(factoryType);
         }
         /// <summary>
@@ -37,7 +38,7 @@ namespace OBVOZO.ArcGIS.GPTool
         /// </summary>
         ~ChisekiImporterFunction()
         {
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
+            if (System.Runtime.InteropServices.Marshal.IsComObject(m_GPUtilities)) System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
         }
         #region IGPFunction Members
 
@@ -400,19 +401,19 @@ namespace OBVOZO.ArcGIS.GPTool
                 IDEWorkspace pGPValueOutputWs = (IDEWorkspace)pGPValOutput;
                 // SHP is only a starting value. Every branch below either replaces it or throws,
                 // so an unlisted factory never reaches the import.
-                OutTypeEnum outType = OutTypeEnum.SHP;
+                OutTypeEnum outType = OutTypeEnum.OUT_SHP;
 
                 if (pGPValueOutputWs.WorkspaceFactoryProgID.Contains("AccessWorkspace"))
                 {
-                    outType = OutTypeEnum.MDB;
+                    outType = OutTypeEnum.OUT_GDB;
                 }
                 else if (pGPValueOutputWs.WorkspaceFactoryProgID.Contains("FileGDBWorkspace"))
                 {
-                    outType = OutTypeEnum.GDB;
+                    outType = OutTypeEnum.OUT_FGDB;
                 }
                 else if (pGPValueOutputWs.WorkspaceFactoryProgID.Contains("SdeWorkspace"))
                 {
-                    outType = OutTypeEnum.SDE;
+                    outType = OutTypeEnum.OUT_SDE;
                 }
                 else
                 {
@@ -467,7 +468,7 @@ namespace OBVOZO.ArcGIS.GPTool
                 if (blnMerge || alInFiles.Count == 1)
                 {
                     impChiseki.TrackCancel = TrackCancel;
-                    if (outType == OutTypeEnum.SDE)
+                    if (outType == OutTypeEnum.OUT_SDE)
                     {
                         // SDE output is opened from the connection properties. The other types are
                         // opened from the workspace path.
@@ -522,7 +523,7 @@ namespace OBVOZO.ArcGIS.GPTool
                         // to its own table.
                         _alInFiles.Clear();
                         _alInFiles.Add(alInFiles[i]);
-                        if (outType == OutTypeEnum.SDE)
+                        if (outType == OutTypeEnum.OUT_SDE)
                         {
                             impChiseki.Execute(_alInFiles, pGPValueOutputWs.ConnectionProperties, (string)(alInTbaleName[i]));
                         }
@@ -546,13 +547,13 @@ namespace OBVOZO.ArcGIS.GPTool
                 // workspace, which is closed before its COM reference is released.
                 if (pTbl != null)
                 {
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pTbl);
+                    if (System.Runtime.InteropServices.Marshal.IsComObject(pTbl)) System.Runtime.InteropServices.Marshal.ReleaseComObject(pTbl);
                     pTbl = null;
                 }
                 if (pWs != null)
                 {
                     checkFc.CloseWorkspace(pWs);
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pWs);
+                    if (System.Runtime.InteropServices.Marshal.IsComObject(pWs)) System.Runtime.InteropServices.Marshal.ReleaseComObject(pWs);
                     pWs = null;
                 }
             }

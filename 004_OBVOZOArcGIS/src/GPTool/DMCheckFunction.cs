@@ -31,7 +31,7 @@ namespace OBVOZO.ArcGIS.GPTool
         {
             // GPUtilities is created by ProgID through COM, so this constructor fails if the
             // ArcGIS geoprocessing library is not registered on the machine.
-            Type t = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            Type t = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(t);
         }
         ~DMCheckFunction()
@@ -39,7 +39,7 @@ namespace OBVOZO.ArcGIS.GPTool
             // The finalizer releases the COM reference. The finalizer thread may run this after
             // the runtime has torn down COM on the tool's thread, so avoid adding further COM work
             // here.
-            Marshal.ReleaseComObject(m_GPUtilities);
+            if (Marshal.IsComObject(m_GPUtilities)) Marshal.ReleaseComObject(m_GPUtilities);
         }
         /// <summary>
         /// Parameters are looked up by name rather than position, so reordering ParameterInfo does

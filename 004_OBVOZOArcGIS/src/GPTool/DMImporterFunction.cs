@@ -7,6 +7,7 @@ using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.Geometry;
 using ESRI.ArcGIS.Geoprocessing;
 using System.Reflection;
+using OBVOZO.ArcGIS.GPJPDataCnv;
 
 namespace OBVOZO.ArcGIS.GPTool
 {
@@ -20,7 +21,7 @@ namespace OBVOZO.ArcGIS.GPTool
         public DMImporterFunction()
         {
             System.Type type =
-                System.Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+                typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)System.Activator.CreateInstance(type);
         }
         #region IGPFunction members
@@ -31,7 +32,7 @@ namespace OBVOZO.ArcGIS.GPTool
         /// </summary>
         ~DMImporterFunction()
         {                                      
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
+            if (System.Runtime.InteropServices.Marshal.IsComObject(m_GPUtilities)) System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
         }        
 
         public UID DialogCLSID
@@ -467,11 +468,11 @@ namespace OBVOZO.ArcGIS.GPTool
                 // Only Access, file and SDE geodatabases are accepted; any other workspace factory
                 // ends the run through the catch block with an error message.
                 if (ws.WorkspaceFactoryProgID.Contains("AccessWorkspace"))
-                    outType = OBVOZO.ArcGIS.DMImporter.OutTypeEnum.Mdb;
+                    outType = OBVOZO.ArcGIS.DMImporter.OutTypeEnum.OUT_GDB;
                 else if (ws.WorkspaceFactoryProgID.Contains("FileGDBWorkspace"))
-                    outType = OBVOZO.ArcGIS.DMImporter.OutTypeEnum.Gdb;
+                    outType = OBVOZO.ArcGIS.DMImporter.OutTypeEnum.OUT_FGDB;
                 else if (ws.WorkspaceFactoryProgID.Contains("SdeWorkspace"))
-                    outType = OBVOZO.ArcGIS.DMImporter.OutTypeEnum.Sde;
+                    outType = OBVOZO.ArcGIS.DMImporter.OutTypeEnum.OUT_SDE;
                 else throw new Exception("無効な出力ジオデータベースが指定されました");
 
                 gpParam = (IGPParameter)paramvalues.get_Element(5);
@@ -491,7 +492,7 @@ namespace OBVOZO.ArcGIS.GPTool
                     string dirLyrOutput = gpParam.Value.GetAsText();
                     if (string.IsNullOrEmpty(dirLyrOutput))
                     {
-                        if (outType == OBVOZO.ArcGIS.DMImporter.OutTypeEnum.Sde)
+                        if (outType == OBVOZO.ArcGIS.DMImporter.OutTypeEnum.OUT_SDE)
                             throw new Exception("SDE に出力する場合、「レイヤー ファイル出力フォルダー」の指定は必須です");
                         else
                             dirLyrOutput = System.IO.Path.GetDirectoryName(file_out);
@@ -647,7 +648,7 @@ namespace OBVOZO.ArcGIS.GPTool
                         bflag = false;
 
                     //Call the method.
-                    if (outType == OBVOZO.ArcGIS.DMImporter.OutTypeEnum.Sde)
+                    if (outType == OBVOZO.ArcGIS.DMImporter.OutTypeEnum.OUT_SDE)
                         importer.Execute(file_in, ws.ConnectionProperties, i_spref, file_pfx, bflag);
                     else
                         importer.Execute(file_in, file_out, outType, i_spref, file_pfx, bflag);

@@ -28,14 +28,14 @@ namespace OBVOZO.ArcGIS.GPTool
         IGPUtilities3 m_GPUtilities = null;
         public GXMLImporterFunction()
         {
-            Type t = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            Type t = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(t);
         }
         ~GXMLImporterFunction()
         {
             if (m_GPUtilities != null)
             {
-                Marshal.ReleaseComObject(m_GPUtilities);
+                if (Marshal.IsComObject(m_GPUtilities)) Marshal.ReleaseComObject(m_GPUtilities);
             }
         }
         /// <summary>

@@ -25,7 +25,7 @@ namespace OBVOZO.ArcGIS.GPTool
         public KGGMLImporterFunction()
         {
             //GPUtilitiesオブジェクトを取得
-            Type type = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            Type type = typeof(GPUtilitiesClass);
             // The GPUtilities object is created through its ProgID at construction and is shared
             // by Validate and Execute for the whole life of the instance.
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(type);
@@ -35,7 +35,7 @@ namespace OBVOZO.ArcGIS.GPTool
         {
             // The finalizer hands the COM reference back; the field must not be used after this
             // runs.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
+            if (System.Runtime.InteropServices.Marshal.IsComObject(m_GPUtilities)) System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
         }
   
         #region IGPFunction メンバ

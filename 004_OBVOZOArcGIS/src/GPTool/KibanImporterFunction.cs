@@ -25,7 +25,7 @@ namespace OBVOZO.ArcGIS.GPTool
         public KibanImporterFunction()
         {
             //GPUtilitiesオブジェクトを取得
-            Type type = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            Type type = typeof(GPUtilitiesClass);
             // The GPUtilities object is created through its ProgID once per instance and is used
             // by both Validate and Execute.
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(type);
@@ -34,7 +34,7 @@ namespace OBVOZO.ArcGIS.GPTool
         ~KibanImporterFunction()
         {
             // The finalizer releases the COM object; nothing may use the field afterwards.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
+            if (System.Runtime.InteropServices.Marshal.IsComObject(m_GPUtilities)) System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
         }
   
         #region IGPFunction メンバ

@@ -8,6 +8,7 @@ using ESRI.ArcGIS.Geodatabase;
 using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.DataSourcesFile;
 using OBVOZO.ArcGIS.MOJImporter;
+using OBVOZO.ArcGIS.GPJPDataCnv;
 
 namespace OBVOZO.ArcGIS.GPTool
 {
@@ -23,7 +24,7 @@ namespace OBVOZO.ArcGIS.GPTool
 
         public MOJImporterFunction()
         {
-            Type t = System.Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            Type t = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(t);
         }
         /// <summary>
@@ -31,7 +32,7 @@ namespace OBVOZO.ArcGIS.GPTool
         /// </summary>
         ~MOJImporterFunction()
         {
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
+            if (System.Runtime.InteropServices.Marshal.IsComObject(m_GPUtilities)) System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
         }
 
         /// <summary>
@@ -469,7 +470,7 @@ namespace OBVOZO.ArcGIS.GPTool
                 // released in this method.
                 if (wsout != null)
                 {
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(wsout);
+                    if (System.Runtime.InteropServices.Marshal.IsComObject(wsout)) System.Runtime.InteropServices.Marshal.ReleaseComObject(wsout);
                 }
             }
         }

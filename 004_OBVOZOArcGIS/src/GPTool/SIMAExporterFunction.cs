@@ -28,7 +28,7 @@ namespace OBVOZO.ArcGIS.GPTool
         public SIMAExporterFunction()
         {
             //Set up Geoprocessing utilities object
-            Type factoryType = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            Type factoryType = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(factoryType);
 
         }
@@ -39,7 +39,7 @@ namespace OBVOZO.ArcGIS.GPTool
         /// </summary>
         ~SIMAExporterFunction()
         {
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
+            if (System.Runtime.InteropServices.Marshal.IsComObject(m_GPUtilities)) System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
         }
 
         #endregion
@@ -435,16 +435,16 @@ namespace OBVOZO.ArcGIS.GPTool
                     throw new Exception("幅杭属性データ（B04）の指定時には、路線データ（F00）が必要です");
                 }
 
-                OBVOZO.ArcGIS.SIMAConverter.InTypeEnum InType = OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.NoWS;
+                OBVOZO.ArcGIS.SIMAConverter.InTypeEnum InType = OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.IN_SHP;
                 if (pInWorkspace.Type == esriWorkspaceType.esriLocalDatabaseWorkspace)
                 {
                     // A file geodatabase is a folder on disk, while a personal geodatabase is a
                     // single file, so Directory.Exists separates them.
-                    InType = System.IO.Directory.Exists(pInWorkspace.PathName) ? OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.FGDB : OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.MDB;
+                    InType = System.IO.Directory.Exists(pInWorkspace.PathName) ? OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.IN_FGDB : OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.IN_GDB;
                 }
                 else if (pInWorkspace.Type == esriWorkspaceType.esriRemoteDatabaseWorkspace)
                 {
-                    InType = OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.SDE;
+                    InType = OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.IN_SDE;
                 }
 
 
@@ -471,7 +471,7 @@ namespace OBVOZO.ArcGIS.GPTool
                     TrackCancel = null;
                 }
 
-                if (InType == OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.SDE)
+                if (InType == OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.IN_SDE)
                 {
                     pSIMAExporter.Execute(pInWorkspace.ConnectionProperties, InType, ref pFCHashTable, pOutFilePath);
                 }

@@ -8,6 +8,8 @@ using ESRI.ArcGIS.Geometry;
 using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.Geoprocessing;
 using OBVOZO.ArcGIS.SIMAConverter;
+using OBVOZO.ArcGIS.GPJPDataCnv;
+using UtlString = OBVOZO.ArcGIS.GPJPDataCnv.UtlString;
 
 
 namespace OBVOZO.ArcGIS.GPTool
@@ -21,7 +23,7 @@ namespace OBVOZO.ArcGIS.GPTool
 
 		public SIMAImporterFunction()
 		{
-			Type t = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+			Type t = typeof(GPUtilitiesClass);
 			m_GPUtilities = System.Activator.CreateInstance(t) as IGPUtilities3;
 		}
 		/// <summary>
@@ -29,7 +31,7 @@ namespace OBVOZO.ArcGIS.GPTool
 		/// </summary>
 		~SIMAImporterFunction()
 		{
-			Marshal.ReleaseComObject(m_GPUtilities);
+			if (Marshal.IsComObject(m_GPUtilities)) Marshal.ReleaseComObject(m_GPUtilities);
 		}
 
 		#region IGPFunction メンバ
@@ -257,13 +259,13 @@ namespace OBVOZO.ArcGIS.GPTool
 					{
 						if(null != chkfc)
 						{
-							Marshal.ReleaseComObject(chkfc);
+							if (Marshal.IsComObject(chkfc)) Marshal.ReleaseComObject(chkfc);
 							chkfc			= null;
 						}
 						if(null != outWS)
 						{
 							fc.CloseWorkspace(outWS);
-							Marshal.ReleaseComObject(outWS);
+							if (Marshal.IsComObject(outWS)) Marshal.ReleaseComObject(outWS);
 							outWS			= null;
 						}
 					}
@@ -325,18 +327,18 @@ namespace OBVOZO.ArcGIS.GPTool
 				// The output type is chosen from the workspace factory ProgID. Access gives a
 				// personal GDB, FileGDB gives a file GDB, and Sde gives an enterprise database.
 				// Any other workspace throws here and the error is reported below.
-				OutTypeEnum outType		= OutTypeEnum.OutTypeGEODB11;
+				OutTypeEnum outType		= OutTypeEnum.OUT_SHP;
 				if(outWS.WorkspaceFactoryProgID.Contains("AccessWorkspace"))
 				{
-					outType				= OutTypeEnum.OutTypePGDB;
+					outType				= OutTypeEnum.OUT_GDB;
 				}
 				else if(outWS.WorkspaceFactoryProgID.Contains("FileGDBWorkspace"))
 				{
-					outType				= OutTypeEnum.OutTypeGEODB;
+					outType				= OutTypeEnum.OUT_FGDB;
 				}
 				else if(outWS.WorkspaceFactoryProgID.Contains("SdeWorkspace"))
 				{
-					outType				= OutTypeEnum.OutRDB;
+					outType				= OutTypeEnum.OUT_SDE;
 				}
 				else
 				{
@@ -392,7 +394,7 @@ namespace OBVOZO.ArcGIS.GPTool
 
 				// File-based outputs are addressed by path. The enterprise database is addressed
 				// by the workspace connection properties instead.
-				if(OutTypeEnum.OutRDB != outType)
+				if(OutTypeEnum.OUT_SDE != outType)
 				{
 					importer.Execute(inFile, outLocale, outType, ipSRefVal, outName);
 				}

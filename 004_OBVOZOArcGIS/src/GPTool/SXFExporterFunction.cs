@@ -52,7 +52,7 @@ namespace OBVOZO.ArcGIS.GPTool
         public SXFExporterFunction()
         {
             //GPUtilities初期化
-            Type t = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            Type t = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(t);
         }
 
@@ -64,7 +64,7 @@ namespace OBVOZO.ArcGIS.GPTool
         {
             if (m_GPUtilities != null)
             {
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
+                if (System.Runtime.InteropServices.Marshal.IsComObject(m_GPUtilities)) System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
             }
         }
 

@@ -47,7 +47,7 @@ namespace OBVOZO.ArcGIS.GPTool
         public SXFImporterFunction()
         {
             //GPUtilities初期化
-            Type t = Type.GetTypeFromProgID("esriGeoprocessing.GPUtilities");
+            Type t = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(t);
         }
 
@@ -55,7 +55,7 @@ namespace OBVOZO.ArcGIS.GPTool
         {
             if (m_GPUtilities != null)
             {
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
+                if (System.Runtime.InteropServices.Marshal.IsComObject(m_GPUtilities)) System.Runtime.InteropServices.Marshal.ReleaseComObject(m_GPUtilities);
             }
         }
 

@@ -7,14 +7,14 @@ using ESRI.ArcGIS.Geodatabase;
 
 namespace OBVOZO.ArcGIS.MOJImporter
 {
-	 class Xml2Gdb
+	 static class Xml2Gdb
 	{
 
 		/// <summary>単一のXMLエレメント検索</summary>
 		/// <param name="node">ヘッダーノード</param>
 		/// <param name="mgr">XmlNamespaceManager</param> 
 		/// <returns>検索結果XPathNavigator</returns> 
-		public static System.Xml.XPath.XPathNavigator SelectSingleNodeFast(System.Xml.XPath.XPathNavigator node, string xpath, System.Xml.XmlNamespaceManager mgr)
+		public static System.Xml.XPath.XPathNavigator SelectSingleNodeFast(this System.Xml.XPath.XPathNavigator node, string xpath, System.Xml.XmlNamespaceManager mgr)
 		{
 			// Takes the first match in document order, or null when nothing matches.
 			System.Xml.XPath.XPathNodeIterator iter = node.Select(xpath, mgr);
@@ -28,7 +28,7 @@ namespace OBVOZO.ArcGIS.MOJImporter
 		/// <param name="name">対象エレメント名</param>
 		/// <param name="mgr">XmlNamespaceManager</param> 
 		/// <returns>bool</returns> 
-		public static bool SetNodeRow(System.Xml.XPath.XPathNavigator nodeHead,string name,System.Xml.XmlNamespaceManager mgr,ESRI.ArcGIS.Geodatabase.IRowBuffer row,string fldname,string pfx = "")
+		public static bool SetNodeRow(this System.Xml.XPath.XPathNavigator nodeHead,string name,System.Xml.XmlNamespaceManager mgr,ESRI.ArcGIS.Geodatabase.IRowBuffer row,string fldname,string pfx = "")
 		{
 			// Returns false, leaving the row untouched, when the node or field is missing.
 			if (nodeHead == null) return false;
@@ -44,7 +44,7 @@ namespace OBVOZO.ArcGIS.MOJImporter
 		/// <param name="node">対象エレメント</param>
 		/// <param name="name">属性名</param>
 		/// <returns>bool</returns> 
-		public static bool SetAttributeRow(System.Xml.XPath.XPathNavigator node,string name, ESRI.ArcGIS.Geodatabase.IRowBuffer row,string fldname, string pfx = "")
+		public static bool SetAttributeRow(this System.Xml.XPath.XPathNavigator node,string name, ESRI.ArcGIS.Geodatabase.IRowBuffer row,string fldname, string pfx = "")
 		{
 			if (node == null) return false;
 			int pos = row.Fields.FindField(fldname);
@@ -52,7 +52,7 @@ namespace OBVOZO.ArcGIS.MOJImporter
 			// setvalue
 			return SetRow(pfx + node.GetAttribute(name, ""), row, pos);
 		}
-		public static bool SetRow(string val,ESRI.ArcGIS.Geodatabase.IRowBuffer row,int pos)
+		public static bool SetRow(this string val,ESRI.ArcGIS.Geodatabase.IRowBuffer row,int pos)
 		{
 			if (pos < 0) return false;
 			ESRI.ArcGIS.Geodatabase.IField fld =  row.Fields.get_Field(pos); 
