@@ -177,7 +177,7 @@ Public Class ChisekiImporter
 			m_pGDB.CloseWorkspace(m_pWS)
 			' The workspace is closed through clsGDB first, then its COM reference is released
 			' at once instead of waiting for garbage collection.
-			Marshal.ReleaseComObject(m_pWS)
+			If Marshal.IsComObject(m_pWS) Then Marshal.ReleaseComObject(m_pWS)
 			m_pWS = Nothing
 		End If
 		Return True

@@ -86,7 +86,7 @@ SetHEDAttribute_End:
         sr.Close()
         sr.Dispose()
         sr = Nothing
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        If System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
         pCursor = Nothing
         ' With zero rows, inti keeps its initial 0, so an empty file is written and True is
         ' returned.

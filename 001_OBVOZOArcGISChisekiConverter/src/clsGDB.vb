@@ -60,7 +60,7 @@ Class clsGDB
             Dim pWS As IWorkspace
             Dim pWS2 As IWorkspace2
 
-            t = Type.GetTypeFromProgID("esriDataSourcesGDB.AccessWorkspaceFactory")
+            t = GetType(AccessWorkspaceFactoryClass)
             pWSF = System.Activator.CreateInstance(t)
             ' Only COM errors become Nothing; other exceptions reach the caller.
             pWS = pWSF.OpenFromFile(strFullPath, 0)
@@ -110,7 +110,7 @@ Class clsGDB
             Dim pN As IName
             Dim pWS As IWorkspace2
 
-            t = Type.GetTypeFromProgID("esriDataSourcesGDB.AccessWorkspaceFactory")
+            t = GetType(AccessWorkspaceFactoryClass)
             pWSF = System.Activator.CreateInstance(t)
             pWSN = pWSF.Create(strGdbPath, strGdbName, Nothing, 0)
 
@@ -134,7 +134,7 @@ Class clsGDB
             Dim pWS As IWorkspace
             Dim pWS2 As IWorkspace2
 
-            t = Type.GetTypeFromProgID("esriDataSourcesGDB.FileGDBWorkspaceFactory")
+            t = GetType(FileGDBWorkspaceFactoryClass)
             pWSF = System.Activator.CreateInstance(t)
             ' Only COM errors become Nothing; other exceptions reach the caller.
             pWS = pWSF.OpenFromFile(strFullPath, 0)
@@ -183,7 +183,7 @@ Class clsGDB
             Dim pN As IName
             Dim pWS As IWorkspace2
 
-            t = Type.GetTypeFromProgID("esriDataSourcesGDB.FileGDBWorkspaceFactory")
+            t = GetType(FileGDBWorkspaceFactoryClass)
             pWSF = System.Activator.CreateInstance(t)
             pWSN = pWSF.Create(strGdbPath, strGdbName, Nothing, 0)
 
@@ -228,7 +228,7 @@ Class clsGDB
             Dim pWSF As IWorkspaceFactory
             Dim pWS2 As IWorkspace2
 
-            t = Type.GetTypeFromProgID("esriDataSourcesGDB.SdeWorkspaceFactory")
+            t = GetType(SdeWorkspaceFactoryClass)
             pWSF = Activator.CreateInstance(t)
             ' Connection failures are rethrown, not turned into Nothing, so FindSDE's Nothing
             ' check only passes on a factory result.
@@ -248,7 +248,7 @@ Class clsGDB
             Dim pWSF As IWorkspaceFactory
             Dim pWS2 As IWorkspace2
 
-            t = Type.GetTypeFromProgID("esriDataSourcesGDB.SdeWorkspaceFactory")
+            t = GetType(SdeWorkspaceFactoryClass)
             pWSF = Activator.CreateInstance(t)
             pWS2 = DirectCast(pWSF.OpenFromFile(strConFile, 0), IWorkspace2)
 
@@ -377,7 +377,7 @@ Class clsGDB
             ' The COM object is released even when CanDelete is False, so the caller's reference
             ' to pFC must not be used after this call. Setting pFC to Nothing clears only this
             ' method's ByVal copy.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFC)
+            If System.Runtime.InteropServices.Marshal.IsComObject(pFC) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFC)
             pFC = Nothing
             ' True is returned even when the class could not be deleted.
             Return True

@@ -65,8 +65,8 @@ Module mdlAtr_R
             GetATRAttributes = False
             'End(Cursor,Instance Close)
             'Instance Close
-            Marshal.ReleaseComObject(icurT)
-            Marshal.ReleaseComObject(icurTN)
+            If Marshal.IsComObject(icurT) Then Marshal.ReleaseComObject(icurT)
+            If Marshal.IsComObject(icurTN) Then Marshal.ReleaseComObject(icurTN)
             Exit Function
         End If
         'VB-ADD-20150115 ++++
@@ -231,7 +231,7 @@ Module mdlAtr_R
             End If
             'Done This Feature cursor
             If Not icurTN Is Nothing Then
-                Marshal.ReleaseComObject(icurTN)
+                If Marshal.IsComObject(icurTN) Then Marshal.ReleaseComObject(icurTN)
                 icurTN = Nothing
             End If
             'Next ROW
@@ -244,7 +244,7 @@ Module mdlAtr_R
         fs = Nothing
         'Instance Close
         If Not icurT Is Nothing Then
-            Marshal.ReleaseComObject(icurT)
+            If Marshal.IsComObject(icurT) Then Marshal.ReleaseComObject(icurT)
             icurT = Nothing
         End If
         ' The result is False only when a field lookup last returned -1, which means a missing

@@ -252,7 +252,7 @@ Public Module mdlCommon
         ' Releases the COM cursor at once rather than waiting for garbage collection, so buffered
         ' inserts are not left pending on the table.
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         pFeatureWorkspace = Nothing
@@ -315,12 +315,12 @@ Public Module mdlCommon
         End Select
 
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
@@ -489,7 +489,7 @@ Public Module mdlCommon
         End Select
 
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(pFeatureCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         pWorkspaceFactory = Nothing
@@ -532,7 +532,7 @@ Public Module mdlCommon
         End Select
 
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(pFeatureCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         pFeatureWorkspace = Nothing
@@ -691,7 +691,7 @@ Public Module mdlCommon
         End Select
 
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(pFeatureCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         pFeatureWorkspace = Nothing

@@ -43,8 +43,8 @@ Public Module mdlCos_R
         Dim intKIDN As Integer = pRowN.Fields.FindField("KEYFLD")
         If intKID = -1 Or intKIDN = -1 Then
             GetCOSAttributes = False
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(cuD)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(cuN)
+            If System.Runtime.InteropServices.Marshal.IsComObject(cuD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(cuD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(cuN) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(cuN)
             Exit Function
         End If
         ' Overwrites any existing file and encodes in Shift-JIS.
@@ -219,7 +219,7 @@ Public Module mdlCos_R
             ' Each parcel opens a new owner cursor. It is released here so COM cursors do not pile
             ' up over the whole table.
             If Not cuN Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(cuN)
+                If System.Runtime.InteropServices.Marshal.IsComObject(cuN) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(cuN)
                 cuN = Nothing
             End If
             pRowD = cuD.NextRow
@@ -233,7 +233,7 @@ Public Module mdlCos_R
         FS = Nothing
 
         If Not cuD Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(cuD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(cuD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(cuD)
             cuD = Nothing
         End If
 

@@ -72,13 +72,13 @@ Public Module mdlLin_R
             If intKeyFld = -1 Then
                 boolRet = False
                 ' No writer exists yet on this path, so only the cursor needs releasing.
-                Marshal.ReleaseComObject(pCursor)
+                If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
             Else
 
                 intSortId = pTable_N.Fields.FindField("SORTID")
                 If intSortId = -1 Then
                     boolRet = False
-                    Marshal.ReleaseComObject(pCursor)
+                    If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
                 Else
                     '並べ替える条件の指定
                     pTableSort = New TableSort
@@ -178,7 +178,7 @@ lblExit:
                         ' Each line opens its own sorted cursor, so it is released before the next
                         ' line is read.
                         If Not pCursor_N Is Nothing Then
-                            Marshal.ReleaseComObject(pCursor_N)
+                            If Marshal.IsComObject(pCursor_N) Then Marshal.ReleaseComObject(pCursor_N)
                             pCursor_N = Nothing
                         End If
 
@@ -191,7 +191,7 @@ lblExit2:
                     objStreamWriter = Nothing
 
                     If Not pCursor Is Nothing Then
-                        Marshal.ReleaseComObject(pCursor)
+                        If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
                         pCursor = Nothing
                     End If
                 End If

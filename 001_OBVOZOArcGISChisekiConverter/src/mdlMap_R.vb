@@ -115,8 +115,8 @@ Public Module mdlMap_R
         ' An empty sheet table returns True without creating the file.
         If rowPoly Is Nothing Then
             GetMAPAttributes = True
-            Marshal.ReleaseComObject(curPoly)
-            Marshal.ReleaseComObject(curLine)
+            If Marshal.IsComObject(curPoly) Then Marshal.ReleaseComObject(curPoly)
+            If Marshal.IsComObject(curLine) Then Marshal.ReleaseComObject(curLine)
             Exit Function
         End If
 
@@ -132,8 +132,8 @@ Public Module mdlMap_R
         ' The export returns True with no file only when neither key field exists.
         If fldMAPNO_P = -1 And fldMAPNO_N = -1 Then
             GetMAPAttributes = True
-            Marshal.ReleaseComObject(curPoly)
-            Marshal.ReleaseComObject(curLine)
+            If Marshal.IsComObject(curPoly) Then Marshal.ReleaseComObject(curPoly)
+            If Marshal.IsComObject(curLine) Then Marshal.ReleaseComObject(curLine)
             Exit Function
         End If
 
@@ -336,7 +336,7 @@ Public Module mdlMap_R
 
                 '図郭線カーソルを先頭に戻す
                 If Not curLine Is Nothing Then
-                    Marshal.ReleaseComObject(curLine)
+                    If Marshal.IsComObject(curLine) Then Marshal.ReleaseComObject(curLine)
                     curLine = Nothing
                 End If
                 curLine = tblLine.Search(Nothing, False)
@@ -367,12 +367,12 @@ Public Module mdlMap_R
         sw = Nothing
 
         If Not curPoly Is Nothing Then
-            Marshal.ReleaseComObject(curPoly)
+            If Marshal.IsComObject(curPoly) Then Marshal.ReleaseComObject(curPoly)
             curPoly = Nothing
         End If
 
         If Not curFeature Is Nothing Then
-            Marshal.ReleaseComObject(curFeature)
+            If Marshal.IsComObject(curFeature) Then Marshal.ReleaseComObject(curFeature)
             curFeature = Nothing
         End If
 

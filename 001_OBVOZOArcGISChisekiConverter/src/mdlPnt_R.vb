@@ -74,8 +74,8 @@ Public Module mdlPnt_R
             'SORTIDが無い場合
             GetPNTAttributes = False
             '解放
-            Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
-            Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
+            If Runtime.InteropServices.Marshal.IsComObject(pCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            If Runtime.InteropServices.Marshal.IsComObject(pFeatureCur) Then Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
             Exit Function
         End If
 
@@ -238,8 +238,8 @@ EndModule:
         objTextStream = Nothing
 
         '解放
-        Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
-        Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
+        If Runtime.InteropServices.Marshal.IsComObject(pCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        If Runtime.InteropServices.Marshal.IsComObject(pFeatureCur) Then Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
 
         ' lngFieldPos keeps its last value; with an empty table the loop never runs, it stays 0
         ' and the result is True with an empty file.

@@ -136,7 +136,7 @@ Public Module mdlPol_R
 
                 ' Released before the next sort so only one sorted cursor is open at a time.
                 If Not pPolygonCur Is Nothing Then
-                    Marshal.ReleaseComObject(pPolygonCur)
+                    If Marshal.IsComObject(pPolygonCur) Then Marshal.ReleaseComObject(pPolygonCur)
                     pPolygonCur = Nothing
                 End If
 
@@ -156,11 +156,11 @@ Public Module mdlPol_R
             End If
 
             If Not pPolygonCur Is Nothing Then
-                Marshal.ReleaseComObject(pPolygonCur)
+                If Marshal.IsComObject(pPolygonCur) Then Marshal.ReleaseComObject(pPolygonCur)
                 pPolygonCur = Nothing
             End If
             If Not pCursor Is Nothing Then
-                Marshal.ReleaseComObject(pCursor)
+                If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
         End Try

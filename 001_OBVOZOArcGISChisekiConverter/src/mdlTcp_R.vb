@@ -172,12 +172,12 @@ Public Module mdlTcp_R
         ' Releasing the cursors frees their COM references right away instead of waiting for
         ' garbage collection.
         If Not TCPRows Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(TCPRows)
+            If System.Runtime.InteropServices.Marshal.IsComObject(TCPRows) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(TCPRows)
             TCPRows = Nothing
         End If
 
         If Not TCPFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(TCPFeatureCursor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(TCPFeatureCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(TCPFeatureCursor)
             TCPFeatureCursor = Nothing
         End If
 

@@ -330,7 +330,7 @@ ERROR_HANDLER:
 
         If Not pCursor Is Nothing Then
             ' Releases the geodatabase cursor on both exit paths.
-            Marshal.ReleaseComObject(pCursor)
+            If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 

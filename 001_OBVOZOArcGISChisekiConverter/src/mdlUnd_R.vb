@@ -54,8 +54,8 @@ Public Module mdlUnd_R
                 GetUNDAttributes = False
                 ' Nothing else releases these cursors on this early exit, so they are released
                 ' before returning False.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor2)
+                If System.Runtime.InteropServices.Marshal.IsComObject(TmpCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor)
+                If System.Runtime.InteropServices.Marshal.IsComObject(TmpCursor2) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor2)
                 Exit Function
             End If
             Dim strBuf As String
@@ -302,7 +302,7 @@ Public Module mdlUnd_R
                     ' The owner cursor is opened again for each parcel, so it is released here
                     ' each time. This keeps COM cursors from piling up.
                     If TmpCursor2 IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor2)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(TmpCursor2) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor2)
                         TmpCursor2 = Nothing
                     End If
                     TmpRow = TmpCursor.NextRow
@@ -316,7 +316,7 @@ Public Module mdlUnd_R
                 objWriter = Nothing
 
                 If TmpCursor IsNot Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(TmpCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor)
                     TmpCursor = Nothing
                 End If
             Catch ex As Exception

@@ -5,6 +5,7 @@ using ESRI.ArcGIS.Geodatabase;
 using ESRI.ArcGIS.Geometry;
 using MSXML2;
 using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.ADF;
 using Microsoft.VisualBasic;
 
 namespace OBVOZO.ArcGIS.GXMLConverter
@@ -378,11 +379,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
             {
                 if (unit.Trim().Length > 0)
                 {
-                    // Only acts when '#' appears after position 1. The text up to and including
-                    // the '#' is passed on as the unit string.
+                    // Only acts when '#' appears after position 1. The text before the '#' is
+                    // passed on as the unit string.
                     if (unit.IndexOf('#') > 1)
                     {
-                        SetMapUnits(unit.Substring(0, unit.IndexOf('#') + 1));
+                        SetMapUnits(unit.Substring(0, unit.IndexOf('#')));
                     }
                 }
 
@@ -433,13 +434,13 @@ namespace OBVOZO.ArcGIS.GXMLConverter
                         break;
                     }
                 }
-                // The whole string, unit letters included, is parsed here. A value like "10mm"
-                // fails to parse, so the factor becomes 0 and then 1. A factor is only kept when
-                // the string is purely numeric, and in that case rateStr is empty and m_Units is
-                // left unchanged.
+                // The whole string, unit letters included, fails to parse, so the factor is read
+                // from the leading number by Val: "10mm" gives 10, and "mm" gives 0 and then 1.
+                // When the string is purely numeric, rateStr is empty and m_Units is left
+                // unchanged.
                 if (!double.TryParse(unitStr, out rateValue))
                 {
-                    rateValue = 0;
+                    rateValue = Conversion.Val(unitStr);
                 }
                 // A zero or unparseable factor is treated as 1, so m_Units never becomes 0 through
                 // this path.
@@ -485,17 +486,17 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 
                         case "sec":
                             {
-                                // Arc-seconds and arc-minutes are converted to radians, not
-                                // degrees. For example, 60 sec × 4.84814e-6 ≈ 2.90888e-4, which
-                                // equals the value for 1 min.
-                                m_Units = 4.84814E-06 * rateValue;
+                                // Arc-seconds and arc-minutes are converted to degrees, like
+                                // rad above. For example, 60 sec / 3600 = 1/60, which equals the
+                                // value for 1 min.
+                                m_Units = rateValue / 3600;
                                 break;
                             }
 
                         case "min":
                             {
                                 //測地測量学の計算値
-                                m_Units = 0.000290888 * rateValue;
+                                m_Units = rateValue / 60;
                                 break;
                             }
 
@@ -542,11 +543,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
                 {
                     if (spatrefStr.IndexOf('#') > 1)
                     {
-                        // The text up to and including '#' is parsed as a factory code. int.Parse
-                        // throws on any non-digit, including the '#' itself, and that exception
-                        // goes to the outer catch. In that case m_Units and m_SpRef keep their
-                        // previous values.
-                        smpl_int = int.Parse(spatrefStr.Substring(0, spatrefStr.IndexOf('#') + 1));
+                        // The text before '#' is parsed as a factory code. int.Parse throws on
+                        // any non-digit, and that exception goes to the outer catch. In that case
+                        // m_Units and m_SpRef keep their previous values and the
+                        // spatialreferencesystem attribute is not read.
+                        smpl_int = int.Parse(spatrefStr.Substring(0, spatrefStr.IndexOf('#')));
                         //'    数値から座標系インスタンスを取得する方法
                         spatfact = new SpatialReferenceEnvironmentClass();
                         try

@@ -100,7 +100,7 @@ namespace OBVOZO.ArcGIS.KibanConverter
 										{
 											if(m_memory.OutDataType == 2)
 											{
-												Type t = Type.GetTypeFromProgID("esriDataSourcesRaster.RasterWorkspaceFactory");
+												Type t = typeof(RasterWorkspaceFactoryClass);
 												m_WSF = (IWorkspaceFactory)Activator.CreateInstance(t);
 												pComReleaser.ManageLifetime(m_WSF, true);
 												m_RFWS = m_WSF.OpenFromFile(m_memory.OutPath, 0) as IRasterWorkspace2;
@@ -162,7 +162,7 @@ namespace OBVOZO.ArcGIS.KibanConverter
 									{
 										if(m_memory.OutDataType == 2)
 										{
-											Type t = Type.GetTypeFromProgID("esriDataSourcesRaster.RasterWorkspaceFactory");
+											Type t = typeof(RasterWorkspaceFactoryClass);
 											m_WSF = (IWorkspaceFactory)Activator.CreateInstance(t);
 											pComReleaser.ManageLifetime(m_WSF, true);
 											m_RFWS = m_WSF.OpenFromFile(m_memory.OutPath, 0) as IRasterWorkspace2;

@@ -169,7 +169,7 @@ Public Class SIMAExporter
         ' Does nothing once m_pWS is Nothing, so repeated calls close the workspace only once.
         If Not m_pWS Is Nothing Then
             m_pGDB.CloseWorkspace(m_pWS)
-            Marshal.ReleaseComObject(m_pWS)
+            If Marshal.IsComObject(m_pWS) Then Marshal.ReleaseComObject(m_pWS)
             m_pWS = Nothing
         End If
 
@@ -441,7 +441,7 @@ EnbortLabel:
 
             'シェープファイルをクローズ
             If Not IsNothing(pPntFCur) Then
-                Marshal.ReleaseComObject(pPntFCur)
+                If Marshal.IsComObject(pPntFCur) Then Marshal.ReleaseComObject(pPntFCur)
                 pPntFCur = Nothing
             End If
         End If
@@ -583,7 +583,7 @@ ExitLoop:
 
             'シェープファイルをクローズ
             If Not IsNothing(pD00Cursor) Then
-                Marshal.ReleaseComObject(pD00Cursor)
+                If Marshal.IsComObject(pD00Cursor) Then Marshal.ReleaseComObject(pD00Cursor)
                 pD00Cursor = Nothing
             End If
 
@@ -633,7 +633,7 @@ ExitLoop:
         ' Reset so the next parcel opens its own E00 group.
         m_lngCount = 0
         If Not IsNothing(pFCur) Then
-            Marshal.ReleaseComObject(pFCur)
+            If Marshal.IsComObject(pFCur) Then Marshal.ReleaseComObject(pFCur)
             pFCur = Nothing
         End If
 
@@ -792,7 +792,7 @@ ExitLoop:
 
             'シェープファイルをクローズ
             If Not IsNothing(pF00Cursor) Then
-                Marshal.ReleaseComObject(pF00Cursor)
+                If Marshal.IsComObject(pF00Cursor) Then Marshal.ReleaseComObject(pF00Cursor)
                 pF00Cursor = Nothing
 
             End If
@@ -899,7 +899,7 @@ ExitLoop:
 
                         'カーソル解放
                         If Not IsNothing(pF03Cursor) Then
-                            Marshal.ReleaseComObject(pF03Cursor)
+                            If Marshal.IsComObject(pF03Cursor) Then Marshal.ReleaseComObject(pF03Cursor)
                             pF03Cursor = Nothing
                         End If
                     End If
@@ -975,7 +975,7 @@ ExitLoop:
 
         'シェープファイルをクローズ
         If Not IsNothing(pFCursor) Then
-            Marshal.ReleaseComObject(pFCursor)
+            If Marshal.IsComObject(pFCursor) Then Marshal.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
 
@@ -1129,7 +1129,7 @@ ExitLoop:
 
         'シェープファイルをクローズ
         If Not IsNothing(pFCursor2) Then
-            Marshal.ReleaseComObject(pFCursor2)
+            If Marshal.IsComObject(pFCursor2) Then Marshal.ReleaseComObject(pFCursor2)
             pFCursor2 = Nothing
         End If
 
@@ -1201,7 +1201,7 @@ ExitLoop:
 
             'シェープファイルをクローズ
             If Not IsNothing(pFCursor) Then
-                Marshal.ReleaseComObject(pFCursor)
+                If Marshal.IsComObject(pFCursor) Then Marshal.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
         Next
@@ -1344,7 +1344,7 @@ ExitLoop:
         End If
 
         If Not IsNothing(pFCursor) Then
-            Marshal.ReleaseComObject(pFCursor)
+            If Marshal.IsComObject(pFCursor) Then Marshal.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
 
@@ -1564,7 +1564,7 @@ ExitLoop:
 
             'シェープファイルをクローズ
             If Not IsNothing(pACursor) Then
-                Marshal.ReleaseComObject(pACursor)
+                If Marshal.IsComObject(pACursor) Then Marshal.ReleaseComObject(pACursor)
                 pACursor = Nothing
             End If
 
@@ -1675,7 +1675,7 @@ ExitLoop:
                                         strWidth & ",")
             End If
             If Not IsNothing(pC) Then
-                Marshal.ReleaseComObject(pC)
+                If Marshal.IsComObject(pC) Then Marshal.ReleaseComObject(pC)
                 pC = Nothing
             End If
             Return True
@@ -1721,7 +1721,7 @@ ExitLoop:
             End If
 
             If Not IsNothing(pFCursor) Then
-                Marshal.ReleaseComObject(pFCursor)
+                If Marshal.IsComObject(pFCursor) Then Marshal.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
 
@@ -1851,7 +1851,7 @@ ExitLoop:
             End If
 
             If Not IsNothing(pC) Then
-                Marshal.ReleaseComObject(pC)
+                If Marshal.IsComObject(pC) Then Marshal.ReleaseComObject(pC)
                 pC = Nothing
             End If
 

@@ -174,7 +174,7 @@ Class SIMAImporter
                 Case OutTypeEnum.OUT_GDB
                     '出力先GDBのパスからフォルダパスとファイル名を取得してGDBを検索、存在する場合そのワークスペースを取得。ない場合はパスからファイル名を外してワークスペースを取得してからファイル名でGDBを作成。
                     m_pWS = m_pGDB.FindGDB(System.IO.Path.GetDirectoryName(OutWS), System.IO.Path.GetFileName(OutWS))
-                Case OutTypeEnum.OUT_SHP
+                Case OutTypeEnum.OUT_FGDB
                     '出力先のフォルダパスとファイル名からワークスペースを取得。
                     m_pWS = m_pGDB.FindFGDB(System.IO.Path.GetDirectoryName(OutWS), System.IO.Path.GetFileName(OutWS))
                 Case OutTypeEnum.OUT_SDE
@@ -239,7 +239,7 @@ Class SIMAImporter
         '一応解放
         If Not m_pWS Is Nothing Then
             m_pGDB.CloseWorkspace(m_pWS)
-            Marshal.ReleaseComObject(m_pWS)
+            If Marshal.IsComObject(m_pWS) Then Marshal.ReleaseComObject(m_pWS)
             m_pWS = Nothing
         End If
 
@@ -731,7 +731,7 @@ Class SIMAImporter
 
         '取得した各カーソルの開放
         '********************************************************************************
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureInsertCursor)
+        If System.Runtime.InteropServices.Marshal.IsComObject(pFeatureInsertCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureInsertCursor)
         pFeatureInsertCursor = Nothing
         '********************************************************************************
         '取得した各カーソルの開放ここまで

@@ -24,7 +24,7 @@ Public Class UtilGeoPro
             ElseIf outType = OutTypeEnum.OUT_FGDB Then
                 strProg = "esriDataSourcesGDB.FileGDBWorkspaceFactory"
             End If
-            pWSF = CType(Activator.CreateInstance(System.Type.GetTypeFromProgID(strProg)), IWorkspaceFactory)
+            pWSF = CType(Activator.CreateInstance(GetType(ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass).Assembly.GetType("ESRI.ArcGIS." & strProg.Substring(4) & "Class")), IWorkspaceFactory)
             Dim pFWS As IFeatureWorkspace = CType(pWSF.OpenFromFile(strWS, 0), IFeatureWorkspace)
             pFC = pFWS.OpenFeatureClass(strFC)
             ' A Nothing filter visits all features; recycling is off so each fetched feature
@@ -52,15 +52,15 @@ Public Class UtilGeoPro
         Finally
             ' COM references are released here rather than left to garbage collection.
             If pFeat IsNot Nothing Then
-                Marshal.ReleaseComObject(pFeat)
+                If Marshal.IsComObject(pFeat) Then Marshal.ReleaseComObject(pFeat)
                 pFeat = Nothing
             End If
             If pFeatureCursor IsNot Nothing Then
-                Marshal.ReleaseComObject(pFeatureCursor)
+                If Marshal.IsComObject(pFeatureCursor) Then Marshal.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
             End If
             If pWSF IsNot Nothing Then
-                Marshal.ReleaseComObject(pWSF)
+                If Marshal.IsComObject(pWSF) Then Marshal.ReleaseComObject(pWSF)
                 pWSF = Nothing
             End If
         End Try

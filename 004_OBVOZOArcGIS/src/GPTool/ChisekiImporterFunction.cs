@@ -187,7 +187,7 @@ namespace OBVOZO.ArcGIS.GPTool
                     IGPCodedValueDomain pGPCodedValueDomainNew = new GPCodedValueDomainClass();
 
                     // 入力ディレクトリからファイルを検索する
-                    string[] aryStringFiles = Directory.GetFiles(m_strIn, "*.hed"); // 入力フォルダの直下
+                    string[] aryStringFiles = Array.FindAll(Directory.GetFiles(m_strIn), f => Path.GetExtension(f).Equals(".hed", StringComparison.OrdinalIgnoreCase)); // 入力フォルダの直下
                     for (int i = 0; i < aryStringFiles.Length; i++)
                     {
                         string strInFileName = aryStringFiles.GetValue(i).ToString();

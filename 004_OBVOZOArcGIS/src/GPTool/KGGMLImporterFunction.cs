@@ -56,6 +56,82 @@ namespace OBVOZO.ArcGIS.GPTool
             }
         }
 
+        public IArray ParameterInfo
+        {
+            get
+            {
+                IArray Paramerters = new ArrayClass();
+
+                IGPValueTableType xmlFilesType = new GPValueTableTypeClass();
+                IGPValueTable xmlFilesValueTable = new GPValueTableClass();
+
+                IGPDataType xmlFileType = new ESRI.ArcGIS.DataSourcesFile.DEFileTypeClass();
+                xmlFilesType.AddDataType(xmlFileType, "入力ファイル リスト", 150, null);
+                xmlFilesValueTable.AddDataType(xmlFileType);
+
+                IGPParameterEdit3 param;
+                // Input XML/ZIP files
+                param = new GPParameterClass();
+                param.DataType = (IGPDataType)xmlFilesType;
+                param.Value = (IGPValue)xmlFilesValueTable;
+                param.Direction = esriGPParameterDirection.esriGPParameterDirectionInput;
+                param.DisplayName = "入力ファイル (XML/ZIP)";
+                param.Name = "input_files";
+                IGPFileDomain fileDomain = new GPFileDomainClass();
+                fileDomain.AddType("xml");
+                fileDomain.AddType("zip");
+                param.Domain = (IGPDomain)fileDomain;
+                param.ParameterType = esriGPParameterType.esriGPParameterTypeRequired;
+                Paramerters.Add(param);
+                // Output geodatabase
+                param = new GPParameterClass();
+                param.DataType = new DEWorkspaceTypeClass();
+                param.Value = (IGPValue)new DEWorkspaceClass();
+                param.Direction = esriGPParameterDirection.esriGPParameterDirectionInput;
+                param.DisplayName = "出力ジオデータベース";
+                param.Name = "output_ws";
+                param.ParameterType = esriGPParameterType.esriGPParameterTypeRequired;
+                Paramerters.Add(param);
+                // Check for output combined data
+                param = new GPParameterClass();
+                param.DataType = new GPBooleanTypeClass();
+                param.Value = (IGPValue)new GPBooleanClass();
+                param.Direction = esriGPParameterDirection.esriGPParameterDirectionInput;
+                param.DisplayName = "結合して出力";
+                param.Name = "chk_cmb";
+                param.ParameterType = esriGPParameterType.esriGPParameterTypeOptional;
+                Paramerters.Add(param);
+                // Check for combined DEM 5m (enabled by chk_cmb in Validate)
+                param = new GPParameterClass();
+                param.DataType = new GPBooleanTypeClass();
+                param.Value = (IGPValue)new GPBooleanClass();
+                param.Direction = esriGPParameterDirection.esriGPParameterDirectionInput;
+                param.DisplayName = "標高メッシュ (5m) を結合";
+                param.Name = "chk_dem5m";
+                param.ParameterType = esriGPParameterType.esriGPParameterTypeOptional;
+                param.Enabled = false;
+                Paramerters.Add(param);
+                // Geographic coordinate system (enabled by chk_cmb in Validate)
+                param = new GPParameterClass();
+                param.DataType = new GPStringTypeClass();
+                IGPCodedValueDomain coord_codes = new GPCodedValueDomainClass();
+                coord_codes.AddStringCode("JGD2000", "GCS_JGD_2000");
+                coord_codes.AddStringCode("JGD2011", "GCS_JGD_2011");
+                param.Domain = (IGPDomain)coord_codes;
+                IGPString gString;
+                gString = new GPStringClass();
+                gString.Value = "JGD2011";
+                param.Value = (IGPValue)gString;
+                param.Direction = esriGPParameterDirection.esriGPParameterDirectionInput;
+                param.DisplayName = "地理座標系";
+                param.Name = "input_coord";
+                param.ParameterType = esriGPParameterType.esriGPParameterTypeRequired;
+                param.Enabled = false;
+                Paramerters.Add(param);
+                return Paramerters;
+            }
+        }
+
         /// <summary>
         /// Drops inputs whose file names repeat, checks each remaining input, rejects personal
         /// geodatabases and folders as output, and enables parameters 3 and 4 only when merge
