@@ -446,7 +446,19 @@ namespace ESRI.ArcGIS.Geodatabase
             EnvelopeClass a = (EnvelopeClass)f.Geometry.Envelope, b = (EnvelopeClass)g.Envelope;
             if (!a.Intersects(b)) return false;
             if (f.SpatialRel == esriSpatialRelEnum.esriSpatialRelEnvelopeIntersects) return true;
-            return Intersects((GeometryBase)f.Geometry, (GeometryBase)g) || Intersects((GeometryBase)g, (GeometryBase)f.Geometry);
+            return Intersects(AsArea(f.Geometry), AsArea(g)) || Intersects(AsArea(g), AsArea(f.Geometry));
+        }
+
+        /// <summary>エンベロープは長方形のポリゴンとして比べる</summary>
+        private static GeometryBase AsArea(IGeometry g)
+        {
+            EnvelopeClass e = g as EnvelopeClass;
+            if (e == null) return (GeometryBase)g;
+            PolygonClass p = new PolygonClass();
+            RingClass r = new RingClass();
+            r.Pts.AddRange(new[] { new PointClass { X = e.XMin, Y = e.YMin }, new PointClass { X = e.XMin, Y = e.YMax }, new PointClass { X = e.XMax, Y = e.YMax }, new PointClass { X = e.XMax, Y = e.YMin }, new PointClass { X = e.XMin, Y = e.YMin } });
+            p.Parts.Add(r);
+            return p;
         }
 
         private static bool Intersects(GeometryBase a, GeometryBase b)

@@ -68,20 +68,6 @@ namespace ESRI.ArcGIS.Geoprocessing
         internal abstract bool Exists();
     }
 
-    public class DEFileClass : DEValueBase
-    {
-        public override IGPDataType DataType { get { return new DEFileTypeClass(); } }
-        internal override bool Exists() { return File.Exists(m_Text); }
-    }
-    public class DEFile : DEFileClass { }
-
-    public class DEFolderClass : DEValueBase
-    {
-        public override IGPDataType DataType { get { return new DEFolderTypeClass(); } }
-        internal override bool Exists() { return Directory.Exists(m_Text); }
-    }
-    public class DEFolder : DEFolderClass { }
-
     public class DEFeatureClassClass : DEValueBase
     {
         public override IGPDataType DataType { get { return new DEFeatureClassTypeClass(); } }
@@ -95,12 +81,6 @@ namespace ESRI.ArcGIS.Geoprocessing
         internal override bool Exists() { return GPUtilitiesClass.OpenPath(m_Text) is ITable; }
     }
     public class DETable : DETableClass { }
-
-    public class DELayerClass : DEValueBase
-    {
-        public override IGPDataType DataType { get { return new DELayerTypeClass(); } }
-        internal override bool Exists() { return File.Exists(m_Text); }
-    }
 
     /// <summary>ワークスペース: パスの拡張子からファクトリを決める (.gdb ファイル、.mdb パーソナル、.sde SDE、ほかはフォルダ)</summary>
     public class DEWorkspaceClass : DEValueBase, IDEWorkspace
@@ -250,17 +230,13 @@ namespace ESRI.ArcGIS.Geoprocessing
     public class GPStringTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new GPStringClass(); } }
     public class GPLongTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new GPLongClass(); } }
     public class GPBooleanTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new GPBooleanClass(); } }
-    public class DEFileTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new DEFileClass(); } }
-    public class DEFolderTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new DEFolderClass(); } }
     public class DEWorkspaceTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new DEWorkspaceClass(); } }
     public class DEFeatureClassTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new DEFeatureClassClass(); } }
     public class DETableTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new DETableClass(); } }
-    public class DELayerTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new DELayerClass(); } }
     public class GPCoordinateSystemTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new GPCoordinateSystemClass(); } }
     public class GPExtentTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new GPExtentClass(); } }
     public class GPExtentType : GPExtentTypeClass { }
     public class GPStringType : GPStringTypeClass { }
-    public class DEFileType : DEFileTypeClass { }
     public class DEWorkspaceType : DEWorkspaceTypeClass { }
 
     public class GPValueTableTypeClass : GPDataTypeBase, IGPValueTableType
@@ -516,4 +492,36 @@ namespace ESRI.ArcGIS.Geoprocessing
         public IGPName Next() { return m_Pos < Count ? (IGPName)get_Element(m_Pos++) : null; }
         public void Reset() { m_Pos = 0; }
     }
+}
+
+namespace ESRI.ArcGIS.DataSourcesFile
+{
+    using ESRI.ArcGIS.Geoprocessing;
+
+    public class DEFileClass : DEValueBase
+    {
+        public override IGPDataType DataType { get { return new DEFileTypeClass(); } }
+        internal override bool Exists() { return File.Exists(m_Text); }
+    }
+    public class DEFile : DEFileClass { }
+
+    public class DEFolderClass : DEValueBase
+    {
+        public override IGPDataType DataType { get { return new DEFolderTypeClass(); } }
+        internal override bool Exists() { return Directory.Exists(m_Text); }
+    }
+    public class DEFolder : DEFolderClass { }
+
+    public class DELayerClass : DEValueBase
+    {
+        public override IGPDataType DataType { get { return new DELayerTypeClass(); } }
+        internal override bool Exists() { return File.Exists(m_Text); }
+    }
+
+    public class DEFileTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new DEFileClass(); } }
+    public class DEFolderTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new DEFolderClass(); } }
+    public class DELayerTypeClass : GPDataTypeBase { protected override IGPValue NewValue() { return new DELayerClass(); } }
+    public class DEFileType : DEFileTypeClass { }
+    public class DELayer : DELayerClass { }
+    public class DELayerType : DELayerTypeClass { }
 }
