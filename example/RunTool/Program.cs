@@ -48,7 +48,7 @@ namespace RunTool
             if (tool2 != null)
             {
                 tool2.UpdateParameters(parameters, null);
-                validation = new GPUtilitiesClass().InternalValidate(parameters, true, null);
+                validation = new GPUtilitiesClass().InternalValidate(parameters, parameters, true, false, null);
                 tool2.UpdateMessages(parameters, null, validation);
             }
             else

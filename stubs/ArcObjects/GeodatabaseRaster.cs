@@ -130,12 +130,18 @@ namespace ESRI.ArcGIS.Geodatabase
             set
             {
                 R.OriginX = value.XMin; R.OriginY = value.YMax;
-                if (R.Width > 0) R.CellX = value.Width / R.Width;
-                if (R.Height > 0) R.CellY = value.Height / R.Height;
+                R.ExtentWidth = value.Width; R.ExtentHeight = value.Height;
+                CellFromExtent();
             }
         }
-        public int Height { get { return R.Height; } set { Grow(R.Width, value); R.CellY = R.CellY; } }
-        public int Width { get { return R.Width; } set { Grow(value, R.Height); } }
+        public int Height { get { return R.Height; } set { Grow(R.Width, value); CellFromExtent(); } }
+        public int Width { get { return R.Width; } set { Grow(value, R.Height); CellFromExtent(); } }
+        /// <summary>範囲が決まっていれば、セルの大きさは範囲 ÷ 行列数</summary>
+        private void CellFromExtent()
+        {
+            if (R.ExtentWidth > 0 && R.Width > 0) R.CellX = R.ExtentWidth / R.Width;
+            if (R.ExtentHeight > 0 && R.Height > 0) R.CellY = R.ExtentHeight / R.Height;
+        }
         public object NoDataValue { get { return R.NoData; } set { R.NoData = value is Array ? ((Array)value).GetValue(0) : value; } }
         public rstPixelType PixelType { get { return R.PixelType; } set { R.PixelType = value; } }
         public ISpatialReference SpatialReference { get { return SpatialReferenceClass.FromData(Ds.D.SpatialReference); } set { Ds.D.SpatialReference = SpatialReferenceClass.ToData(value); } }

@@ -156,7 +156,7 @@ namespace ESRI.ArcGIS.Geodatabase
     internal class RasterData
     {
         public int Width, Height, Bands = 1;
-        public double OriginX, OriginY, CellX = 1, CellY = 1;
+        public double OriginX, OriginY, CellX = 1, CellY = 1, ExtentWidth, ExtentHeight;
         public rstPixelType PixelType = rstPixelType.PT_FLOAT;
         public object NoData;
         public string Format;

@@ -313,6 +313,7 @@ namespace ESRI.ArcGIS.Geoprocessing
     {
         private readonly List<IGPDomain> m_Domains = new List<IGPDomain>();
         public void AddDomain(IGPDomain domain) { m_Domains.Add(domain); }
+        public void ReplaceDomain(int index, IGPDomain domain) { m_Domains[index] = domain; }
         public int Count { get { return m_Domains.Count; } }
         /// <summary>どれか一つのドメインに合えばよい</summary>
         public IGPMessage ValidateValue(IGPValue value)
@@ -362,6 +363,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         public bool IsWarning() { return !IsError() && m_Items.Any(m => m.IsWarning()); }
         public bool IsInformational() { return !IsError() && !IsWarning(); }
         public int Count { get { return m_Items.Count; } }
+        public void InitializeMessages(int count) { m_Items.Clear(); for (int i = 0; i < count; i++) m_Items.Add(new GPMessageClass()); }
         public IGPMessage GetMessage(int index) { return m_Items[index]; }
         public void Add(IGPMessage message) { m_Items.Add(message); }
         public void AddMessage(string message) { m_Items.Add(new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeInformative, Description = message }); }
@@ -393,17 +395,19 @@ namespace ESRI.ArcGIS.Geoprocessing
 
         public void PackGPValue(IGPValue Value, IGPParameter Parameter) { ((IGPParameterEdit)Parameter).Value = Value; }
 
-        /// <summary>パラメータごとに一つのメッセージ: 必須の値がない、型・ドメインに合わない、入力のデータがない、はエラー</summary>
-        public IGPMessages InternalValidate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+        /// <summary>パラメータごとに一つのメッセージ: 必須の値がない、型・ドメインに合わない、入力のデータがない、はエラー。
+        /// 定義 (型・ドメイン・必須・方向) は paramInfo、値は paramvalues から取る。</summary>
+        public IGPMessages InternalValidate(IArray paramInfo, IArray paramvalues, bool updateValues, bool delayedValidation, IGPEnvironmentManager envMgr)
         {
             GPMessagesClass msgs = new GPMessagesClass();
             for (int i = 0; i < paramvalues.Count; i++)
             {
-                IGPParameter p = (IGPParameter)paramvalues.get_Element(i);
-                IGPValue v = p.Value;
+                IGPParameter pv = (IGPParameter)paramvalues.get_Element(i);
+                IGPParameter p = paramInfo != null && i < paramInfo.Count ? (IGPParameter)paramInfo.get_Element(i) : pv;
+                IGPValue v = UnpackGPValue(pv);
                 IGPMessage m = new GPMessageClass();
                 bool empty = v == null || v.IsEmpty();
-                if (!p.Enabled) { }
+                if (!pv.Enabled) { }
                 else if (empty)
                 {
                     if (p.ParameterType == esriGPParameterType.esriGPParameterTypeRequired) m = GPMessageClass.Error(p.DisplayName + ": 値が必要です");
@@ -414,7 +418,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                     if (!m.IsError() && p.Direction == esriGPParameterDirection.esriGPParameterDirectionInput) m = CheckExists(p, v);
                 }
                 msgs.Add(m);
-                ((GPParameterClass)p).HasBeenValidated = true;
+                ((IGPParameterEdit)pv).HasBeenValidated = true;
             }
             return msgs;
         }
@@ -434,9 +438,9 @@ namespace ESRI.ArcGIS.Geoprocessing
             return new GPMessageClass();
         }
 
-        public object OpenDataset(IGPValue Value)
+        public IDataset OpenDataset(IGPValue Value)
         {
-            object o = OpenPath(Value.GetAsText());
+            IDataset o = OpenPath(Value.GetAsText()) as IDataset;
             if (o == null) throw new System.Runtime.InteropServices.COMException("データセットを開けません: " + Value.GetAsText());
             return o;
         }

@@ -17,8 +17,19 @@ namespace ESRI.ArcGIS.esriSystem
         public void RemoveAll() { m_Items.Clear(); }
     }
 
-    public class PropertySetClass : IPropertySet
+    public class PropertySetClass : IPropertySet, IPersistStream
     {
+        /// <summary>プロパティを JSON にしてストリームに書く</summary>
+        public void Save(IStream pstm, int fClearDirty)
+        {
+            ((MemoryBlobStreamClass)pstm).Data = System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(m_Props));
+        }
+        public void Load(IStream pstm)
+        {
+            m_Props.Clear();
+            Dictionary<string, object> d = Newtonsoft.Json.JsonConvert.DeserializeObject<Dictionary<string, object>>(System.Text.Encoding.UTF8.GetString(((MemoryBlobStreamClass)pstm).Data));
+            foreach (KeyValuePair<string, object> kv in d) m_Props[kv.Key] = kv.Value;
+        }
         private readonly Dictionary<string, object> m_Props = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         public int Count { get { return m_Props.Count; } }
         public object GetProperty(string name)
@@ -62,6 +73,8 @@ namespace ESRI.ArcGIS.esriSystem
     {
         private bool m_Cancelled;
         public IStepProgressor Progressor { get; set; } = new StepProgressorClass();
+        public bool CancelOnClick { get; set; }
+        public bool CancelOnKeyPress { get; set; }
         public bool Continue() { return !m_Cancelled; }
         public void Cancel() { m_Cancelled = true; }
         public void Reset() { m_Cancelled = false; }

@@ -603,6 +603,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface IGPMessages
         Inherits IGPMessage
         ReadOnly Property Count As Integer
+        Sub InitializeMessages(ByVal count As Integer)
         Function GetMessage(ByVal index As Integer) As IGPMessage
         Sub Add(ByVal message As IGPMessage)
         Sub AddMessage(ByVal message As String)
@@ -662,6 +663,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface IGPCompositeDomain
         Inherits IGPDomain
         Sub AddDomain(ByVal domain As IGPDomain)
+        Sub ReplaceDomain(ByVal index As Integer, ByVal domain As IGPDomain)
         ReadOnly Property Count As Integer
     End Interface
 

@@ -105,8 +105,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
     Public Interface IGPUtilities
         Function UnpackGPValue(ByVal Value As Object) As IGPValue
         Sub PackGPValue(ByVal Value As IGPValue, ByVal Parameter As IGPParameter)
-        Function InternalValidate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
-        Function OpenDataset(ByVal Value As IGPValue) As Object
+        Function InternalValidate(ByVal paramInfo As IArray, ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal delayedValidation As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+        Function OpenDataset(ByVal Value As IGPValue) As IDataset
     End Interface
 
     Public Interface IGPUtilities2

@@ -65,6 +65,8 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Interface ITrackCancel
         Property Progressor As IStepProgressor
+        Property CancelOnClick As Boolean
+        Property CancelOnKeyPress As Boolean
         Function [Continue]() As Boolean
         Sub Cancel()
         Sub Reset()
