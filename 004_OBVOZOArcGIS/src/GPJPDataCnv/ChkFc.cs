@@ -29,7 +29,7 @@ namespace OBVOZO.ArcGIS.GPJPDataCnv
             {
                 // The factory is created from its ProgID at run time, so this only works where
                 // that ArcObjects COM class is registered.
-                Type t = Type.GetTypeFromProgID("esriDataSourcesFile.ShapefileWorkspaceFactory");
+                Type t = typeof(ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass);
                 IWorkspaceFactory pWorkspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(t);
                 // The second argument is the parent window handle; 0 means no window is given for
                 // any connection dialog.
@@ -70,7 +70,7 @@ namespace OBVOZO.ArcGIS.GPJPDataCnv
         {
             try
             {
-                Type t = Type.GetTypeFromProgID("esriDataSourcesGDB.AccessWorkspaceFactory");
+                Type t = typeof(ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass);
                 IWorkspaceFactory pWorkspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(t);
                 IWorkspace pWS = pWorkspaceFactory.OpenFromFile(strMdbFile, 0);
                 IWorkspace2 pWS2 = (IWorkspace2)pWS;
@@ -106,7 +106,7 @@ namespace OBVOZO.ArcGIS.GPJPDataCnv
         {
             try
             {
-                Type t = Type.GetTypeFromProgID("esriDataSourcesGDB.FileGDBWorkspaceFactory");
+                Type t = typeof(ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass);
                 IWorkspaceFactory pWorkspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(t);
                 IWorkspace pWS = pWorkspaceFactory.OpenFromFile(strGdb, 0);
                 IWorkspace2 pWS2 = (IWorkspace2)pWS;
@@ -127,7 +127,7 @@ namespace OBVOZO.ArcGIS.GPJPDataCnv
         {
             try
             {
-                Type t = Type.GetTypeFromProgID("esriDataSourcesGDB.SdeWorkspaceFactory");
+                Type t = typeof(ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactoryClass);
                 IWorkspaceFactory pWorkspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(t);
                 // Opens from connection properties rather than a file; any failure reaches the
                 // caller because both catch blocks rethrow.
@@ -153,7 +153,7 @@ namespace OBVOZO.ArcGIS.GPJPDataCnv
         {
             try
             {
-                Type t = Type.GetTypeFromProgID("esriDataSourcesGDB.SdeWorkspaceFactory");
+                Type t = typeof(ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactoryClass);
                 IWorkspaceFactory pWorkspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(t);
                 // strConFile is the path of a connection file; unlike the file-based openers,
                 // failures are not turned into null.
