@@ -15,7 +15,7 @@ namespace RunTool
     {
         public static int Main(string[] args)
         {
-            Console.OutputEncoding = System.Text.Encoding.UTF8;
+            Console.OutputEncoding = new System.Text.UTF8Encoding(false);
             IGPFunctionFactory factory = new GPFunctionFactory();
             if (args.Length == 0)
             {

@@ -47,7 +47,7 @@ namespace OBVOZO.ArcGIS.Tests
             string output;
             int rc = ToolRun.Run(out output, "CheckDM", dm, "false", "false", dir);
             Assert.Equal(1, rc);
-            Assert.Contains("ERROR", output);
+            Assert.Contains("チェック項目が指定されていません", output);
         }
     }
 }
