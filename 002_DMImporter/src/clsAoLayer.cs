@@ -50,7 +50,7 @@ public class clsAoLayer
             // Close and release run on success and on failure; the COM object is released here
             // rather than left to garbage collection.
             pLayerFile.Close();
-            Marshal.ReleaseComObject(pLayerFile);
+            if (Marshal.IsComObject(pLayerFile)) Marshal.ReleaseComObject(pLayerFile);
         }
         // Errors are rethrown, so false is never returned; true means the file was saved.
         return true;
@@ -87,7 +87,7 @@ public class clsAoLayer
         finally
         {
             pLayerFile.Close();
-            Marshal.ReleaseComObject(pLayerFile);
+            if (Marshal.IsComObject(pLayerFile)) Marshal.ReleaseComObject(pLayerFile);
         }
         return true;
     }
@@ -137,7 +137,7 @@ public class clsAoLayer
         finally
         {
             pLayerFile.Close();
-            Marshal.ReleaseComObject(pLayerFile);
+            if (Marshal.IsComObject(pLayerFile)) Marshal.ReleaseComObject(pLayerFile);
         }
         return true;
     }
@@ -184,7 +184,7 @@ public class clsAoLayer
         finally
         {
             pLayerFile.Close();
-            Marshal.ReleaseComObject(pLayerFile);
+            if (Marshal.IsComObject(pLayerFile)) Marshal.ReleaseComObject(pLayerFile);
         }
         return true;
     }

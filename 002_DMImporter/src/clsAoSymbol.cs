@@ -83,7 +83,7 @@ public class clsAoSymbol
         try
         {
             // If this ProgID is not registered, the type is null and CreateInstance throws.
-            Type pMyType = Type.GetTypeFromProgID("esriFramework.StyleGallery");
+            Type pMyType = typeof(ESRI.ArcGIS.Framework.StyleGalleryClass);
             pStyleGallery = (IStyleGallery)Activator.CreateInstance(pMyType);
 
             pStyleGalleryStorage = (IStyleGalleryStorage)pStyleGallery;
@@ -126,9 +126,9 @@ public class clsAoSymbol
         {
             // Only the gallery, storage and enumerator are released; the returned item stays
             // usable.
-            Marshal.ReleaseComObject(pStyleGallery);
-            Marshal.ReleaseComObject(pStyleGalleryStorage);
-            Marshal.ReleaseComObject(pEnumStyleGalleryItem);
+            if (Marshal.IsComObject(pStyleGallery)) Marshal.ReleaseComObject(pStyleGallery);
+            if (Marshal.IsComObject(pStyleGalleryStorage)) Marshal.ReleaseComObject(pStyleGalleryStorage);
+            if (Marshal.IsComObject(pEnumStyleGalleryItem)) Marshal.ReleaseComObject(pEnumStyleGalleryItem);
         }
     }
 

@@ -464,6 +464,11 @@ class clsDM
                     if (!ReadData(ref m_E7)) return -1;
                     break;
 
+                case "E8":
+                    m_E8.Reset();
+                    if (!ReadData(ref m_E8)) return -1;
+                    break;
+
                 case "G":
                     m_G.Reset();
                     if (!ReadData(ref m_G)) return -1;
@@ -1622,6 +1627,7 @@ class clsDM
                 }
 
                 // Each vertex takes 21 bytes: X, Y and Z, 7 bytes each.
+                lngLen = 7;
                 lngPos = lngLen * k * 3;
                 X = m_M.pPnt.dblX + ToM(oString.ToDbl(oString.SubStringB(m_strLine, lngPos, lngLen).Trim())); 
                 lngPos = lngPos + lngLen;

@@ -361,12 +361,8 @@ class clsDM_T : clsDMHead
         base.Reset();
         this.shtFigKbn = 0;
         this.lngTinCnt = 0;
-        // Reset empties each list but keeps the entries, so lstPoly.Count is unchanged after a
-        // reset.
-        foreach (clsDMPoly pDMPoly in this.lstPoly)
-        {
-            pDMPoly.Reset();
-        }
+        // Reset drops the entries, so lstPoly is empty after a reset.
+        this.lstPoly.Clear();
         return true;
     }
 }

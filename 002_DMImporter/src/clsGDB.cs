@@ -32,7 +32,7 @@ public class clsGDB
             //ワークスペースを象るワークスペースファクトリを取得
             string strGDBFullPath = strGdbPath + "\\" + strGdbName;
 
-            Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.AccessWorkspaceFactory");
+            Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass);
             IWorkspaceFactory workspaceFatory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
             // Any COM failure while opening, such as a missing file, gives null instead of an
             // exception; FindGDB relies on this to fall back to creating.
@@ -90,7 +90,7 @@ public class clsGDB
             if (System.IO.File.Exists(strGDBFullPath)) return null;
 
             //MDBワークスペースの作成
-            Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.AccessWorkspaceFactory");
+            Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass);
             IWorkspaceFactory workspaceFatory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
             IWorkspaceName aWSName = workspaceFatory.Create(strGdbPath, strGdbName, null, 0);
             IName pName = (IName)aWSName; //ワークスペースネームからIWorkspaceへのキャスト
@@ -116,7 +116,7 @@ public class clsGDB
             //ワークスペースを象るワークスペースファクトリを取得
             string strGDBFullPath = strGdbPath + "\\" + strGdbName;
 
-            Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.FileGDBWorkspaceFactory");
+            Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass);
             IWorkspaceFactory workspaceFatory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
             // A COM failure gives null so FindFGDB can fall back to creating the geodatabase.
             IWorkspace aWorkspace = (IWorkspace)workspaceFatory.OpenFromFile(strGDBFullPath, 0);
@@ -173,7 +173,7 @@ public class clsGDB
 
 
             //ワークスペースの作成
-            Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.FileGDBWorkspaceFactory");
+            Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass);
             IWorkspaceFactory workspaceFatory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
             IWorkspaceName aWSName = workspaceFatory.Create(strGdbPath, strGdbName, null, 0);
             IName pName = (IName)aWSName; //ワークスペースネームからIWorkspaceへのキャスト
@@ -224,7 +224,7 @@ public class clsGDB
     {
         try
         {
-            Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.SdeWorkspaceFactory");
+            Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactoryClass);
             IWorkspaceFactory aFactory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
             // Unlike the local openers, COM failures are rethrown, so a bad connection reaches the
             // caller as an exception, never as null.
@@ -251,7 +251,7 @@ public class clsGDB
     {
         try
         {
-            Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.SdeWorkspaceFactory");
+            Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactoryClass);
             IWorkspaceFactory aFactory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
             IWorkspace2 pWorkspace = (IWorkspace2)aFactory.OpenFromFile(strConFile, 0);
 
@@ -1072,7 +1072,7 @@ public class clsGDB
         ISpatialReferenceFactory4 pSpatialRefFactory = null;
         try
         {
-            Type factoryType = Type.GetTypeFromProgID("esriGeometry.SpatialReferenceEnvironment");
+            Type factoryType = typeof(SpatialReferenceEnvironmentClass);
             pSpatialRefFactory = (ISpatialReferenceFactory4)Activator.CreateInstance(factoryType);
 
             // The enum value is passed as the factory code, so the enum member must match a
@@ -1100,7 +1100,7 @@ public class clsGDB
         {
             // The factory is released in every path; the returned spatial reference is a separate
             // object and stays usable after this.
-            if (pSpatialRefFactory != null) System.Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialRefFactory);
+            if (pSpatialRefFactory != null) if (System.Runtime.InteropServices.Marshal.IsComObject(pSpatialRefFactory)) System.Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialRefFactory);
         }
     }
 
@@ -1117,7 +1117,7 @@ public class clsGDB
         ISpatialReferenceFactory4 pSpatialRefFactory = null;
         try
         {
-            Type factoryType = Type.GetTypeFromProgID("esriGeometry.SpatialReferenceEnvironment");
+            Type factoryType = typeof(SpatialReferenceEnvironmentClass);
             pSpatialRefFactory = (ISpatialReferenceFactory4)Activator.CreateInstance(factoryType);
 
             ISpatialReference3 pPrjCoordinateSys =
@@ -1139,7 +1139,7 @@ public class clsGDB
         }
         finally
         {
-            if (pSpatialRefFactory != null) System.Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialRefFactory);
+            if (pSpatialRefFactory != null) if (System.Runtime.InteropServices.Marshal.IsComObject(pSpatialRefFactory)) System.Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialRefFactory);
         }
     }
 
@@ -1153,7 +1153,7 @@ public class clsGDB
         ISpatialReferenceFactory4 pSpatialRefFactory = null;
         try
         {
-            Type factoryType = Type.GetTypeFromProgID("esriGeometry.SpatialReferenceEnvironment");
+            Type factoryType = typeof(SpatialReferenceEnvironmentClass);
             pSpatialRefFactory = (ISpatialReferenceFactory4)Activator.CreateInstance(factoryType);
 
             return pSpatialRefFactory.CreateVerticalCoordinateSystem(System.Convert.ToInt32(lngVerticalType));
@@ -1168,7 +1168,7 @@ public class clsGDB
         }
         finally
         {
-            if (pSpatialRefFactory != null) System.Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialRefFactory);
+            if (pSpatialRefFactory != null) if (System.Runtime.InteropServices.Marshal.IsComObject(pSpatialRefFactory)) System.Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialRefFactory);
         }
 
     }

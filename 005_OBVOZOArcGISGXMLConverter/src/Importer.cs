@@ -5,7 +5,6 @@ using ESRI.ArcGIS.Geodatabase;
 using ESRI.ArcGIS.Geometry;
 using MSXML2;
 using ESRI.ArcGIS.esriSystem;
-using ESRI.ArcGIS.ADF;
 using Microsoft.VisualBasic;
 
 namespace OBVOZO.ArcGIS.GXMLConverter
@@ -379,11 +378,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
             {
                 if (unit.Trim().Length > 0)
                 {
-                    // Only acts when '#' appears after position 1. The text before the '#' is
+                    // Only acts when '#' appears after position 1. The text after the '#' is
                     // passed on as the unit string.
                     if (unit.IndexOf('#') > 1)
                     {
-                        SetMapUnits(unit.Substring(0, unit.IndexOf('#')));
+                        SetMapUnits(unit.Substring(unit.IndexOf('#') + 1));
                     }
                 }
 
@@ -495,7 +494,6 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 
                         case "min":
                             {
-                                //測地測量学の計算値
                                 m_Units = rateValue / 60;
                                 break;
                             }
@@ -543,11 +541,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
                 {
                     if (spatrefStr.IndexOf('#') > 1)
                     {
-                        // The text before '#' is parsed as a factory code. int.Parse throws on
+                        // The text after '#' is parsed as a factory code. int.Parse throws on
                         // any non-digit, and that exception goes to the outer catch. In that case
                         // m_Units and m_SpRef keep their previous values and the
                         // spatialreferencesystem attribute is not read.
-                        smpl_int = int.Parse(spatrefStr.Substring(0, spatrefStr.IndexOf('#')));
+                        smpl_int = int.Parse(spatrefStr.Substring(spatrefStr.IndexOf('#') + 1));
                         //'    数値から座標系インスタンスを取得する方法
                         spatfact = new SpatialReferenceEnvironmentClass();
                         try

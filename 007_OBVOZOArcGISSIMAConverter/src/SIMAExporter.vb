@@ -546,7 +546,7 @@ EnbortLabel:
                             If k = 0 Then
                                 GetPntNoNameArc(pD00FC, pSeg, k, False, 0)
                             ElseIf k = pSegCollct.SegmentCount - 1 Then
-                                GoTo ExitLoop
+                                GetPntNoNameArc(pD00FC, pSeg, -1, False, 0)
                             Else
                                 GetPntNoNameArc(pD00FC, pSeg, k, False, 0)
                             End If
@@ -993,7 +993,8 @@ ExitLoop:
 
         ' Writes the records for one circular arc segment: start B01, then C01, then end B01.
         ' The start point is written only when k is 0. Later segments begin where the previous
-        ' one ended, and that point has already been written.
+        ' one ended, and that point has already been written. k = -1 is a parcel's closing arc:
+        ' its end point is the first vertex, so only the C01 is written.
         Dim direction As String
         Dim radius As String
 
@@ -1063,7 +1064,7 @@ ExitLoop:
             Exit Function
         End If
 
-        If arc.CentralAngle > 180 Then
+        If Math.Abs(arc.CentralAngle) > Math.PI Then
             direction = "1"
         Else
             direction = "0"
@@ -1079,6 +1080,7 @@ ExitLoop:
         m_fileWriter.WriteLine("C01," & _
                                 direction & "," & _
                                 radius & ",")
+        If k < 0 Then Return True
 
         ' The same filter is repointed at the end point, so the B03 lookup for the end point
         ' searches the end point's box.

@@ -1276,6 +1276,7 @@ Class SIMAImporter
                     Case "D00"
                         idx_l = 0
                         idx_curve = 0
+                        intPntCount = 0
                         bArcClosed = False
 
                         '画地番号
@@ -1478,7 +1479,7 @@ Class SIMAImporter
                                     End If
 
                                     lngShpCurCount = lngInsFID + 1
-                                    If intPntCount = mlngRecCount_D00 - 1 Then
+                                    If lngInsFID = mlngRecCount_D00 Then
                                         Exit For
                                     End If
                                 Else

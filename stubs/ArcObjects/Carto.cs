@@ -110,8 +110,10 @@ namespace ESRI.ArcGIS.Carto
     }
 
     /// <summary>文字要素: 文字列・記号・位置</summary>
-    public class TextElementClass : ITextElement, IElement, ISymbolCollectionElement, IGroupSymbolElement
+    public class TextElementClass : ITextElement, IElement, ISymbolCollectionElement, IGroupSymbolElement, ITransform2D
     {
+        public void Rotate(IPoint origin, double rotationAngle) { if (Geometry != null) ((ITransform2D)Geometry).Rotate(origin, rotationAngle); if (Symbol != null) Symbol.Angle += rotationAngle * 180 / Math.PI; }
+        public void Move(double dx, double dy) { if (Geometry != null) ((ITransform2D)Geometry).Move(dx, dy); }
         public string Text { get; set; }
         public ITextSymbol Symbol { get; set; }
         public bool ScaleText { get; set; }
@@ -130,7 +132,7 @@ namespace ESRI.ArcGIS.Carto
 
     public class LabelEngineLayerPropertiesClass : ILabelEngineLayerProperties2, IAnnotateLayerProperties
     {
-        public ITextSymbol Symbol { get; set; }
+        public ITextSymbol Symbol { get; set; } = new ESRI.ArcGIS.Display.TextSymbolClass();
         public int AnnotationClassID { get; set; }
         public IFeatureLayer FeatureLayer { get; set; }
         public bool DisplayAnnotation { get; set; }

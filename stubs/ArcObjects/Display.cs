@@ -14,8 +14,9 @@ namespace ESRI.ArcGIS.Display
         public int RGB { get { return Red | (Green << 8) | (Blue << 16); } set { Red = value & 255; Green = (value >> 8) & 255; Blue = (value >> 16) & 255; } }
     }
 
-    public class TextSymbolClass : IFormattedTextSymbol, ICharacterOrientation, IMask
+    public class TextSymbolClass : IFormattedTextSymbol, ICharacterOrientation, IMask, ESRI.ArcGIS.esriSystem.IClone
     {
+        public ESRI.ArcGIS.esriSystem.IClone Clone() { return (TextSymbolClass)MemberwiseClone(); }
         public object Font { get; set; }
         public double Size { get; set; } = 10;
         public IColor Color { get; set; }

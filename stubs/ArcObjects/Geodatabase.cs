@@ -248,7 +248,7 @@ namespace ESRI.ArcGIS.Geodatabase
             if (IsFolder) Directory.CreateDirectory(path);
             WorkspaceData.Forget(DataFile(path));
             if (File.Exists(DataFile(path))) File.Delete(DataFile(path));
-            new WorkspaceClass(this, path, DataFile(path), WorkspaceType, connectionProperties, true);
+            new WorkspaceClass(this, path, DataFile(path), WorkspaceType, connectionProperties, true).Save();
             return new WorkspaceNameClass { PathName = path, WorkspaceFactoryProgID = WorkspaceClass.FactoryProgID(this), ConnectionProperties = connectionProperties };
         }
         public virtual IWorkspace OpenFromFile(string fileName, int hWnd)

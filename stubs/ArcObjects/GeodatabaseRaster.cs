@@ -25,8 +25,8 @@ namespace ESRI.ArcGIS.Geodatabase
 
     public class RasterStorageDefClass : IRasterStorageDef
     {
-        public IPnt CellSize { get; set; }
-        public IPnt Origin { get; set; }
+        public IPnt CellSize { get; set; } = new PntClass();
+        public IPnt Origin { get; set; } = new PntClass();
         public esriRasterCompressionType CompressionType { get; set; }
         public int PyramidLevel { get; set; }
     }

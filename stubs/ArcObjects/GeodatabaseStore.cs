@@ -36,7 +36,8 @@ namespace ESRI.ArcGIS.Geodatabase
             lock (s_Cache) foreach (WorkspaceData d in s_Cache.Values.ToList()) if (d.Dirty) d.Save();
         }
 
-        /// <summary>保存ファイルを読む (同じプロセスではキャッシュを共有し、ファイルが外で変わったら読み直す)</summary>
+        /// <summary>保存ファイルを読む (同じプロセスではキャッシュを共有し、ファイルが外で変わったら読み直す)。
+        /// ないときに作るものは、最初の変更で書かれる。</summary>
         public static WorkspaceData Load(string file, string kind, bool createIfMissing)
         {
             lock (s_Cache)
@@ -49,14 +50,13 @@ namespace ESRI.ArcGIS.Geodatabase
                 if (exists)
                     d = JsonConvert.DeserializeObject<WorkspaceData>(System.IO.File.ReadAllText(file), Settings) ?? new WorkspaceData();
                 else if (createIfMissing)
-                    d = new WorkspaceData { Kind = kind, Dirty = true };
+                    d = new WorkspaceData { Kind = kind };
                 else
                     throw new System.Runtime.InteropServices.COMException("ワークスペースがありません: " + file);
                 d.Kind = kind;
                 d.File = file;
                 d.Stamp = exists ? System.IO.File.GetLastWriteTimeUtc(file) : DateTime.MinValue;
                 s_Cache[file] = d;
-                if (d.Dirty) d.Save();
                 return d;
             }
         }

@@ -210,7 +210,23 @@ namespace ESRI.ArcGIS.Geodatabase
         public IGeometry ShapeCopy { get { IGeometry g = Shape; return g == null ? null : (IGeometry)((IClone)g).Clone(); } }
         public IEnvelope Extent { get { IGeometry g = Shape; return g == null ? new EnvelopeClass() : g.Envelope; } }
 
-        public object Annotation { get; set; }
+        private object m_Anno;
+        /// <summary>注記要素: 位置を形状に、文字列・サイズ・記号を注記のフィールドに書く</summary>
+        public object Annotation
+        {
+            get { return m_Anno; }
+            set
+            {
+                m_Anno = value;
+                ESRI.ArcGIS.Carto.TextElementClass t = value as ESRI.ArcGIS.Carto.TextElementClass;
+                if (t == null) return;
+                Shape = t.Geometry;
+                if (T.FindField("TextString") >= 0) m_Values["TextString"] = t.Text;
+                if (T.FindField("FontSize") >= 0) m_Values["FontSize"] = t.Size;
+                if (T.FindField("SymbolID") >= 0) m_Values["SymbolID"] = t.SymbolID;
+                if (T.FindField("FontName") >= 0 && t.FontName != null) m_Values["FontName"] = t.FontName;
+            }
+        }
         public int LinkedFeatureID { get; set; }
 
         /// <summary>値をテーブルに書く (新しい行なら OID を振る)</summary>

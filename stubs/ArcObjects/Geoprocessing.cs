@@ -183,7 +183,17 @@ namespace ESRI.ArcGIS.Geoprocessing
         public IGPDataType get_DataType(int index) { return m_Types[index]; }
         public IGPValue get_Value(int row, int column) { return m_Rows[row][column]; }
         public void AddDataType(IGPDataType dataType) { m_Types.Add(dataType); }
-        public void AddRecord(IArray values) { m_Rows.Add(Enumerable.Range(0, values.Count).Select(i => (IGPValue)values.get_Element(i)).ToList()); }
+        /// <summary>列ごとに値を持つ行を足す。値でない要素 (文字列など) はその列の型の値にし、足りない列は空の値にする</summary>
+        public void AddRecord(IArray values)
+        {
+            m_Rows.Add(Enumerable.Range(0, Math.Max(values.Count, m_Types.Count)).Select(i =>
+            {
+                object o = i < values.Count ? values.get_Element(i) : null;
+                if (o is IGPValue) return (IGPValue)o;
+                IGPDataType t = i < m_Types.Count ? m_Types[i] : new GPStringTypeClass();
+                return t.CreateValue(o == null ? "" : o.ToString());
+            }).ToList());
+        }
         public void RemoveRecord(int index) { m_Rows.RemoveAt(index); }
         public IArray GetRecord(int index) { ArrayClass a = new ArrayClass(); foreach (IGPValue v in m_Rows[index]) a.Add(v); return a; }
         public void SetValue(int row, int column, IGPValue value) { m_Rows[row][column] = value; }
@@ -319,7 +329,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         public IGPMessage ValidateValue(IGPValue value)
         {
             IGPMessage last = new GPMessageClass();
-            foreach (IGPDomain d in m_Domains) { last = d.ValidateValue(value); if (!last.IsError()) return last; }
+            foreach (IGPDomain d in m_Domains) { if (d == null) continue; last = d.ValidateValue(value); if (!last.IsError()) return last; }
             return last;
         }
     }
@@ -414,7 +424,12 @@ namespace ESRI.ArcGIS.Geoprocessing
                 }
                 else
                 {
-                    if (p.Domain != null) m = p.Domain.ValidateValue(v);
+                    // ツールが Validate で値の側に置いたドメイン (コード値の一覧など) を優先する
+                    IGPDomain d = pv.Domain ?? p.Domain;
+                    GPValueTableClass vtd = v as GPValueTableClass;
+                    // 値テーブルではドメインを各行の最初の列に当てる
+                    if (d != null && vtd != null) { for (int r = 0; r < vtd.RecordCount && !m.IsError(); r++) m = d.ValidateValue(vtd.GetValue(r, 0)); }
+                    else if (d != null) m = d.ValidateValue(v);
                     if (!m.IsError() && p.Direction == esriGPParameterDirection.esriGPParameterDirectionInput) m = CheckExists(p, v);
                 }
                 msgs.Add(m);
