@@ -299,11 +299,6 @@ Public Module mdlLin
                 pt(j) = New PointClass()
             Next j
             plc = New PolylineClass()
-            If key > 0 Then
-                ' Each line after the first starts one point row back, so it begins on the point
-                ' the previous line ended on.
-                i -= 1
-            End If
             For j = 0 To CInt(mstrLINField(1, key)) - 1
                 If j = 0 Then
                     linepnt = 0
@@ -442,9 +437,6 @@ Public Module mdlLin
                 pt(j) = New PointClass()
             Next j
             plc = New PolylineClass()
-            If key > 0 Then
-                i -= 1
-            End If
             For j = 0 To CInt(mstrLINField(1, key)) - 1
                 If j = 0 Then
                     linepnt = 0

@@ -132,16 +132,15 @@ NEXT_STEP:
                     If UBound(ArrayValue) > 1 Then
                         ' MAPNO以降の項目を取得
                         For j = 0 To UBound(ArrayValue)
-                            ' The For loop leaves j at UBound + 1, so the key built next goes into
-                            ' row UBound + 1. It lands in KEYFLD's row 21 only when the line has
-                            ' exactly 21 fields. A line with more than 21 fields throws
+                            ' The key built next goes into KEYFLD's row 21, also when trailing
+                            ' empty fields were trimmed. A line with more than 21 fields throws
                             ' IndexOutOfRange, which the Catch reports with the file and line.
                             mstrATRField(j, iRec) = ArrayValue(j)
                         Next j
                         'KeyField 作成
-                        mstrATRField(j, iRec) = ArrayValue(0) & ArrayValue(1) & ArrayValue(4)
+                        mstrATRField(21, iRec) = ArrayValue(0) & ArrayValue(1) & ArrayValue(4)
                         ' AreaNo.Add
-                        mstrATRField(j, iRec) = IIf(iii > 0, iii.ToString & "_" & mstrATRField(j, iRec), mstrATRField(j, iRec))
+                        mstrATRField(21, iRec) = IIf(iii > 0, iii.ToString & "_" & mstrATRField(21, iRec), mstrATRField(21, iRec))
                         ' The key just built joins fields 0, 1 and 4 (OCODE, KCODE, CHIBAN). For
                         ' example, "12", "3" and "45-1" give "12345-1". Areas after the first get
                         ' their index as a prefix, so AreaName(2) gives "2_12345-1" and the first
@@ -154,8 +153,6 @@ NEXT_STEP:
                         ' file. A blank line splits into one empty field and also becomes a map
                         ' row with an empty MAPNO.
                         mstrATRNField(0, lngTmpCount) = ArrayValue(0)
-                        ' This reads row 21, so it holds a key only if that record had exactly 21
-                        ' fields.
                         mstrATRNField(1, lngTmpCount) = mstrATRField(21, iRec - 1)
                         lngTmpCount += 1
                     End If

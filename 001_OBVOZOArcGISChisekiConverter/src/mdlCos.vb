@@ -113,10 +113,10 @@ Public Module mdlCos
                                     ' The key joins fields 0, 1 and 4 with no separator. For
                                     ' example, fields "12", "3" and "45-1" give "12345-1".
                                     mstrCOSField(i, cosIdx) = WKCOS(0) & WKCOS(1) & WKCOS(4)
-                                    ' For every area after the first, the key gets the current
-                                    ' value of n and an underscore in front. Keys from the first
+                                    ' For every area after the first, the key gets the area index
+                                    ' and an underscore in front, as in ATR. Keys from the first
                                     ' area stay bare.
-                                    mstrCOSField(i, cosIdx) = IIf((RecCount > 0), n.ToString + "_" + mstrCOSField(i, cosIdx), mstrCOSField(i, cosIdx))
+                                    mstrCOSField(i, cosIdx) = IIf((RecCount > 0), RecCount.ToString + "_" + mstrCOSField(i, cosIdx), mstrCOSField(i, cosIdx))
                                 Else
                                     mstrCOSField(i, cosIdx) = WKCOS(i)
                                 End If

@@ -72,6 +72,7 @@ Public Module mdlMap
                             ' The split is on every comma with no quoting, so a comma inside a
                             ' value shifts all later columns.
                             Dim tmpList() As String = Split(strCvs, ",")
+                            c = 0
 
                             For i As Integer = 0 To UBound(tmpList)
                                 ' ReDim Preserve can only grow the last dimension, which is why

@@ -102,7 +102,7 @@ Public Module mdlUnd
                                     ' separator, e.g. "123", "45", "6-1" give "123456-1". KEYFLD
                                     ' holds 30 characters.
                                     mstrUNDField(intColCount, i) = strData(0) & strData(1) & strData(2)
-                                    mstrUNDField(intColCount, i) = IIf(inta > 0, intFieldName.ToString() & "_" & mstrUNDField(intColCount, i), mstrUNDField(intColCount, i))
+                                    mstrUNDField(intColCount, i) = IIf(inta > 0, inta.ToString() & "_" & mstrUNDField(intColCount, i), mstrUNDField(intColCount, i))
                                 Else
                                     mstrUNDField(intColCount, i) = strData(intColCount)
                                 End If

@@ -378,11 +378,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
             {
                 if (unit.Trim().Length > 0)
                 {
-                    // Only acts when '#' appears after position 1. The text after the '#' is
+                    // Only acts when '#' appears after position 1. The text before the '#' is
                     // passed on as the unit string.
                     if (unit.IndexOf('#') > 1)
                     {
-                        SetMapUnits(unit.Substring(unit.IndexOf('#') + 1));
+                        SetMapUnits(unit.Substring(0, unit.IndexOf('#')));
                     }
                 }
 
@@ -541,11 +541,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
                 {
                     if (spatrefStr.IndexOf('#') > 1)
                     {
-                        // The text after '#' is parsed as a factory code. int.Parse throws on
+                        // The text before '#' is parsed as a factory code. int.Parse throws on
                         // any non-digit, and that exception goes to the outer catch. In that case
                         // m_Units and m_SpRef keep their previous values and the
                         // spatialreferencesystem attribute is not read.
-                        smpl_int = int.Parse(spatrefStr.Substring(spatrefStr.IndexOf('#') + 1));
+                        smpl_int = int.Parse(spatrefStr.Substring(0, spatrefStr.IndexOf('#')));
                         //'    数値から座標系インスタンスを取得する方法
                         spatfact = new SpatialReferenceEnvironmentClass();
                         try

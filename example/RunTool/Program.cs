@@ -55,7 +55,7 @@ namespace RunTool
                 validation = tool.Validate(parameters, true, null);
 
             bool failed = false;
-            for (int i = 0; i < validation.Count; i++)
+            for (int i = 0; validation != null && i < validation.Count; i++)
             {
                 IGPMessage m = validation.GetMessage(i);
                 if (m.IsError() || m.IsWarning())

@@ -325,11 +325,11 @@ namespace ESRI.ArcGIS.Geoprocessing
         public void AddDomain(IGPDomain domain) { m_Domains.Add(domain); }
         public void ReplaceDomain(int index, IGPDomain domain) { m_Domains[index] = domain; }
         public int Count { get { return m_Domains.Count; } }
-        /// <summary>どれか一つのドメインに合えばよい</summary>
+        /// <summary>どれか一つのドメインに合えばよい (Nothing のドメインは何でも受ける)</summary>
         public IGPMessage ValidateValue(IGPValue value)
         {
             IGPMessage last = new GPMessageClass();
-            foreach (IGPDomain d in m_Domains) { if (d == null) continue; last = d.ValidateValue(value); if (!last.IsError()) return last; }
+            foreach (IGPDomain d in m_Domains) { if (d == null) return new GPMessageClass(); last = d.ValidateValue(value); if (!last.IsError()) return last; }
             return last;
         }
     }

@@ -387,7 +387,7 @@ namespace OBVOZO.ArcGIS.GPTool
             // given path, so only that output file is tested.
             IGPParameter pParam = (IGPParameter)paramvalues.get_Element(10);
             string pPath = pParam.Value.GetAsText().Trim();
-            if (System.IO.File.Exists(pPath + ".hed"))
+            if (System.IO.File.Exists(pPath + ".hed") || System.IO.File.Exists(pPath + ".HED"))
             {
                 // An existing output file is reported as an error, which stops the tool from
                 // running and overwriting it.
