@@ -1479,7 +1479,7 @@ Class SIMAImporter
                                     End If
 
                                     lngShpCurCount = lngInsFID + 1
-                                    If intPntCount = mlngRecCount_D00 - 1 Then
+                                    If lngInsFID = mlngRecCount_D00 Then
                                         Exit For
                                     End If
                                 Else
