@@ -1519,8 +1519,8 @@ class clsDM
                     if (!ReadLine(false)) return false;
                 }
 
-                lngPos = lngPos + lngLen;
                 pData.aryZ[i % pData.lngCntX, (int)(i / pData.lngCntX)] = oString.ToDbl(oString.SubStringB(m_strLine, lngPos, lngLen).Trim());
+                lngPos = lngPos + lngLen;
             }
         }
         catch (Exception)

@@ -183,7 +183,8 @@ namespace ESRI.ArcGIS.Geodatabase
             return new RasterDatasetClass(this, d);
         }
         public IRasterDataset OpenRasterDataset(string name) { return new RasterDatasetClass(this, Need(name, esriDatasetType.esriDTRasterDataset)); }
-        public void DeleteRasterDataset(string name) { Data.Datasets.Remove(Need(name, esriDatasetType.esriDTRasterDataset)); Save(); }
+        // 名前はデータセット名か、CompleteName (ワークスペースのパス + 名前)
+        public void DeleteRasterDataset(string name) { if (System.IO.Path.GetDirectoryName(name) == Path_) name = System.IO.Path.GetFileName(name); Data.Datasets.Remove(Need(name, esriDatasetType.esriDTRasterDataset)); Save(); }
 
         // TIN (フォルダの中の TIN)
         public ITin OpenTin(string name) { return TinClass.Load(System.IO.Path.Combine(Path_, name)); }
