@@ -209,6 +209,12 @@ namespace ESRI.ArcGIS.Carto
             IFeatureClass fc = featureDataset != null
                 ? featureDataset.CreateFeatureClass(name, fields, null, null, esriFeatureType.esriFTAnnotation, "Shape", configKeyword)
                 : workspace.CreateFeatureClass(name, fields, null, null, esriFeatureType.esriFTAnnotation, "Shape", configKeyword);
+            SymbolCollectionClass symbols = symbolCollection as SymbolCollectionClass;
+            if (symbols != null)
+            {
+                ((TableClass)fc).D.Symbols = symbols.Ids.Select(id => { IMask m = symbols.get_Symbol(id) as IMask; ITextSymbol t = symbols.get_Symbol(id) as ITextSymbol; return new SymbolData { Id = id, Size = t == null ? 0 : t.Size, MaskStyle = m == null ? null : m.MaskStyle.ToString(), MaskSize = m == null ? 0 : m.MaskSize }; }).ToList();
+                ((TableClass)fc).Ws.Save();
+            }
             return new AnnotationLayerClass { Name = name, FeatureClass = fc };
         }
     }

@@ -46,6 +46,7 @@ namespace ESRI.ArcGIS.Display
         private readonly Dictionary<int, ISymbol> m_Symbols = new Dictionary<int, ISymbol>();
         public object Add(ISymbol symbol) { int id = m_Symbols.Count; m_Symbols[id] = symbol; return id; }
         public ISymbol get_Symbol(int id) { ISymbol s; return m_Symbols.TryGetValue(id, out s) ? s : null; }
+        internal IEnumerable<int> Ids { get { return m_Symbols.Keys; } }
         public void set_Symbol(int id, ISymbol value) { m_Symbols[id] = value; }
     }
     public class SymbolCollection : SymbolCollectionClass { }

@@ -100,6 +100,7 @@ namespace ESRI.ArcGIS.Geodatabase
         public List<RowData> Rows = new List<RowData>();
         public RasterData Raster;
         public TinData Tin;
+        public List<SymbolData> Symbols;
         public string OidFieldName { get { FieldData f = Fields.FirstOrDefault(x => x.Type == esriFieldType.esriFieldTypeOID); return f == null ? null : f.Name; } }
     }
 
@@ -161,6 +162,15 @@ namespace ESRI.ArcGIS.Geodatabase
         public object NoData;
         public string Format;
         public List<double?> Values = new List<double?>();
+    }
+
+    /// <summary>アノテーション クラスの文字記号 (記号 ID、サイズ、マスク)</summary>
+    internal class SymbolData
+    {
+        public int Id;
+        public double Size;
+        public string MaskStyle;
+        public double MaskSize;
     }
 
     internal class TinData

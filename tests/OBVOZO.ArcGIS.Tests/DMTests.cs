@@ -78,6 +78,8 @@ namespace OBVOZO.ArcGIS.Tests
             IFeatureClass anno = ws.OpenFeatureClass("dm09LD3521_E7");
             Assert.Equal(esriFeatureType.esriFTAnnotation, anno.FeatureType);
             Assert.Equal("テスト町", Value(Features(ws, "dm09LD3521_E7").Single(), "TextString"));
+            // 縁取り (既定でオン) は注記の記号のマスクになる
+            Assert.Contains("\"MaskSize\": 1.0", File.ReadAllText(Path.Combine(gdb, "workspace.json")));
 
             // sample2: 3次元、単位 cm
             IFeature e5z = Features(ws, "dm09LD3522_E5").Single();
