@@ -17,7 +17,6 @@ namespace ESRI.ArcGIS.Carto
     public class FeatureLayerClass : IFeatureLayer
     {
         public string Name { get; set; }
-        public bool Visible { get; set; } = true;
         public IFeatureClass FeatureClass { get; set; }
         internal object Symbol;
         public IEnvelope AreaOfInterest { get { return FeatureClass == null ? new EnvelopeClass() : ((IGeoDataset)FeatureClass).Extent; } }
@@ -28,7 +27,6 @@ namespace ESRI.ArcGIS.Carto
     {
         internal readonly List<ILayer> Layers = new List<ILayer>();
         public string Name { get; set; }
-        public bool Visible { get; set; } = true;
         public void Add(ILayer layer) { Layers.Add(layer); }
         public IEnvelope AreaOfInterest
         {
@@ -41,7 +39,7 @@ namespace ESRI.ArcGIS.Carto
     /// <summary>レイヤ ファイル (.lyr)</summary>
     public class LayerFileClass : ILayerFile
     {
-        public string Filename { get; private set; }
+        private string Filename;
         public ILayer Layer { get; set; }
         public bool IsLayerFile(string file)
         {
@@ -104,9 +102,7 @@ namespace ESRI.ArcGIS.Carto
     public class MapClass : IMap
     {
         private readonly List<ILayer> m_Layers = new List<ILayer>();
-        public int LayerCount { get { return m_Layers.Count; } }
         public ILayer get_Layer(int index) { return m_Layers[index]; }
-        public void AddLayer(ILayer layer) { m_Layers.Add(layer); }
     }
 
     /// <summary>文字要素: 文字列・記号・位置</summary>
@@ -133,7 +129,6 @@ namespace ESRI.ArcGIS.Carto
     public class LabelEngineLayerPropertiesClass : ILabelEngineLayerProperties2, IAnnotateLayerProperties
     {
         public ITextSymbol Symbol { get; set; } = new ESRI.ArcGIS.Display.TextSymbolClass();
-        public int AnnotationClassID { get; set; }
         public IFeatureLayer FeatureLayer { get; set; }
         public bool DisplayAnnotation { get; set; }
         public esriLabelWhichFeatures LabelWhichFeatures { get; set; }

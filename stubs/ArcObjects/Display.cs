@@ -11,7 +11,6 @@ namespace ESRI.ArcGIS.Display
         public int Green { get; set; }
         public int Blue { get; set; }
         public bool UseWindowsDithering { get; set; }
-        public int RGB { get { return Red | (Green << 8) | (Blue << 16); } set { Red = value & 255; Green = (value >> 8) & 255; Blue = (value >> 16) & 255; } }
     }
 
     public class TextSymbolClass : IFormattedTextSymbol, ICharacterOrientation, IMask, ESRI.ArcGIS.esriSystem.IClone

@@ -40,7 +40,6 @@ namespace ESRI.ArcGIS.Geodatabase
         public IWorkspaceFactory WorkspaceFactory { get { return Factory; } }
         public IPropertySet ConnectionProperties { get { return m_Props; } }
         public bool Exists() { return true; }
-        public void ExecuteSQL(string sqlStmt) { throw new NotSupportedException(sqlStmt); }
 
         public IEnumDatasetName get_DatasetNames(esriDatasetType datasetType)
         {
@@ -126,22 +125,15 @@ namespace ESRI.ArcGIS.Geodatabase
             return new FeatureDatasetClass(this, d);
         }
 
-        public void StartEditing(bool withUndoRedo) { m_Editing = true; }
-        public void StartEditOperation() { }
         public void StopEditOperation() { Save(); }
         public void StopEditing(bool saveEdits) { m_Editing = false; Save(); }
-        public bool IsBeingEdited() { return m_Editing; }
 
         // IDataset (ワークスペース自身)
         public string Name { get { return System.IO.Path.GetFileName(Path_ ?? ""); } }
-        public string BrowseName { get { return Name; } }
         public IWorkspace Workspace { get { return this; } }
         public IName FullName { get { return new WorkspaceNameClass { PathName = Path_, WorkspaceFactoryProgID = FactoryProgID(Factory), ConnectionProperties = m_Props }; } }
-        public IEnumDataset Subsets { get { return get_Datasets(esriDatasetType.esriDTAny); } }
         public bool CanDelete() { return false; }
         public void Delete() { throw new NotSupportedException(); }
-        public bool CanRename() { return false; }
-        public void Rename(string name) { throw new NotSupportedException(); }
 
         internal static string FactoryProgID(IWorkspaceFactory f)
         {
@@ -188,7 +180,6 @@ namespace ESRI.ArcGIS.Geodatabase
 
         // TIN (フォルダの中の TIN)
         public ITin OpenTin(string name) { return TinClass.Load(System.IO.Path.Combine(Path_, name)); }
-        public bool get_IsTin(string name) { return File.Exists(System.IO.Path.Combine(Path_, name, "tin.json")); }
     }
 
     public class DatasetNameClass : IDatasetName, IName
@@ -198,7 +189,6 @@ namespace ESRI.ArcGIS.Geodatabase
         public string Name { get; set; }
         public IWorkspaceName WorkspaceName { get; set; }
         public esriDatasetType Type { get; private set; }
-        public string NameString { get; set; }
         public object Open() { return m_Ws.OpenDataset(m_Ws.Data.Find(Name)); }
     }
 
@@ -224,7 +214,6 @@ namespace ESRI.ArcGIS.Geodatabase
         public string PathName { get; set; }
         public string WorkspaceFactoryProgID { get; set; }
         public IPropertySet ConnectionProperties { get; set; }
-        public string NameString { get; set; }
         public esriWorkspaceType Type { get { return WorkspaceFactoryBase.ByProgID(WorkspaceFactoryProgID).WorkspaceType; } }
         public object Open()
         {
@@ -265,7 +254,6 @@ namespace ESRI.ArcGIS.Geodatabase
             return OpenFromFile(Convert.ToString(db), hWnd);
         }
         public virtual bool IsWorkspace(string fileName) { return File.Exists(DataFile(fileName)); }
-        public UID GetClassID() { return new UIDClass { Value = GetType().FullName }; }
 
         internal static IWorkspaceFactory ByProgID(string progID)
         {
@@ -288,27 +276,22 @@ namespace ESRI.ArcGIS.Geodatabase
         internal readonly WorkspaceClass Ws; internal readonly DatasetData D;
         internal FeatureDatasetClass(WorkspaceClass ws, DatasetData d) { Ws = ws; D = d; }
         public string Name { get { return D.Name; } }
-        public string BrowseName { get { return D.Name; } }
         public esriDatasetType Type { get { return D.Type; } }
         public IWorkspace Workspace { get { return Ws; } }
         public IName FullName { get { return new DatasetNameClass(Ws, D.Name, D.Type); } }
         private IEnumerable<DatasetData> Children { get { return Ws.Data.Datasets.Where(x => x.FeatureDataset == D.Name); } }
-        public IEnumDataset Subsets { get { return new EnumDatasetClass(Children.Select(Ws.OpenDataset)); } }
         public bool CanDelete() { return true; }
         public void Delete()
         {
             Ws.Data.Datasets.RemoveAll(x => x == D || x.FeatureDataset == D.Name);
             Ws.Save();
         }
-        public bool CanRename() { return true; }
-        public void Rename(string name) { foreach (DatasetData c in Children.ToList()) c.FeatureDataset = name; D.Name = name; Ws.Save(); }
         public IFeatureClass CreateFeatureClass(string name, IFields fields, UID CLSID, UID EXTCLSID, esriFeatureType featureType, string shapeFieldName, string configKeyword)
         {
             return Ws.CreateFeatureClassIn(D, name, fields, featureType, shapeFieldName);
         }
         public ISpatialReference SpatialReference { get { return SpatialReferenceClass.FromData(D.SpatialReference); } }
         public IEnvelope Extent { get { EnvelopeClass e = new EnvelopeClass(); foreach (DatasetData c in Children) e.Union(new TableClass(Ws, c).Extent); return e; } }
-        public int ClassCount { get { return Children.Count(c => c.Type == esriDatasetType.esriDTFeatureClass); } }
         public IFeatureClass get_Class(int index) { return new TableClass(Ws, Children.Where(c => c.Type == esriDatasetType.esriDTFeatureClass).ElementAt(index)); }
         public IEnumFeatureClass Classes { get { return new EnumFeatureClassClass(Children.Where(c => c.Type == esriDatasetType.esriDTFeatureClass).Select(c => (IFeatureClass)new TableClass(Ws, c))); } }
     }

@@ -145,7 +145,6 @@ namespace ESRI.ArcGIS.Geodatabase
         public object NoDataValue { get { return R.NoData; } set { R.NoData = value is Array ? ((Array)value).GetValue(0) : value; } }
         public rstPixelType PixelType { get { return R.PixelType; } set { R.PixelType = value; } }
         public ISpatialReference SpatialReference { get { return SpatialReferenceClass.FromData(Ds.D.SpatialReference); } set { Ds.D.SpatialReference = SpatialReferenceClass.ToData(value); } }
-        public IPnt MeanCellSize { get { return new PntClass { X = R.CellX, Y = R.CellY }; } }
         public int Count { get { return R.Bands; } }
         public IRasterBand Item(int index) { return new RasterBandClass(this); }
     }
@@ -159,19 +158,14 @@ namespace ESRI.ArcGIS.Geodatabase
         public IRaster CreateFullRaster() { return new RasterClass(this); }
         public void ComputeStats(int skipFactor) { Ws.Save(); }
         public void Create() { Ws.Save(); }
-        public bool Present { get { return true; } }
         public int Count { get { return D.Raster.Bands; } }
         public IRasterBand Item(int index) { return new RasterBandClass(new RasterClass(this)); }
         public string Name { get { return D.Name; } }
-        public string BrowseName { get { return D.Name; } }
         public esriDatasetType Type { get { return D.Type; } }
         public IWorkspace Workspace { get { return Ws; } }
         public IName FullName { get { return new DatasetNameClass(Ws, D.Name, D.Type); } }
-        public IEnumDataset Subsets { get { return new EnumDatasetClass(new IDataset[0]); } }
         public bool CanDelete() { return true; }
         public void Delete() { Ws.Data.Datasets.Remove(D); Ws.Save(); }
-        public bool CanRename() { return true; }
-        public void Rename(string name) { D.Name = name; Ws.Save(); }
         public ISpatialReference SpatialReference { get { return SpatialReferenceClass.FromData(D.SpatialReference); } }
         public IEnvelope Extent { get { return new RasterClass(this).Extent; } }
     }

@@ -25,8 +25,6 @@ namespace ESRI.ArcGIS.Geodatabase
 
         public IFields Fields { get { return new FieldsClass(D.Fields.Select(f => (IField)new FieldClass(f))); } }
         public IIndexes Indexes { get { return new IndexesClass(D); } }
-        public bool HasOID { get { return D.OidFieldName != null; } }
-        public string OIDFieldName { get { return D.OidFieldName; } }
         public int FindField(string name) { return D.Fields.FindIndex(f => string.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase)); }
         public void AddField(IField field)
         {
@@ -49,15 +47,12 @@ namespace ESRI.ArcGIS.Geodatabase
 
         public string AliasName { get { return D.AliasName ?? D.Name; } }
         public void AlterAliasName(string name) { D.AliasName = name; Ws.Save(); }
-        public int ObjectClassID { get { return Ws.Data.Datasets.IndexOf(D) + 1; } }
         public esriGeometryType ShapeType { get { return D.ShapeType; } }
         public string ShapeFieldName { get { return D.ShapeFieldName; } }
         public esriFeatureType FeatureType { get { return D.FeatureType; } }
         public IFeatureDataset FeatureDataset { get { return D.FeatureDataset == null ? null : new FeatureDatasetClass(Ws, Ws.Data.Find(D.FeatureDataset)); } }
-        public object Extension { get { return null; } }
 
         // 行
-        public IRow CreateRow() { return new RowClass(this, null); }
         public IRow GetRow(int OID)
         {
             RowData r = D.Rows.FirstOrDefault(x => x.Oid == OID);
@@ -100,15 +95,11 @@ namespace ESRI.ArcGIS.Geodatabase
 
         // IDataset / IGeoDataset
         public string Name { get { return D.Name; } }
-        public string BrowseName { get { return D.Name; } }
         public esriDatasetType Type { get { return D.Type; } }
         public IWorkspace Workspace { get { return Ws; } }
         public IName FullName { get { return new DatasetNameClass(Ws, D.Name, D.Type); } }
-        public IEnumDataset Subsets { get { return new EnumDatasetClass(new IDataset[0]); } }
         public bool CanDelete() { return true; }
         public void Delete() { Ws.Data.Datasets.Remove(D); Ws.Save(); }
-        public bool CanRename() { return true; }
-        public void Rename(string name) { D.Name = name; Ws.Save(); }
         public ISpatialReference SpatialReference { get { return SpatialReferenceClass.FromData(D.SpatialReference); } }
         public IEnvelope Extent
         {
@@ -138,7 +129,6 @@ namespace ESRI.ArcGIS.Geodatabase
         }
 
         public IFields Fields { get { return T.Fields; } }
-        public bool HasOID { get { return true; } }
         public int OID { get { return R == null ? -1 : R.Oid; } }
         public ITable Table { get { return T; } }
         public IObjectClass Class { get { return T; } }
@@ -227,7 +217,6 @@ namespace ESRI.ArcGIS.Geodatabase
                 if (T.FindField("FontName") >= 0 && t.FontName != null) m_Values["FontName"] = t.FontName;
             }
         }
-        public int LinkedFeatureID { get; set; }
 
         /// <summary>値をテーブルに書く (新しい行なら OID を振る)</summary>
         internal RowData Write(RowData target)
@@ -284,7 +273,6 @@ namespace ESRI.ArcGIS.Geodatabase
         }
         public object InsertRow(IRowBuffer buffer) { return ((RowClass)buffer).Insert().Oid; }
         public object InsertFeature(IFeatureBuffer buffer) { return InsertRow(buffer); }
-        public void UpdateRow(IRow row) { ((RowClass)row).Store(); }
         public void UpdateFeature(IFeature feature) { ((RowClass)feature).Store(); }
         public void DeleteRow() { m_T.D.Rows.Remove(m_Rows[m_Pos]); m_T.Ws.Save(); }
         public void DeleteFeature() { DeleteRow(); }
@@ -315,7 +303,7 @@ namespace ESRI.ArcGIS.Geodatabase
         public int Precision { get { return F.Precision; } set { Precision_2 = value; } }
         public int Scale { get { return F.Scale; } set { Scale_2 = value; } }
         public bool IsNullable { get { return F.IsNullable; } set { IsNullable_2 = value; } }
-        public bool Editable { get { return F.Editable; } set { Editable_2 = value; } }
+        public bool Editable { get { return F.Editable; } set { F.Editable = value; } }
         public bool Required { get { return F.Required; } }
         public object DefaultValue { get { return F.DefaultValue; } }
         public IGeometryDef GeometryDef { get { return F.GeometryDef == null ? null : new GeometryDefClass(F.GeometryDef); } set { GeometryDef_2 = value; } }
@@ -333,9 +321,6 @@ namespace ESRI.ArcGIS.Geodatabase
         public int Precision_2 { set { F.Precision = value; } }
         public int Scale_2 { set { F.Scale = value; } }
         public bool IsNullable_2 { set { F.IsNullable = value; } }
-        public bool Editable_2 { set { F.Editable = value; } }
-        public bool Required_2 { set { F.Required = value; } }
-        public object DefaultValue_2 { set { F.DefaultValue = value; } }
         public IGeometryDef GeometryDef_2 { set { F.GeometryDef = ((GeometryDefClass)value).ToData(); } }
         public IClone Clone() { return new FieldClass(ToData(this)); }
     }
@@ -348,11 +333,9 @@ namespace ESRI.ArcGIS.Geodatabase
         internal FieldsClass(IEnumerable<IField> fields) { m_Fields = fields.ToList(); }
         public IField get_Field(int index) { return m_Fields[index]; }
         public int FindField(string name) { return m_Fields.FindIndex(f => string.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase)); }
-        public int FindFieldByAliasName(string name) { return m_Fields.FindIndex(f => string.Equals(f.AliasName, name, StringComparison.OrdinalIgnoreCase)); }
         public int FieldCount { get { return m_Fields.Count; } set { while (m_Fields.Count < value) m_Fields.Add(null); while (m_Fields.Count > value) m_Fields.RemoveAt(m_Fields.Count - 1); } }
         public void set_Field(int index, IField field) { m_Fields[index] = field; }
         public void AddField(IField field) { m_Fields.Add(field); }
-        public void DeleteAllFields() { m_Fields.Clear(); }
         public IClone Clone() { return new FieldsClass(m_Fields.Select(f => (IField)new FieldClass(FieldClass.ToData(f)))); }
     }
     public class Fields : FieldsClass { }
@@ -403,7 +386,6 @@ namespace ESRI.ArcGIS.Geodatabase
         public string Name { get; set; }
         public IWorkspaceName WorkspaceName { get; set; }
         public esriDatasetType Type { get { return esriDatasetType.esriDTFeatureClass; } }
-        public string NameString { get; set; }
         public object Open() { return ((IFeatureWorkspace)((IName)WorkspaceName).Open()).OpenFeatureClass(Name); }
     }
     public class FeatureClassName : FeatureClassNameClass { }
@@ -417,7 +399,6 @@ namespace ESRI.ArcGIS.Geodatabase
             FieldsClass fs = new FieldsClass(x.Fields.Select(n => (IField)new FieldClass(m_D.Fields.FirstOrDefault(f => f.Name == n) ?? new FieldData { Name = n })));
             return new IndexClass { Name_2 = x.Name, Fields_2 = fs, IsUnique_2 = x.IsUnique, IsAscending_2 = x.IsAscending };
         }
-        public int IndexCount { get { return m_D.Indexes.Count; } }
         public IIndex get_Index(int i) { return Make(m_D.Indexes[i]); }
         public IEnumIndex FindIndexesByFieldName(string fieldName)
         {
@@ -441,10 +422,7 @@ namespace ESRI.ArcGIS.Geodatabase
     public class QueryFilterClass : IQueryFilter
     {
         public string WhereClause { get; set; }
-        public string SubFields { get; set; } = "*";
         private ISpatialReference m_OutSR;
-        public ISpatialReference get_OutputSpatialReference(string fieldName) { return m_OutSR; }
-        public void set_OutputSpatialReference(string fieldName, ISpatialReference sr) { m_OutSR = sr; }
     }
     public class QueryFilter : QueryFilterClass { }
 
@@ -621,8 +599,6 @@ namespace ESRI.ArcGIS.Geodatabase
         public bool get_Ascending(string field) { bool b; return !m_Asc.TryGetValue(field, out b) || b; }
         public void set_Ascending(string field, bool value) { m_Asc[field] = value; }
         public void set_Ascending_2(string field, bool value) { m_Asc[field] = value; }
-        public bool get_CaseSensitive(string field) { return true; }
-        public void set_CaseSensitive(string field, bool value) { }
         private List<RowData> m_Sorted;
         public void Sort(ITrackCancel trackCancel)
         {
@@ -656,8 +632,6 @@ namespace ESRI.ArcGIS.Geodatabase
                 return fs;
             }
         }
-        public UID InstanceCLSID { get { return new UIDClass { Value = "esriGeoDatabase.Object" }; } }
-        public UID ClassExtensionCLSID { get { return null; } }
     }
     public class ObjectClassDescription : ObjectClassDescriptionClass { }
 
@@ -693,6 +667,5 @@ namespace ESRI.ArcGIS.Geodatabase
             error = null;
             fixedFields = (IFields)((IClone)fields).Clone();
         }
-        public int ValidateTableName(string tableName, out string fixedName) { fixedName = tableName; return 0; }
     }
 }

@@ -32,28 +32,15 @@ namespace ESRI.ArcGIS.Geometry
         {
             get
             {
-                EnvelopeClass env = new EnvelopeClass();
-                QueryEnvelope(env);
+                EnvelopeClass env = new EnvelopeClass { SpatialReference = SpatialReference };
+                List<PointClass> pts = Vertices().Where(p => !p.IsEmpty).ToList();
+                if (pts.Count > 0) env.PutCoords(pts.Min(p => p.X), pts.Min(p => p.Y), pts.Max(p => p.X), pts.Max(p => p.Y));
                 return env;
             }
         }
 
-        public void QueryEnvelope(IEnvelope outEnvelope)
-        {
-            List<PointClass> pts = Vertices().Where(p => !p.IsEmpty).ToList();
-            outEnvelope.SpatialReference = SpatialReference;
-            if (pts.Count == 0) { outEnvelope.SetEmpty(); return; }
-            outEnvelope.PutCoords(pts.Min(p => p.X), pts.Min(p => p.Y), pts.Max(p => p.X), pts.Max(p => p.Y));
-            outEnvelope.ZMin = pts.Min(p => p.Z);
-            outEnvelope.ZMax = pts.Max(p => p.Z);
-        }
-
-        public void Project(ISpatialReference newReferenceSystem) { SpatialReference = newReferenceSystem; }
-
         public virtual void Simplify() { IsKnownSimple = true; }
         public void SimplifyAsFeature() { Simplify(); }
-        public bool IsSimple { get { return true; } }
-        public IGeometry Buffer(double distance) { throw new NotSupportedException("Buffer"); }
 
         public void Rotate(IPoint origin, double rotationAngle)
         {
@@ -96,7 +83,6 @@ namespace ESRI.ArcGIS.Geometry
         public override bool IsEmpty { get { return double.IsNaN(X) || double.IsNaN(Y); } }
         public override void SetEmpty() { X = Y = Z = M = double.NaN; }
         public void PutCoords(double x, double y) { X = x; Y = y; }
-        public void QueryCoords(out double x, out double y) { x = X; y = Y; }
         internal override IEnumerable<PointClass> Vertices() { yield return this; }
         internal override GeometryBase CloneCore() { return new PointClass { X = X, Y = Y, Z = Z, M = M, ID = ID }; }
         internal PointClass Copy() { return (PointClass)Clone(); }
@@ -183,7 +169,7 @@ namespace ESRI.ArcGIS.Geometry
                 return a;
             }
         }
-        public bool IsMinor { get { return Math.Abs(CentralAngle) <= Math.PI; } }
+        private bool IsMinor { get { return Math.Abs(CentralAngle) <= Math.PI; } }
         public double Length { get { return Radius * Math.Abs(CentralAngle); } }
         public void PutCoords(IPoint centerPoint, IPoint fromPoint, IPoint toPoint, esriArcOrientation arcOrientation)
         {
@@ -204,16 +190,6 @@ namespace ESRI.ArcGIS.Geometry
             // 弦の左側 (反時計回りの小円弧の中心側) を基準に、向きと大小で中心を決める
             double sign = (isCCW == isMinor) ? 1 : -1;
             Center = new PointClass { X = mx - sign * dy / d * h, Y = my + sign * dx / d * h, Z = From.Z };
-        }
-        public void ConstructThreePoints(IPoint fromPoint, IPoint middlePoint, IPoint toPoint, bool useExistingCenter)
-        {
-            From = PointClass.Of(fromPoint); To = PointClass.Of(toPoint);
-            double ax = From.X, ay = From.Y, bx = middlePoint.X, by = middlePoint.Y, cx = To.X, cy = To.Y;
-            double d = 2 * (ax * (by - cy) + bx * (cy - ay) + cx * (ay - by));
-            double ux = ((ax * ax + ay * ay) * (by - cy) + (bx * bx + by * by) * (cy - ay) + (cx * cx + cy * cy) * (ay - by)) / d;
-            double uy = ((ax * ax + ay * ay) * (cx - bx) + (bx * bx + by * by) * (ax - cx) + (cx * cx + cy * cy) * (bx - ax)) / d;
-            Center = new PointClass { X = ux, Y = uy, Z = From.Z };
-            Ccw = (bx - ax) * (cy - ay) - (by - ay) * (cx - ax) > 0;
         }
         public override esriGeometryType GeometryType { get { return esriGeometryType.esriGeometryCircularArc; } }
         public override bool IsEmpty { get { return From.IsEmpty; } }
@@ -273,8 +249,6 @@ namespace ESRI.ArcGIS.Geometry
             if (before != null && before != Type.Missing) Pts.Insert(Convert.ToInt32(before), PointClass.Of(inPoint));
             else Pts.Add(PointClass.Of(inPoint));
         }
-        public void UpdatePoint(int i, IPoint p) { Pts[i] = PointClass.Of(p); }
-        public void RemovePoints(int index, int count) { Pts.RemoveRange(index, count); }
 
         public int SegmentCount { get { return Math.Max(0, Pts.Count - 1); } }
         public ISegment get_Segment(int i)
@@ -349,8 +323,6 @@ namespace ESRI.ArcGIS.Geometry
         {
             for (int i = 0; i < newGeometries.GeometryCount; i++) Items.Add(newGeometries.get_Geometry(i));
         }
-        public void RemoveGeometries(int index, int count) { Items.RemoveRange(index, count); }
-        public void GeometriesChanged() { }
     }
 
     public class MultipointClass : GeometryBase, IMultipoint, IPointCollection, IGeometryCollection
@@ -359,8 +331,6 @@ namespace ESRI.ArcGIS.Geometry
         public IGeometry get_Geometry(int index) { return Pts[index]; }
         public void AddGeometry(IGeometry inGeometry, ref object before, ref object after) { Pts.Add(PointClass.Of((IPoint)inGeometry)); }
         public void AddGeometryCollection(IGeometryCollection newGeometries) { for (int i = 0; i < newGeometries.GeometryCount; i++) Pts.Add(PointClass.Of((IPoint)newGeometries.get_Geometry(i))); }
-        public void RemoveGeometries(int index, int count) { Pts.RemoveRange(index, count); }
-        public void GeometriesChanged() { }
         internal List<PointClass> Pts = new List<PointClass>();
         public override esriGeometryType GeometryType { get { return esriGeometryType.esriGeometryMultipoint; } }
         public override bool IsEmpty { get { return Pts.Count == 0; } }
@@ -370,8 +340,6 @@ namespace ESRI.ArcGIS.Geometry
         public int PointCount { get { return Pts.Count; } }
         public IPoint get_Point(int i) { return Pts[i].Copy(); }
         public void AddPoint(IPoint inPoint, ref object before, ref object after) { Pts.Add(PointClass.Of(inPoint)); }
-        public void UpdatePoint(int i, IPoint p) { Pts[i] = PointClass.Of(p); }
-        public void RemovePoints(int index, int count) { Pts.RemoveRange(index, count); }
     }
 
     /// <summary>ライン・ポリゴン共通: パートの集まり</summary>
@@ -411,8 +379,6 @@ namespace ESRI.ArcGIS.Geometry
             object missing = Type.Missing;
             for (int i = 0; i < newGeometries.GeometryCount; i++) AddGeometry(newGeometries.get_Geometry(i), ref missing, ref missing);
         }
-        public void RemoveGeometries(int index, int count) { Parts.RemoveRange(index, count); }
-        public void GeometriesChanged() { }
 
         public int PointCount { get { return Parts.Sum(p => p.Pts.Count); } }
         public IPoint get_Point(int i)
@@ -425,7 +391,6 @@ namespace ESRI.ArcGIS.Geometry
         {
             foreach (PathClass p in Parts) { if (i < p.Pts.Count) { p.Pts[i] = PointClass.Of(pt); return; } i -= p.Pts.Count; }
         }
-        public void RemovePoints(int index, int count) { LastPart().RemovePoints(index, count); }
 
         public int SegmentCount { get { return Parts.Sum(p => p.SegmentCount); } }
         public ISegment get_Segment(int i)
@@ -484,7 +449,6 @@ namespace ESRI.ArcGIS.Geometry
             base.Simplify();
         }
 
-        public int ExteriorRingCount { get { return Rings.Count(r => r.IsExterior); } }
         public IGeometryBag ExteriorRingBag
         {
             get
@@ -504,15 +468,6 @@ namespace ESRI.ArcGIS.Geometry
         public int get_InteriorRingCount(IRing exteriorRing) { return ((GeometryBagClass)get_InteriorRingBag(exteriorRing)).Items.Count; }
 
         public double Area { get { return -Rings.Sum(r => r.SignedArea()); } }
-        public IPoint Centroid
-        {
-            get
-            {
-                List<PointClass> pts = Vertices().ToList();
-                return new PointClass { X = pts.Average(p => p.X), Y = pts.Average(p => p.Y), SpatialReference = SpatialReference };
-            }
-        }
-        public IPoint LabelPoint { get { return Centroid; } }
     }
     public class Polygon : PolygonClass { }
     public class Polyline : PolylineClass { }

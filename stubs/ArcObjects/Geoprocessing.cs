@@ -63,7 +63,6 @@ namespace ESRI.ArcGIS.Geoprocessing
     /// <summary>データ要素 (ファイル、フォルダ、フィーチャクラス、テーブル): カタログ パスを持つ</summary>
     public abstract class DEValueBase : GPValueBase
     {
-        public string CatalogPath { get { return m_Text; } set { m_Text = value ?? ""; } }
         /// <summary>入力として存在するか</summary>
         internal abstract bool Exists();
     }
@@ -180,6 +179,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         private readonly List<List<IGPValue>> m_Rows = new List<List<IGPValue>>();
         public override IGPDataType DataType { get { GPValueTableTypeClass t = new GPValueTableTypeClass(); foreach (IGPDataType d in m_Types) t.AddDataType(d, "", 0, null); return t; } }
         public int RecordCount { get { return m_Rows.Count; } }
+        internal int ColumnCount { get { return m_Types.Count; } }
         public IGPDataType get_DataType(int index) { return m_Types[index]; }
         public IGPValue get_Value(int row, int column) { return m_Rows[row][column]; }
         public void AddDataType(IGPDataType dataType) { m_Types.Add(dataType); }
@@ -195,7 +195,6 @@ namespace ESRI.ArcGIS.Geoprocessing
             }).ToList());
         }
         public void RemoveRecord(int index) { m_Rows.RemoveAt(index); }
-        public IArray GetRecord(int index) { ArrayClass a = new ArrayClass(); foreach (IGPValue v in m_Rows[index]) a.Add(v); return a; }
         public void SetValue(int row, int column, IGPValue value) { m_Rows[row][column] = value; }
         public IGPValue GetValue(int row, int column) { return m_Rows[row][column]; }
         public override string GetAsText() { return string.Join(";", m_Rows.Select(r => string.Join(" ", r.Select(v => v.GetAsText())))); }
@@ -268,10 +267,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         public int CodeCount { get { return m_Codes.Count; } }
         public IGPValue get_Value(int index) { return m_Codes[index].Key; }
         public string get_Name(int index) { return m_Codes[index].Value; }
-        public void AddCode(IGPValue value, string name) { m_Codes.Add(new KeyValuePair<IGPValue, string>(value, name)); }
-        public void AddStringCode(string value, string name) { AddCode(new GPStringClass { Value = value }, name); }
-        public IGPValue FindValue(string name) { return m_Codes.Where(c => c.Value == name).Select(c => c.Key).FirstOrDefault(); }
-        public string FindName(string value) { return m_Codes.Where(c => c.Key.GetAsText() == value).Select(c => c.Value).FirstOrDefault(); }
+        public void AddStringCode(string value, string name) { m_Codes.Add(new KeyValuePair<IGPValue, string>(new GPStringClass { Value = value }, name)); }
         public void Empty() { m_Codes.Clear(); }
         public IGPMessage ValidateValue(IGPValue value)
         {
@@ -345,8 +341,6 @@ namespace ESRI.ArcGIS.Geoprocessing
         public esriGPParameterType ParameterType { get; set; }
         public IGPDomain Domain { get; set; }
         public bool Enabled { get; set; } = true;
-        public bool Altered { get; set; }
-        public bool HasBeenValidated { get; set; }
         public string Category { get; set; }
     }
 
@@ -358,7 +352,6 @@ namespace ESRI.ArcGIS.Geoprocessing
         public string Description { get; set; } = "";
         public bool IsError() { return Type == esriGPMessageType.esriGPMessageTypeError || Type == esriGPMessageType.esriGPMessageTypeAbort; }
         public bool IsWarning() { return Type == esriGPMessageType.esriGPMessageTypeWarning; }
-        public bool IsInformational() { return Type == esriGPMessageType.esriGPMessageTypeInformative; }
         internal static GPMessageClass Error(string text) { return new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeError, ErrorCode = -1, Description = text }; }
     }
 
@@ -367,11 +360,9 @@ namespace ESRI.ArcGIS.Geoprocessing
     {
         private readonly List<IGPMessage> m_Items = new List<IGPMessage>();
         public esriGPMessageType Type { get { return MaxSeverity(); } set { } }
-        public int ErrorCode { get { IGPMessage e = m_Items.FirstOrDefault(m => m.IsError()); return e == null ? 0 : e.ErrorCode; } set { } }
         public string Description { get { return string.Join(Environment.NewLine, m_Items.Where(m => m.Description.Length > 0).Select(m => m.Description)); } set { } }
         public bool IsError() { return m_Items.Any(m => m.IsError()); }
         public bool IsWarning() { return !IsError() && m_Items.Any(m => m.IsWarning()); }
-        public bool IsInformational() { return !IsError() && !IsWarning(); }
         public int Count { get { return m_Items.Count; } }
         public void InitializeMessages(int count) { m_Items.Clear(); for (int i = 0; i < count; i++) m_Items.Add(new GPMessageClass()); }
         public IGPMessage GetMessage(int index) { return m_Items[index]; }
@@ -379,12 +370,9 @@ namespace ESRI.ArcGIS.Geoprocessing
         public void AddMessage(string message) { m_Items.Add(new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeInformative, Description = message }); }
         public void AddWarning(string message) { m_Items.Add(new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeWarning, Description = message }); }
         public void AddError(int errorCode, string message) { m_Items.Add(new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeError, ErrorCode = errorCode, Description = message }); }
-        public void AddAbort(string message) { m_Items.Add(new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeAbort, Description = message }); }
-        public void AddMessages(IGPMessages messages) { for (int i = 0; i < messages.Count; i++) m_Items.Add(messages.GetMessage(i)); }
         private void Put(int index, IGPMessage m) { while (m_Items.Count <= index) m_Items.Add(new GPMessageClass()); m_Items[index] = m; }
         public void ReplaceError(int index, int errorCode, string message) { Put(index, new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeError, ErrorCode = errorCode, Description = message }); }
         public void ReplaceWarning(int index, string message) { Put(index, new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeWarning, Description = message }); }
-        public void ReplaceMessage(int index, IGPMessage message) { Put(index, message); }
         public void Replace(int index, IGPMessage message) { Put(index, message); }
         public void Remove(int index) { m_Items.RemoveAt(index); }
         public void Clear() { m_Items.Clear(); }
@@ -433,7 +421,6 @@ namespace ESRI.ArcGIS.Geoprocessing
                     if (!m.IsError() && p.Direction == esriGPParameterDirection.esriGPParameterDirectionInput) m = CheckExists(p, v);
                 }
                 msgs.Add(m);
-                ((IGPParameterEdit)pv).HasBeenValidated = true;
             }
             return msgs;
         }
@@ -445,7 +432,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             GPValueTableClass vt = v as GPValueTableClass;
             if (vt != null)
                 for (int r = 0; r < vt.RecordCount; r++)
-                    for (int c = 0; c < vt.GetRecord(r).Count; c++)
+                    for (int c = 0; c < vt.ColumnCount; c++)
                     {
                         DEValueBase d = vt.GetValue(r, c) as DEValueBase;
                         if (d != null && !d.Exists()) return GPMessageClass.Error(p.DisplayName + ": データが存在しません: " + d.GetAsText());
@@ -475,7 +462,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 DEWorkspaceClass dew = new DEWorkspaceClass();
                 dew.SetAsText(wsPath);
                 IWorkspaceFactory f = WorkspaceFactoryBase.ByProgID(dew.WorkspaceFactoryProgID);
-                if (!f.IsWorkspace(wsPath) && ext != ".sde") return null;
+                if (!((WorkspaceFactoryBase)f).IsWorkspace(wsPath) && ext != ".sde") return null;
                 IWorkspace ws = f.OpenFromFile(wsPath, 0);
                 if (rest.Length == 0) return ws;
                 string name = rest.Split('/').Last();

@@ -21,13 +21,9 @@ namespace ESRI.ArcGIS.Geometry
         public void SetFalseOriginAndUnits(double falseX, double falseY, double xyUnits) { FalseX = falseX; FalseY = falseY; XYUnits = xyUnits; }
         public void SetZFalseOriginAndUnits(double falseZ, double zUnits) { FalseZ = falseZ; ZUnits = zUnits; }
         public void SetDomain(double xMin, double xMax, double yMin, double yMax) { XMin = xMin; XMax = xMax; YMin = yMin; YMax = yMax; }
-        public void GetDomain(out double xMin, out double xMax, out double yMin, out double yMax) { xMin = XMin; xMax = XMax; yMin = YMin; yMax = YMax; }
         public void SetZDomain(double inZMin, double inZMax) { ZMin = inZMin; ZMax = inZMax; }
         public void ConstructFromHorizon() { }
         public void SetDefaultXYResolution() { m_XYResolution = Kind == "Geographic" ? 1e-9 : 0.0001; }
-        public void SetDefaultZResolution() { }
-        public double get_XYResolution(bool bStandardUnits) { return m_XYResolution; }
-        public void set_XYResolution(bool bStandardUnits, double value) { m_XYResolution = value; }
         public void SetDefaultXYTolerance() { XYTolerance = Kind == "Geographic" ? 8.983152841195215E-09 : 0.001; }
         public void SetMinimumXYTolerance() { XYTolerance = m_XYResolution * 2; }
         public IClone Clone() { return (IClone)MemberwiseClone(); }

@@ -14,7 +14,6 @@ namespace ESRI.ArcGIS.esriSystem
         public object get_Element(int index) { return m_Items[index]; }
         public void Add(object unk) { m_Items.Add(unk); }
         public void Remove(int index) { m_Items.RemoveAt(index); }
-        public void RemoveAll() { m_Items.Clear(); }
     }
 
     public class PropertySetClass : IPropertySet, IPersistStream
@@ -64,7 +63,6 @@ namespace ESRI.ArcGIS.esriSystem
         public int Position { get; set; }
         public string Message { get; set; }
         public void Show() { }
-        public void Hide() { }
         public int Step() { Position += StepValue; return Position; }
     }
 
@@ -114,7 +112,6 @@ namespace ESRI.ArcGIS.esriSystem
                 System.IO.Compression.ZipFileExtensions.ExtractToFile(entry, target, true);
             }
         }
-        public void CloseArchive() { m_Path = null; }
     }
     public class ZipArchive : ZipArchiveClass { }
 }

@@ -13,7 +13,6 @@ Namespace ESRI.ArcGIS.Carto
 
     Public Interface ILayer
         Property Name As String
-        Property Visible As Boolean
         ReadOnly Property AreaOfInterest As IEnvelope
     End Interface
 
@@ -28,9 +27,7 @@ Namespace ESRI.ArcGIS.Carto
     End Interface
 
     Public Interface ILayerFile
-        ReadOnly Property Filename As String
         Property Layer As ILayer
-        Function IsLayerFile(ByVal file As String) As Boolean
         Sub Open(ByVal path As String)
         Sub [New](ByVal path As String)
         Sub ReplaceContents(ByVal layer As ILayer)
@@ -40,9 +37,7 @@ Namespace ESRI.ArcGIS.Carto
     End Interface
 
     Public Interface IMap
-        ReadOnly Property LayerCount As Integer
         ReadOnly Property Layer(ByVal index As Integer) As ILayer
-        Sub AddLayer(ByVal layer As ILayer)
     End Interface
 
     Public Interface IElement
@@ -100,7 +95,6 @@ Namespace ESRI.ArcGIS.Carto
 
     Public Interface ILabelEngineLayerProperties2
         Inherits ILabelEngineLayerProperties
-        Property AnnotationClassID As Integer
     End Interface
 
     Public Interface IGraphicsLayerScale

@@ -5,7 +5,6 @@ Namespace ESRI.ArcGIS.DataSourcesFile
 
     Public Interface ITinWorkspace
         Function OpenTin(ByVal name As String) As ITin
-        ReadOnly Property IsTin(ByVal name As String) As Boolean
     End Interface
 
 End Namespace

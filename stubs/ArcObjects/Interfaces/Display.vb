@@ -27,7 +27,6 @@ Namespace ESRI.ArcGIS.Display
     End Enum
 
     Public Interface IColor
-        Property RGB As Integer
     End Interface
 
     Public Interface IRgbColor

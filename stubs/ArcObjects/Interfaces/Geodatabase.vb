@@ -98,7 +98,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property DatasetNames(ByVal datasetType As esriDatasetType) As IEnumDatasetName
         ReadOnly Property Datasets(ByVal datasetType As esriDatasetType) As IEnumDataset
         Function Exists() As Boolean
-        Sub ExecuteSQL(ByVal sqlStmt As String)
     End Interface
 
     Public Interface IWorkspace2
@@ -116,19 +115,14 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     Public Interface IWorkspaceEdit
-        Sub StartEditing(ByVal withUndoRedo As Boolean)
-        Sub StartEditOperation()
         Sub StopEditOperation()
         Sub StopEditing(ByVal saveEdits As Boolean)
-        Function IsBeingEdited() As Boolean
     End Interface
 
     Public Interface IWorkspaceFactory
         Function Create(ByVal parentDirectory As String, ByVal name As String, ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspaceName
         Function Open(ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspace
         Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace
-        Function IsWorkspace(ByVal fileName As String) As Boolean
-        Function GetClassID() As UID
         ReadOnly Property WorkspaceType As esriWorkspaceType
     End Interface
 
@@ -152,15 +146,11 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IDataset
         ReadOnly Property Name As String
-        ReadOnly Property BrowseName As String
         ReadOnly Property Type As esriDatasetType
         ReadOnly Property Workspace As IWorkspace
         ReadOnly Property FullName As IName
-        ReadOnly Property Subsets As IEnumDataset
         Function CanDelete() As Boolean
         Sub Delete()
-        Function CanRename() As Boolean
-        Sub Rename(ByVal name As String)
     End Interface
 
     Public Interface IEnumDataset
@@ -179,7 +169,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     Public Interface IFeatureClassContainer
-        ReadOnly Property ClassCount As Integer
         ReadOnly Property [Class](ByVal index As Integer) As IFeatureClass
         ReadOnly Property Classes As IEnumFeatureClass
     End Interface
@@ -193,31 +182,25 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface IClass
         ReadOnly Property Fields As IFields
         ReadOnly Property Indexes As IIndexes
-        ReadOnly Property HasOID As Boolean
-        ReadOnly Property OIDFieldName As String
         Function FindField(ByVal name As String) As Integer
         Sub AddField(ByVal field As IField)
-        Sub DeleteField(ByVal field As IField)
         Sub AddIndex(ByVal index As IIndex)
         Sub DeleteIndex(ByVal index As IIndex)
     End Interface
 
     Public Interface ITable
         Inherits IClass
-        Function CreateRow() As IRow
         Function GetRow(ByVal OID As Integer) As IRow
         Function CreateRowBuffer() As IRowBuffer
         Function Search(ByVal queryFilter As IQueryFilter, ByVal recycling As Boolean) As ICursor
         Function Update(ByVal queryFilter As IQueryFilter, ByVal recycling As Boolean) As ICursor
         Function Insert(ByVal useBuffering As Boolean) As ICursor
         Function RowCount(ByVal queryFilter As IQueryFilter) As Integer
-        Sub DeleteSearchedRows(ByVal queryFilter As IQueryFilter)
     End Interface
 
     Public Interface IObjectClass
         Inherits IClass
         ReadOnly Property AliasName As String
-        ReadOnly Property ObjectClassID As Integer
     End Interface
 
     Public Interface IFeatureClass
@@ -225,8 +208,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property ShapeType As esriGeometryType
         ReadOnly Property ShapeFieldName As String
         ReadOnly Property FeatureType As esriFeatureType
-        ReadOnly Property FeatureDataset As IFeatureDataset
-        ReadOnly Property Extension As Object
         Function CreateFeature() As IFeature
         Function GetFeature(ByVal ID As Integer) As IFeature
         Function CreateFeatureBuffer() As IFeatureBuffer
@@ -247,7 +228,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IRow
         Inherits IRowBuffer
-        ReadOnly Property HasOID As Boolean
         ReadOnly Property OID As Integer
         ReadOnly Property Table As ITable
         Sub Store()
@@ -269,7 +249,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IAnnotationFeature
         Property Annotation As Object
-        Property LinkedFeatureID As Integer
     End Interface
 
     Public Interface ICursor
@@ -277,7 +256,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function FindField(ByVal name As String) As Integer
         Function NextRow() As IRow
         Function InsertRow(ByVal buffer As IRowBuffer) As Object
-        Sub UpdateRow(ByVal row As IRow)
         Sub DeleteRow()
         Sub Flush()
     End Interface
@@ -294,8 +272,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IQueryFilter
         Property WhereClause As String
-        Property SubFields As String
-        Property OutputSpatialReference(ByVal fieldName As String) As ISpatialReference
     End Interface
 
     Public Interface ISpatialFilter
@@ -312,7 +288,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Property QueryFilter As IQueryFilter
         Property Ascending(ByVal field As String) As Boolean
         WriteOnly Property Ascending_2(ByVal field As String) As Boolean
-        Property CaseSensitive(ByVal field As String) As Boolean
         ReadOnly Property Rows As ICursor
         Sub Sort(ByVal trackCancel As ITrackCancel)
     End Interface
@@ -354,9 +329,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         WriteOnly Property Precision_2 As Integer
         WriteOnly Property Scale_2 As Integer
         WriteOnly Property IsNullable_2 As Boolean
-        WriteOnly Property Editable_2 As Boolean
-        WriteOnly Property Required_2 As Boolean
-        WriteOnly Property DefaultValue_2 As Object
         WriteOnly Property GeometryDef_2 As IGeometryDef
     End Interface
 
@@ -364,7 +336,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property FieldCount As Integer
         ReadOnly Property Field(ByVal index As Integer) As IField
         Function FindField(ByVal name As String) As Integer
-        Function FindFieldByAliasName(ByVal name As String) As Integer
     End Interface
 
     Public Interface IFieldsEdit
@@ -372,7 +343,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Shadows Property FieldCount As Integer
         Shadows Property Field(ByVal index As Integer) As IField
         Sub AddField(ByVal field As IField)
-        Sub DeleteAllFields()
     End Interface
 
     Public Interface IGeometryDef
@@ -421,10 +391,8 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     Public Interface IIndexes
-        ReadOnly Property IndexCount As Integer
         ReadOnly Property Index(ByVal i As Integer) As IIndex
         Function FindIndexesByFieldName(ByVal fieldName As String) As IEnumIndex
-        Function FindIndex(ByVal name As String, <Out> ByRef index As Integer) As Boolean
     End Interface
 
     Public Interface IEnumIndex
@@ -434,8 +402,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IObjectClassDescription
         ReadOnly Property RequiredFields As IFields
-        ReadOnly Property InstanceCLSID As UID
-        ReadOnly Property ClassExtensionCLSID As UID
     End Interface
 
     Public Interface IFeatureClassDescription
@@ -447,7 +413,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Property ValidateWorkspace As IWorkspace
         Property InputWorkspace As IWorkspace
         Sub Validate(ByVal fields As IFields, <Out> ByRef [error] As IEnumFieldError, <Out> ByRef fixedFields As IFields)
-        Function ValidateTableName(ByVal tableName As String, <Out> ByRef fixedName As String) As Integer
     End Interface
 
     Public Interface IEnumFieldError
@@ -511,7 +476,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Property NoDataValue As Object
         Property PixelType As rstPixelType
         Property SpatialReference As ISpatialReference
-        ReadOnly Property MeanCellSize As IPnt
     End Interface
 
     Public Interface IPixelBlock
@@ -540,7 +504,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IRasterPyramid
         Sub Create()
-        ReadOnly Property Present As Boolean
     End Interface
 
     Public Interface IRasterWorkspaceEx
@@ -564,7 +527,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     ' ---- データ要素 (ジオプロセシングの値) ----
     Public Interface IDEWorkspace
         Inherits IGPValue
-        Property CatalogPath As String
         Property WorkspaceFactoryProgID As String
         Property ConnectionProperties As IPropertySet
         Property WorkspaceType As esriWorkspaceType
@@ -593,11 +555,9 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IGPMessage
         Property Type As esriGPMessageType
-        Property ErrorCode As Integer
         Property Description As String
         Function IsError() As Boolean
         Function IsWarning() As Boolean
-        Function IsInformational() As Boolean
     End Interface
 
     Public Interface IGPMessages
@@ -609,15 +569,11 @@ Namespace ESRI.ArcGIS.Geodatabase
         Sub AddMessage(ByVal message As String)
         Sub AddWarning(ByVal message As String)
         Sub AddError(ByVal errorCode As Integer, ByVal message As String)
-        Sub AddAbort(ByVal message As String)
-        Sub AddMessages(ByVal messages As IGPMessages)
         Sub ReplaceError(ByVal index As Integer, ByVal errorCode As Integer, ByVal message As String)
         Sub ReplaceWarning(ByVal index As Integer, ByVal message As String)
-        Sub ReplaceMessage(ByVal index As Integer, ByVal message As IGPMessage)
         Sub Replace(ByVal index As Integer, ByVal message As IGPMessage)
         Sub Remove(ByVal index As Integer)
         Sub Clear()
-        Function MaxSeverity() As esriGPMessageType
     End Interface
 
     Public Interface IGPName
@@ -653,10 +609,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property CodeCount As Integer
         ReadOnly Property Value(ByVal index As Integer) As IGPValue
         ReadOnly Property Name(ByVal index As Integer) As String
-        Sub AddCode(ByVal value As IGPValue, ByVal name As String)
         Sub AddStringCode(ByVal value As String, ByVal name As String)
-        Function FindValue(ByVal name As String) As IGPValue
-        Function FindName(ByVal value As String) As String
         Sub Empty()
     End Interface
 
@@ -691,7 +644,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Sub AddDataType(ByVal dataType As IGPDataType)
         Sub AddRecord(ByVal values As IArray)
         Sub RemoveRecord(ByVal index As Integer)
-        Function GetRecord(ByVal index As Integer) As IArray
         Sub SetValue(ByVal row As Integer, ByVal column As Integer, ByVal value As IGPValue)
         Function GetValue(ByVal row As Integer, ByVal column As Integer) As IGPValue
     End Interface

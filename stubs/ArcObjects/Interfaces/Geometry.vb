@@ -51,7 +51,6 @@ Namespace ESRI.ArcGIS.Geometry
         Sub SetFalseOriginAndUnits(ByVal falseX As Double, ByVal falseY As Double, ByVal xyUnits As Double)
         Sub SetZFalseOriginAndUnits(ByVal falseZ As Double, ByVal zUnits As Double)
         Sub SetDomain(ByVal xMin As Double, ByVal xMax As Double, ByVal yMin As Double, ByVal yMax As Double)
-        Sub GetDomain(<Out> ByRef xMin As Double, <Out> ByRef xMax As Double, <Out> ByRef yMin As Double, <Out> ByRef yMax As Double)
         Sub SetZDomain(ByVal inZMin As Double, ByVal inZMax As Double)
     End Interface
 
@@ -67,14 +66,11 @@ Namespace ESRI.ArcGIS.Geometry
     Public Interface ISpatialReferenceResolution
         Sub ConstructFromHorizon()
         Sub SetDefaultXYResolution()
-        Sub SetDefaultZResolution()
-        Property XYResolution(ByVal bStandardUnits As Boolean) As Double
     End Interface
 
     Public Interface ISpatialReferenceTolerance
         Sub SetDefaultXYTolerance()
         Sub SetMinimumXYTolerance()
-        Property XYTolerance As Double
     End Interface
 
     Public Interface IProjectedCoordinateSystem
@@ -117,9 +113,6 @@ Namespace ESRI.ArcGIS.Geometry
         Property SpatialReference As ISpatialReference
         ReadOnly Property IsEmpty As Boolean
         ReadOnly Property Envelope As IEnvelope
-        Sub SetEmpty()
-        Sub Project(ByVal newReferenceSystem As ISpatialReference)
-        Sub QueryEnvelope(ByVal outEnvelope As IEnvelope)
     End Interface
 
     Public Interface IZAware
@@ -134,7 +127,6 @@ Namespace ESRI.ArcGIS.Geometry
         Property M As Double
         Property ID As Integer
         Sub PutCoords(ByVal X As Double, ByVal Y As Double)
-        Sub QueryCoords(<Out> ByRef X As Double, <Out> ByRef Y As Double)
     End Interface
 
     Public Interface IEnvelope
@@ -143,13 +135,10 @@ Namespace ESRI.ArcGIS.Geometry
         Property XMax As Double
         Property YMin As Double
         Property YMax As Double
-        Property ZMin As Double
-        Property ZMax As Double
         ReadOnly Property Width As Double
         ReadOnly Property Height As Double
         Sub PutCoords(ByVal XMin As Double, ByVal YMin As Double, ByVal XMax As Double, ByVal YMax As Double)
         Sub Expand(ByVal dx As Double, ByVal dy As Double, ByVal asRatio As Boolean)
-        Sub Union(ByVal inEnvelope As IEnvelope)
     End Interface
 
     Public Interface ISegment
@@ -171,7 +160,6 @@ Namespace ESRI.ArcGIS.Geometry
         ReadOnly Property Radius As Double
         ReadOnly Property IsCounterClockwise As Boolean
         ReadOnly Property CentralAngle As Double
-        ReadOnly Property IsMinor As Boolean
         Sub PutCoords(ByVal centerPoint As IPoint, ByVal fromPoint As IPoint, ByVal toPoint As IPoint, ByVal arcOrientation As esriArcOrientation)
     End Interface
 
@@ -184,7 +172,6 @@ Namespace ESRI.ArcGIS.Geometry
 
     Public Interface IConstructCircularArc
         Sub ConstructEndPointsRadius(ByVal fromPoint As IPoint, ByVal toPoint As IPoint, ByVal isCCW As Boolean, ByVal arcDistance As Double, ByVal isMinor As Boolean)
-        Sub ConstructThreePoints(ByVal fromPoint As IPoint, ByVal middlePoint As IPoint, ByVal toPoint As IPoint, ByVal useExistingCenter As Boolean)
     End Interface
 
     ' C# の呼び出し側が ref 引数を省くので COM インターフェースとして宣言する
@@ -193,8 +180,6 @@ Namespace ESRI.ArcGIS.Geometry
         ReadOnly Property PointCount As Integer
         ReadOnly Property Point(ByVal i As Integer) As IPoint
         Sub AddPoint(ByVal inPoint As IPoint, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing)
-        Sub UpdatePoint(ByVal i As Integer, ByVal p As IPoint)
-        Sub RemovePoints(ByVal index As Integer, ByVal count As Integer)
     End Interface
 
     ' C# の呼び出し側が ref 引数を省くので COM インターフェースとして宣言する
@@ -212,8 +197,6 @@ Namespace ESRI.ArcGIS.Geometry
         ReadOnly Property Geometry(ByVal index As Integer) As IGeometry
         Sub AddGeometry(ByVal inGeometry As IGeometry, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing)
         Sub AddGeometryCollection(ByVal newGeometries As IGeometryCollection)
-        Sub RemoveGeometries(ByVal index As Integer, ByVal count As Integer)
-        Sub GeometriesChanged()
     End Interface
 
     Public Interface ICurve
@@ -231,7 +214,6 @@ Namespace ESRI.ArcGIS.Geometry
     Public Interface IRing
         Inherits IPath
         Sub Close()
-        ReadOnly Property IsExterior As Boolean
     End Interface
 
     Public Interface IPolycurve
@@ -245,7 +227,6 @@ Namespace ESRI.ArcGIS.Geometry
     Public Interface IPolygon
         Inherits IPolycurve
         Sub Close()
-        ReadOnly Property ExteriorRingCount As Integer
     End Interface
 
     Public Interface IPolygon4
@@ -265,14 +246,10 @@ Namespace ESRI.ArcGIS.Geometry
 
     Public Interface IArea
         ReadOnly Property Area As Double
-        ReadOnly Property Centroid As IPoint
-        ReadOnly Property LabelPoint As IPoint
     End Interface
 
     Public Interface ITopologicalOperator
         Sub Simplify()
-        ReadOnly Property IsSimple As Boolean
-        Function Buffer(ByVal distance As Double) As IGeometry
     End Interface
 
     Public Interface ITopologicalOperator2

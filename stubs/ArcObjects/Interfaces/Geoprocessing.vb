@@ -66,8 +66,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
         ReadOnly Property ParameterType As esriGPParameterType
         ReadOnly Property Domain As IGPDomain
         ReadOnly Property Enabled As Boolean
-        ReadOnly Property Altered As Boolean
-        ReadOnly Property HasBeenValidated As Boolean
     End Interface
 
     Public Interface IGPParameter2
@@ -89,8 +87,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Shadows Property ParameterType As esriGPParameterType
         Shadows Property Domain As IGPDomain
         Shadows Property Enabled As Boolean
-        Shadows Property Altered As Boolean
-        Shadows Property HasBeenValidated As Boolean
     End Interface
 
     Public Interface IGPParameterEdit2

@@ -11,14 +11,12 @@ Namespace ESRI.ArcGIS.esriSystem
         ReadOnly Property Element(ByVal index As Integer) As Object
         Sub Add(ByVal unk As Object)
         Sub Remove(ByVal index As Integer)
-        Sub RemoveAll()
     End Interface
 
     Public Interface IPropertySet
         ReadOnly Property Count As Integer
         Function GetProperty(ByVal name As String) As Object
         Sub SetProperty(ByVal name As String, ByVal value As Object)
-        Sub GetAllProperties(ByRef names As Object, ByRef values As Object)
     End Interface
 
     ' コードが New UID と書くのでクラスにする (UIDClass はこれを継ぐ)
@@ -27,7 +25,6 @@ Namespace ESRI.ArcGIS.esriSystem
     End Class
 
     Public Interface IName
-        Property NameString As String
         Function Open() As Object
     End Interface
 
@@ -59,7 +56,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Property Position As Integer
         Property Message As String
         Sub Show()
-        Sub Hide()
         Function [Step]() As Integer
     End Interface
 
@@ -81,7 +77,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Sub OpenArchive(ByVal archiveName As String)
         Function GetFileNames() As IEnumBSTR
         Sub ExtractFile(ByVal fileName As String, ByVal outputFileName As String)
-        Sub CloseArchive()
     End Interface
 
 End Namespace
