@@ -91,7 +91,7 @@ public class GeodatabaseElement
 
         if (m_pFCursor != null)
         {
-            Marshal.FinalReleaseComObject(m_pFCursor);
+            if (Marshal.IsComObject(m_pFCursor)) Marshal.FinalReleaseComObject(m_pFCursor);
             m_pFCursor = null;
             // The type falls back to SEARCH whenever a cursor is released, so a later ClearFC or
             // ClearTbl that reopens with this type gets a search cursor.
@@ -110,7 +110,7 @@ public class GeodatabaseElement
 
         if (m_pCursor != null)
         {
-            Marshal.FinalReleaseComObject(m_pCursor);
+            if (Marshal.IsComObject(m_pCursor)) Marshal.FinalReleaseComObject(m_pCursor);
             m_pCursor = null;
             m_pCursorType = GeodatabaseElement.CursorType.SEARCH;
         }
@@ -136,7 +136,7 @@ public class GeodatabaseElement
 
         if (m_pFCursor != null)
         {
-            Marshal.FinalReleaseComObject(m_pFCursor);
+            if (Marshal.IsComObject(m_pFCursor)) Marshal.FinalReleaseComObject(m_pFCursor);
             m_pFCursor = null;
             m_pCursorType = GeodatabaseElement.CursorType.SEARCH;
         }
@@ -236,7 +236,7 @@ public class GeodatabaseElement
                 pFeat = pTmpCursor.NextFeature();
             }
 
-            Marshal.FinalReleaseComObject(pTmpCursor);
+            if (Marshal.IsComObject(pTmpCursor)) Marshal.FinalReleaseComObject(pTmpCursor);
             pTmpCursor = null;
         }
 
@@ -366,7 +366,7 @@ public class GeodatabaseElement
 
         if (m_pFCursor != null)
         {
-            Marshal.FinalReleaseComObject(m_pFCursor);
+            if (Marshal.IsComObject(m_pFCursor)) Marshal.FinalReleaseComObject(m_pFCursor);
             m_pFCursor = null;
             m_pCursorType = GeodatabaseElement.CursorType.SEARCH;
         }
@@ -406,7 +406,7 @@ public class GeodatabaseElement
 
         if (m_pFCursor != null)
         {
-            Marshal.FinalReleaseComObject(m_pFCursor);
+            if (Marshal.IsComObject(m_pFCursor)) Marshal.FinalReleaseComObject(m_pFCursor);
             m_pFCursor = null;
             m_pCursorType = GeodatabaseElement.CursorType.SEARCH;
         }
@@ -484,7 +484,7 @@ public class GeodatabaseElement
 
         if (m_pCursor != null)
         {
-            Marshal.FinalReleaseComObject(m_pCursor);
+            if (Marshal.IsComObject(m_pCursor)) Marshal.FinalReleaseComObject(m_pCursor);
             m_pCursor = null;
             m_pCursorType = GeodatabaseElement.CursorType.SEARCH;
         }
@@ -569,7 +569,7 @@ public class GeodatabaseElement
 
         pTmpCur.Flush();
 
-        Marshal.FinalReleaseComObject(pTmpCur);
+        if (Marshal.IsComObject(pTmpCur)) Marshal.FinalReleaseComObject(pTmpCur);
         pTmpCur = null;
 
         SetTbl(m_pTbl, m_pCursorType);

@@ -33,7 +33,7 @@ public partial class clsGDB
         try{
             string strFullPath = strGdbPath + "\\" + strGdbName;
 
-            Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.AccessWorkspaceFactory");
+            Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass);
             IWorkspaceFactory workspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
             IWorkspace pWorkspace2 = workspaceFactory.OpenFromFile(strFullPath, 0);
 
@@ -76,7 +76,7 @@ public partial class clsGDB
             return null;
         }
 
-        Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.AccessWorkspaceFactory"); 
+        Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass); 
         IWorkspaceFactory workspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
         IWorkspaceName workspaceName = workspaceFactory.Create(strGdbPath, strGdbName, null, 0);
                                                 
@@ -93,7 +93,7 @@ public partial class clsGDB
         try
         {
             string strFullPath = strGdbPath + "\\" + strGdbName;
-            Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.FileGDBWorkspaceFactory");
+            Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass);
             IWorkspaceFactory workspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
             IWorkspace pWorkspace = workspaceFactory.OpenFromFile(strFullPath, 0);
             IWorkspace2 pWorkspace2 = (IWorkspace2)pWorkspace;
@@ -130,7 +130,7 @@ public partial class clsGDB
         {
             return null;
         }
-        Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.FileGDBWorkspaceFactory"); 
+        Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass); 
         IWorkspaceFactory workspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
         IWorkspaceName workspaceName = workspaceFactory.Create(strGdbPath, strGdbName, null, 0);
 
@@ -165,7 +165,7 @@ public partial class clsGDB
     public IWorkspace2 OpenSDE(IPropertySet pSDEProperty)
     {
         // Connection failures are not caught here, so the COM exception reaches the caller.
-        Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.SdeWorkspaceFactory");
+        Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactoryClass);
         IWorkspaceFactory workspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
         IWorkspace2 pWorkspace = (IWorkspace2)workspaceFactory.Open(pSDEProperty, 0);
 
@@ -175,7 +175,7 @@ public partial class clsGDB
     // SDE DBを開く
     public IWorkspace2 OpenSDE(System.String strConFile)
     {
-        Type factoryType = Type.GetTypeFromProgID("esriDataSourcesGDB.SdeWorkspaceFactory");
+        Type factoryType = typeof(ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactoryClass);
         IWorkspaceFactory workspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
         IWorkspace2 pWorkspace = (IWorkspace2)workspaceFactory.OpenFromFile(strConFile, 0);
         return pWorkspace;
@@ -621,7 +621,7 @@ public partial class clsGDB
 
         try
         {
-            Type factoryType = Type.GetTypeFromProgID("esriGeometry.SpatialReferenceEnvironment");
+            Type factoryType = typeof(SpatialReferenceEnvironmentClass);
             pSrFactory = (ISpatialReferenceFactory4)Activator.CreateInstance(factoryType);
 
             // The factory is released in the finally block only after the projected system has
@@ -641,7 +641,7 @@ public partial class clsGDB
         {
             if (pSrFactory != null)
             {
-                Marshal.ReleaseComObject(pSrFactory);
+                if (Marshal.IsComObject(pSrFactory)) Marshal.ReleaseComObject(pSrFactory);
             }
         }
     }
@@ -653,7 +653,7 @@ public partial class clsGDB
 
         try
         {
-            Type factoryType = Type.GetTypeFromProgID("esriGeometry.SpatialReferenceEnvironment");
+            Type factoryType = typeof(SpatialReferenceEnvironmentClass);
             pSrFactory = (ISpatialReferenceFactory4)Activator.CreateInstance(factoryType);
 
             return pSrFactory.CreateVerticalCoordinateSystem((int)lngVerticalType); 
@@ -662,7 +662,7 @@ public partial class clsGDB
         {
             if (pSrFactory != null)
             {
-                Marshal.ReleaseComObject(pSrFactory);
+                if (Marshal.IsComObject(pSrFactory)) Marshal.ReleaseComObject(pSrFactory);
             }
         }
     }

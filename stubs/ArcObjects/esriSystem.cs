@@ -18,17 +18,19 @@ namespace ESRI.ArcGIS.esriSystem
 
     public class PropertySetClass : IPropertySet, IPersistStream
     {
-        /// <summary>プロパティを JSON にしてストリームに書く</summary>
+        /// <summary>プロパティを JSON にしてストリームに書く (値のオブジェクト、たとえば IName は型ごと書き、読むと同じ型に戻る)</summary>
         public void Save(IStream pstm, int fClearDirty)
         {
-            ((MemoryBlobStreamClass)pstm).Data = System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(m_Props));
+            ((MemoryBlobStreamClass)pstm).Data = System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(m_Props, Persist));
         }
         public void Load(IStream pstm)
         {
             m_Props.Clear();
-            Dictionary<string, object> d = Newtonsoft.Json.JsonConvert.DeserializeObject<Dictionary<string, object>>(System.Text.Encoding.UTF8.GetString(((MemoryBlobStreamClass)pstm).Data));
+            Dictionary<string, object> d = Newtonsoft.Json.JsonConvert.DeserializeObject<Dictionary<string, object>>(System.Text.Encoding.UTF8.GetString(((MemoryBlobStreamClass)pstm).Data), Persist);
             foreach (KeyValuePair<string, object> kv in d) m_Props[kv.Key] = kv.Value;
         }
+        private static readonly Newtonsoft.Json.JsonSerializerSettings Persist = new Newtonsoft.Json.JsonSerializerSettings { TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto };
+        [Newtonsoft.Json.JsonProperty]
         private readonly Dictionary<string, object> m_Props = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         public int Count { get { return m_Props.Count; } }
         public object GetProperty(string name)
