@@ -48,7 +48,7 @@ namespace ESRI.ArcGIS.Geodatabase
         public object get_PixelData(int plane) { return m_Data[plane]; }
         public void set_PixelData(int plane, object value) { m_Data[plane] = (Array)value; }
         public void set_PixelType(int plane, rstPixelType value) { }
-        /// <summary>この値の画素を NoData とする</summary>
+        /// <summary>この値の画素を NoData とする (Write はその画素を書かない)</summary>
         public void Mask(object noDataValue) { NoData = noDataValue; }
     }
 
@@ -84,7 +84,9 @@ namespace ESRI.ArcGIS.Geodatabase
                     {
                         object v = a.GetValue(x, y);
                         bool masked = mask != null && v != null && Convert.ToDouble(v) == Convert.ToDouble(mask);
-                        double? d = v == null || masked || (R.NoData != null && Equals(Convert.ToDouble(v), Convert.ToDouble(R.NoData))) ? (double?)null : Convert.ToDouble(v);
+                        // マスクした値の升は書かない (先に書いた値が残る)
+                        if (masked) continue;
+                        double? d = v == null || (R.NoData != null && Equals(Convert.ToDouble(v), Convert.ToDouble(R.NoData))) ? (double?)null : Convert.ToDouble(v);
                         R.Values[Index(b, x0 + x, y0 + y)] = d;
                     }
             }
