@@ -2,7 +2,7 @@
 //   RunTool                          … ツールの一覧 (名前、表示名、カテゴリ)
 //   RunTool <ツール> <値0> <値1> …   … ParameterInfo、各値を DataType.CreateValue で設定 ("#" は既定値のまま、
 //                                       値テーブルは行を ";"、列を空白で区切る)、検証、同じインスタンスで Execute
-// メッセージと出力パラメータの値をすべて表示し、エラーが報告されたら終了コード 1。
+// メッセージはすべて表示し、エラーが報告されたら終了コード 1。
 using System;
 using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.Geodatabase;
@@ -74,13 +74,6 @@ namespace RunTool
             {
                 IGPMessage m = messages.GetMessage(i);
                 output.WriteLine((m.IsError() ? "ERROR: " : m.IsWarning() ? "WARNING: " : "") + m.Description);
-            }
-            // 出力パラメータの値 (ArcGIS の結果に出るもの)
-            for (int i = 0; i < parameters.Count; i++)
-            {
-                IGPParameter p = (IGPParameter)parameters.get_Element(i);
-                if (p.Direction == esriGPParameterDirection.esriGPParameterDirectionOutput && p.Value != null)
-                    output.WriteLine("出力 " + i + " (" + p.Name + "): " + p.Value.GetAsText());
             }
             return messages.IsError() ? 1 : 0;
         }
