@@ -132,8 +132,9 @@ namespace ESRI.ArcGIS.Geodatabase
         public string Name { get { return System.IO.Path.GetFileName(Path_ ?? ""); } }
         public IWorkspace Workspace { get { return this; } }
         public IName FullName { get { return new WorkspaceNameClass { PathName = Path_, WorkspaceFactoryProgID = FactoryProgID(Factory), ConnectionProperties = m_Props }; } }
-        public bool CanDelete() { return false; }
-        public void Delete() { throw new NotSupportedException(); }
+        public bool CanDelete() { return true; }
+        /// <summary>ワークスペースの中身を消す</summary>
+        public void Delete() { Data.Datasets.Clear(); Save(); }
 
         internal static string FactoryProgID(IWorkspaceFactory f)
         {

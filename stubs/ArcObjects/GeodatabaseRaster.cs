@@ -47,7 +47,8 @@ namespace ESRI.ArcGIS.Geodatabase
         }
         public object get_PixelData(int plane) { return m_Data[plane]; }
         public void set_PixelData(int plane, object value) { m_Data[plane] = (Array)value; }
-        public void set_PixelType(int plane, rstPixelType value) { }
+        internal rstPixelType? PixelType;
+        public void set_PixelType(int plane, rstPixelType value) { PixelType = value; }
         /// <summary>この値の画素を NoData とする (Write はその画素を書かない)</summary>
         public void Mask(object noDataValue) { NoData = noDataValue; }
     }
@@ -73,6 +74,7 @@ namespace ESRI.ArcGIS.Geodatabase
         public void Write(IPnt tlc, IPixelBlock block)
         {
             PixelBlockClass pb = (PixelBlockClass)block;
+            if (pb.PixelType.HasValue) R.PixelType = pb.PixelType.Value;
             int x0 = (int)tlc.X, y0 = (int)tlc.Y;
             Grow(x0 + pb.Width, y0 + pb.Height);
             for (int b = 0; b < R.Bands; b++)

@@ -22,7 +22,12 @@ namespace ESRI.ArcGIS.Geometry
         public void SetZFalseOriginAndUnits(double falseZ, double zUnits) { FalseZ = falseZ; ZUnits = zUnits; }
         public void SetDomain(double xMin, double xMax, double yMin, double yMax) { XMin = xMin; XMax = xMax; YMin = yMin; YMax = yMax; }
         public void SetZDomain(double inZMin, double inZMax) { ZMin = inZMin; ZMax = inZMax; }
-        public void ConstructFromHorizon() { }
+        /// <summary>座標系の範囲 (地理座標系は経緯度全体、投影座標系は原点から 10000 km) をドメインにする</summary>
+        public void ConstructFromHorizon()
+        {
+            if (Kind == "Geographic") SetDomain(-180, 180, -90, 90);
+            else SetDomain(-1e7, 1e7, -1e7, 1e7);
+        }
         public void SetDefaultXYResolution() { m_XYResolution = Kind == "Geographic" ? 1e-9 : 0.0001; }
         public void SetDefaultXYTolerance() { XYTolerance = Kind == "Geographic" ? 8.983152841195215E-09 : 0.001; }
         public void SetMinimumXYTolerance() { XYTolerance = m_XYResolution * 2; }
