@@ -55,7 +55,7 @@ namespace FGDConverter
         }
 
         /// <summary>ファイル ジオデータベースのフィーチャクラスを FGD ファイルに書き出す (フィールド名は取り込みで作られる名前)</summary>
-        public static void Export(string[] args, IGPMessages messages)
+        public static bool Export(string[] args, IGPMessages messages)
         {
             IFeatureWorkspace fws = (IFeatureWorkspace)new FileGDBWorkspaceFactoryClass().OpenFromFile(args[1], 0);
             clsBMapWriter writer = new clsBMapWriter();
@@ -80,7 +80,7 @@ namespace FGDConverter
             p.MetaIDField = "ORGMDID";
             p.GeographicCoordinate = "jgd2000";
             writer.m_parameter = p;
-            writer.BMapWriterMain();
+            return writer.BMapWriterMain();
         }
 
         private static string Arg(string[] args, int i)

@@ -27,43 +27,14 @@ namespace OBVOZO.ArcGIS.Tests
         private static IGPMessages Import(string file, string gdb, bool merge)
         {
             IGPMessages messages = new GPMessagesClass();
-            using (Importer importer = new Importer())
-            {
-                IDEWorkspace workspace = new DEWorkspaceClass();
-                ((IGPValue)workspace).SetAsText(gdb);
-                importer.SetOutputWorkspace(workspace, gdb);
-                importer.IsMerge = merge;
-                importer.AddFile(file);
-                importer.Execute(new TrackCancelClass(), messages);
-            }
+            global::FGDConverter.Program.Import(file, gdb, merge, messages);
             return messages;
         }
 
         private static IGPMessages Write(string gdb, string className, string xml, string schema)
         {
             IGPMessages messages = new GPMessagesClass();
-            clsBMapWriter writer = new clsBMapWriter();
-            writer.m_memory = new clsMemory();
-            writer.m_memory.Message = messages;
-            writer.m_memory.TrackCancel = new TrackCancelClass();
-            clsBMapWriter.WriterParameter p = new clsBMapWriter.WriterParameter();
-            p.featureClassOut = ToolRun.OpenGdb(gdb).OpenFeatureClass(className);
-            p.DataType = "RdEdg";
-            p.OutputFile = xml;
-            p.Schema = schema;
-            p.DataName = "基盤地図情報（道路縁）";
-            p.CreateDate = "2008-04-01";
-            p.MetaID = "fmdid:10-0200";
-            p.IDField = "ID";
-            p.UUIDField = "TFID";
-            p.ExistenceStart = "LFSPANFR";
-            p.ExistenceEnd = "LFSPANTO";
-            p.MaintenanceDate = "DEVDATE";
-            p.MapLevel = "ORGGILVL";
-            p.MetaIDField = "ORGMDID";
-            p.GeographicCoordinate = "jgd2000";
-            writer.m_parameter = p;
-            Assert.True(writer.BMapWriterMain(), Text(messages));
+            Assert.True(global::FGDConverter.Program.Export(new[] { "export", gdb, className, "RdEdg", xml, schema, "基盤地図情報（道路縁）", "2008-04-01", "fmdid:10-0200" }, messages), Text(messages));
             return messages;
         }
 
