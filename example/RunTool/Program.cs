@@ -45,14 +45,18 @@ namespace RunTool
 
             IGPMessages validation;
             IGPFunction2 tool2 = tool as IGPFunction2;
-            if (tool2 != null)
+            try
             {
-                tool2.UpdateParameters(parameters, null);
-                validation = new GPUtilitiesClass().InternalValidate(parameters, parameters, true, false, null);
-                tool2.UpdateMessages(parameters, null, validation);
+                if (tool2 != null)
+                {
+                    tool2.UpdateParameters(parameters, null);
+                    validation = new GPUtilitiesClass().InternalValidate(parameters, parameters, true, false, null);
+                    tool2.UpdateMessages(parameters, null, validation);
+                }
+                else
+                    validation = tool.Validate(parameters, true, null);
             }
-            else
-                validation = tool.Validate(parameters, true, null);
+            catch (Exception ex) { output.WriteLine("ERROR: " + ex.Message); return 1; }
 
             bool failed = false;
             for (int i = 0; validation != null && i < validation.Count; i++)

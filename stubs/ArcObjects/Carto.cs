@@ -41,11 +41,6 @@ namespace ESRI.ArcGIS.Carto
     {
         private string Filename;
         public ILayer Layer { get; set; }
-        public bool IsLayerFile(string file)
-        {
-            try { return File.Exists(file) && JObject.Parse(File.ReadAllText(file))["Type"] != null; }
-            catch (JsonException) { return false; }
-        }
         public void Open(string path)
         {
             if (!File.Exists(path)) throw new System.Runtime.InteropServices.COMException("レイヤ ファイルがありません: " + path);
@@ -99,16 +94,12 @@ namespace ESRI.ArcGIS.Carto
     }
     public class LayerFile : LayerFileClass { }
 
-    public class MapClass : IMap
-    {
-        private readonly List<ILayer> m_Layers = new List<ILayer>();
-        public ILayer get_Layer(int index) { return m_Layers[index]; }
-    }
-
     /// <summary>文字要素: 文字列・記号・位置</summary>
     public class TextElementClass : ITextElement, IElement, ISymbolCollectionElement, IGroupSymbolElement, ITransform2D
     {
-        public void Rotate(IPoint origin, double rotationAngle) { if (Geometry != null) ((ITransform2D)Geometry).Rotate(origin, rotationAngle); if (Symbol != null) Symbol.Angle += rotationAngle * 180 / Math.PI; }
+        public void Rotate(IPoint origin, double rotationAngle) { if (Geometry != null) ((ITransform2D)Geometry).Rotate(origin, rotationAngle); Angle += rotationAngle * 180 / Math.PI; }
+        /// <summary>回転の角度 (度)</summary>
+        internal double Angle;
         public void Move(double dx, double dy) { if (Geometry != null) ((ITransform2D)Geometry).Move(dx, dy); }
         public string Text { get; set; }
         public ITextSymbol Symbol { get; set; }

@@ -13,7 +13,7 @@ namespace ESRI.ArcGIS.DataSourcesGDB
         public override esriWorkspaceType WorkspaceType { get { return esriWorkspaceType.esriLocalDatabaseWorkspace; } }
         internal override string NewPath(string parentDirectory, string name) { return Path.Combine(parentDirectory, name.EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) ? name : name + ".gdb"); }
         internal override string DataFile(string path) { return Path.Combine(path, "workspace.json"); }
-        public override bool IsWorkspace(string fileName) { return fileName.TrimEnd('/', '\\').EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) && File.Exists(DataFile(fileName)); }
+        public override bool IsWorkspace(string fileName) { return fileName.TrimEnd('/', '\\').EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) && Directory.Exists(fileName); }
     }
     public class FileGDBWorkspaceFactory : FileGDBWorkspaceFactoryClass { }
 

@@ -19,7 +19,6 @@ namespace ESRI.ArcGIS.Display
         public object Font { get; set; }
         public double Size { get; set; } = 10;
         public IColor Color { get; set; }
-        public double Angle { get; set; }
         public esriTextHorizontalAlignment HorizontalAlignment { get; set; }
         public esriTextVerticalAlignment VerticalAlignment { get; set; }
         public string Text { get; set; }

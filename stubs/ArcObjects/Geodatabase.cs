@@ -245,7 +245,7 @@ namespace ESRI.ArcGIS.Geodatabase
         public virtual IWorkspace OpenFromFile(string fileName, int hWnd)
         {
             if (!IsWorkspace(fileName)) throw new System.Runtime.InteropServices.COMException("ワークスペースを開けません: " + fileName);
-            return new WorkspaceClass(this, Path.GetFullPath(fileName), DataFile(fileName), WorkspaceType, null, false);
+            return new WorkspaceClass(this, Path.GetFullPath(fileName), DataFile(fileName), WorkspaceType, null, IsFolder);
         }
         public virtual IWorkspace Open(IPropertySet connectionProperties, int hWnd)
         {

@@ -195,7 +195,13 @@ namespace ESRI.ArcGIS.Geodatabase
                 if (!m_ShapeRead) { m_Shape = R == null ? null : GeometryIO.FromData(R.Shape, T.SpatialReference); m_ShapeRead = true; }
                 return m_Shape;
             }
-            set { m_Shape = value; m_ShapeRead = true; }
+            set
+            {
+                GeometryBase g = value as GeometryBase;
+                if (g != null && T.D.ShapeFieldName != null && T.D.ShapeType != g.GeometryType && !(g.IsEmpty))
+                    throw new System.Runtime.InteropServices.COMException("ジオメトリの型がフィーチャクラスと合いません: " + g.GeometryType);
+                m_Shape = value; m_ShapeRead = true;
+            }
         }
         public IGeometry ShapeCopy { get { IGeometry g = Shape; return g == null ? null : (IGeometry)((IClone)g).Clone(); } }
         public IEnvelope Extent { get { IGeometry g = Shape; return g == null ? new EnvelopeClass() : g.Envelope; } }
@@ -214,6 +220,7 @@ namespace ESRI.ArcGIS.Geodatabase
                 if (T.FindField("TextString") >= 0) m_Values["TextString"] = t.Text;
                 if (T.FindField("FontSize") >= 0) m_Values["FontSize"] = t.Size;
                 if (T.FindField("SymbolID") >= 0) m_Values["SymbolID"] = t.SymbolID;
+                if (T.FindField("Angle") >= 0) m_Values["Angle"] = t.Angle;
                 if (T.FindField("FontName") >= 0 && t.FontName != null) m_Values["FontName"] = t.FontName;
             }
         }
@@ -224,9 +231,6 @@ namespace ESRI.ArcGIS.Geodatabase
             foreach (KeyValuePair<string, object> kv in m_Values) target.Values[kv.Key] = kv.Value;
             if (T.D.ShapeFieldName != null && m_ShapeRead)
             {
-                GeometryBase g = m_Shape as GeometryBase;
-                if (g != null && T.D.ShapeType != g.GeometryType && !(g.IsEmpty))
-                    throw new System.Runtime.InteropServices.COMException("ジオメトリの型がフィーチャクラスと合いません: " + g.GeometryType);
                 target.Shape = GeometryIO.ToData(m_Shape);
                 if (target.Shape != null) target.Shape.Z = HasZ();
             }

@@ -112,7 +112,8 @@ namespace ESRI.ArcGIS.Geoprocessing
             {
                 if (m_Props != null) return m_Props;
                 IPropertySet ps = new PropertySetClass();
-                ps.SetProperty("DATABASE", m_Text);
+                // 接続ファイル (.sde) はその中に書かれたフォルダを指す
+                ps.SetProperty("DATABASE", m_Text.EndsWith(".sde", StringComparison.OrdinalIgnoreCase) && File.Exists(m_Text) ? File.ReadAllText(m_Text).Trim() : m_Text);
                 return ps;
             }
             set { m_Props = value; }
@@ -136,7 +137,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             if (int.TryParse(text, out code))
             {
                 SpatialReferenceEnvironmentClass env = new SpatialReferenceEnvironmentClass();
-                SpatialReference = code < 10000 && code != 2443 && (code < 2443 || code > 2461) ? (ISpatialReference)env.CreateGeographicCoordinateSystem(code) : env.CreateProjectedCoordinateSystem(code);
+                SpatialReference = SpatialReferenceEnvironmentClass.IsGeographic(code) ? (ISpatialReference)env.CreateGeographicCoordinateSystem(code) : env.CreateProjectedCoordinateSystem(code);
                 return new GPMessageClass();
             }
             return base.SetAsText(text);

@@ -109,8 +109,9 @@ namespace ESRI.ArcGIS.esriSystem
             {
                 System.IO.Compression.ZipArchiveEntry entry = zip.GetEntry(fileName);
                 if (entry == null) throw new FileNotFoundException(fileName);
-                // 出力先がフォルダならその中にエントリ名で書き出す
-                string target = Directory.Exists(outputFileName) ? Path.Combine(outputFileName, entry.Name) : outputFileName;
+                // 出力先がフォルダならその中にエントリのパスで書き出す
+                string target = Directory.Exists(outputFileName) ? Path.Combine(outputFileName, entry.FullName) : outputFileName;
+                Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(target)));
                 System.IO.Compression.ZipFileExtensions.ExtractToFile(entry, target, true);
             }
         }

@@ -52,8 +52,9 @@ namespace OBVOZO.ArcGIS.Tests
         public void DMtoGeodatabaseWritesEachFilesClassesAndLayerFiles()
         {
             string dir = ToolRun.NewDir();
-            new FileGDBWorkspaceFactoryClass().Create(dir, "out.gdb", null, 0);
+            // README のとおり、出力先は先に作った空の out.gdb フォルダ
             string gdb = Path.Combine(dir, "out.gdb");
+            Directory.CreateDirectory(gdb);
             string lyr = Path.Combine(dir, "lyr");
             Directory.CreateDirectory(lyr);
             string output;
@@ -88,6 +89,7 @@ namespace OBVOZO.ArcGIS.Tests
             IFeature e7 = Features(ws, "dm09LD3522_E7").Single();
             Assert.Equal("サンプル橋", Value(e7, "TextString"));
             Assert.Equal(2, System.Convert.ToInt32(Value(e7, "SymbolID")));   // 縦書き
+            Assert.Equal(30.0, (double)Value(e7, "Angle"), 9);                  // 回転 (度)
 
             // レイヤ ファイル: 種類ごとにクラスを指し、グループはファイルごと
             Assert.Contains("\"dm09LD3522_E1\"", File.ReadAllText(Path.Combine(lyr, "dm09LD3522_E1.lyr")));

@@ -133,6 +133,24 @@ namespace OBVOZO.ArcGIS.Tests
             Assert.Equal(y, p.Y, 6);
         }
 
+        [Fact]
+        public void ShapeOfAnotherTypeInACategoryIsDroppedWithAnError()
+        {
+            // 点のあとに線を持つ分類: 線は形状を設定するところで拒まれ、点のクラスが残る
+            string input = Path.Combine(ToolRun.NewDir(), "in.xml");
+            File.WriteAllText(input, "<G-XML><GeometricFeatureCollection srsName=\"2451#JGD2000\" unit.location=\"m\">"
+                + "<featureMember><GeometricFeature category=\"混在\"><geometry><PointProperty><Point><coordinates>1,2</coordinates></Point></PointProperty></geometry></GeometricFeature></featureMember>"
+                + "<featureMember><GeometricFeature category=\"混在\"><geometry><LineStringProperty><LineString><coordinates>1,2 3,4</coordinates></LineString></LineStringProperty></geometry></GeometricFeature></featureMember>"
+                + "</GeometricFeatureCollection></G-XML>");
+            string gdb = NewGdb();
+            string output;
+            Assert.Equal(1, ToolRun.Run(out output, "GXMLtoGeodatabase", input, gdb));
+            Assert.Contains("ジオメトリの型がフィーチャクラスと合いません", output);
+            IFeatureClass fc = ToolRun.OpenGdb(gdb).OpenFeatureClass("混在");
+            Assert.Equal(esriGeometryType.esriGeometryMultipoint, fc.ShapeType);
+            Assert.Single(Rows(fc));
+        }
+
         /// <summary>空のファイル ジオデータベースを作る</summary>
         private static string NewGdb()
         {

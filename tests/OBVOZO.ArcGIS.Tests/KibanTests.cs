@@ -19,10 +19,10 @@ namespace OBVOZO.ArcGIS.Tests
         [Fact]
         public void ImportFGDGMLMakesOneClassPerFile()
         {
-            // 建築物は ZIP の中に入れて渡す
+            // 建築物は ZIP の中のフォルダに入れて渡す
             string dir = ToolRun.NewDir();
-            Directory.CreateDirectory(Path.Combine(dir, "zip"));
-            File.Copy(ToolRun.Data(BldA), Path.Combine(dir, "zip", Path.GetFileName(BldA)));
+            Directory.CreateDirectory(Path.Combine(dir, "zip", "BldA"));
+            File.Copy(ToolRun.Data(BldA), Path.Combine(dir, "zip", "BldA", Path.GetFileName(BldA)));
             string zip = Path.Combine(dir, "FG-GML-533945-BldA-20161001.zip");
             ZipFile.CreateFromDirectory(Path.Combine(dir, "zip"), zip);
             string gdb = NewGdb();

@@ -36,10 +36,6 @@ Namespace ESRI.ArcGIS.Carto
         Sub Close()
     End Interface
 
-    Public Interface IMap
-        ReadOnly Property Layer(ByVal index As Integer) As ILayer
-    End Interface
-
     Public Interface IElement
         Property Geometry As IGeometry
     End Interface

@@ -45,7 +45,6 @@ Namespace ESRI.ArcGIS.Display
         Property Font As Object
         Property Size As Double
         Property Color As IColor
-        Property Angle As Double
         Property HorizontalAlignment As esriTextHorizontalAlignment
         Property VerticalAlignment As esriTextVerticalAlignment
         Property Text As String
