@@ -145,7 +145,7 @@ Public Class ChisekiExporter
 	''' For each file type listed in htFCs, the mdl*_R writer turns the named table or feature
 	''' class into strOut &amp; "." &amp; the type, e.g. C:\out\A01 with HED_A01 gives C:\out\A01.HED.
 	''' Types missing from htFCs are skipped. The first writer that returns False ends the export
-	''' with False, and the files written before it stay.
+	''' with an exception naming the file type and the table, and the files written before it stay.
 	''' </summary>
 	Public Function ExportEachFile(ByVal strOut As String, ByVal htFCs As Hashtable) As Boolean
 		Dim strTypes() As String = New String() {"HED", "MAP", "PNT", "POL", "ATR", "COS", "UND", "LIN", "TCP", "TXT"}
@@ -198,7 +198,7 @@ Public Class ChisekiExporter
 				Case "TXT"
 					blnRet = GetTXTAttributes(strPath, strFC, CType(m_pWS, IWorkspace))
 			End Select
-			If blnRet = False Then Return False
+			If blnRet = False Then Throw New Exception(strTitles(i) & "(" & strTypes(i) & ")を出力できませんでした" & vbNewLine & "（データ名：" & strFC & "）")
 		Next
 
 		'終了

@@ -46,10 +46,12 @@ Public Module mdlMap
         Dim intM As Integer
         Dim c As Integer
 
-        ' The counters restart and intI, intM start at 0, so a second call overwrites the rows of
-        ' the first.
+        ' The counters and both arrays restart, so nothing of an earlier call (another district)
+        ' is kept.
         mlngRecCount = 0
         mlngMAPmultiRec = 0
+        ReDim mstrMAPField(12, 0)
+        ReDim mstrMAPNField(2, 0)
         Try
 
             For j As Integer = 0 To UBound(AreaName)
@@ -97,14 +99,17 @@ Public Module mdlMap
                                     ' tokens 13 to 16 are read.
                                     Dim intcount As Integer = UBound(tmpList) - 12
                                     For c = 0 To intcount - 1
-                                        ' Trailing tokens alternate. Even offsets go to column 0
-                                        ' (CHOUSAYM) and odd offsets to column 1 (SOKUZUYM), and
-                                        ' both land in row intM, so each later pair overwrites the
-                                        ' earlier one.
+                                        ' Trailing tokens alternate. Each even offset starts a new
+                                        ' date row intM keyed by this sheet's MAPNO, with the token
+                                        ' in column 0 (CHOUSAYM); the odd offset after it goes to
+                                        ' column 1 (SOKUZUYM) of that row.
                                         If c Mod 2 = 0 Then
+                                            ReDim Preserve mstrMAPNField(2, intM)
+                                            mstrMAPNField(2, intM) = mstrMAPField(0, intI)
                                             mstrMAPNField(0, intM) = tmpList(c + 13)
+                                            intM += 1
                                         Else
-                                            mstrMAPNField(1, intM) = tmpList(c + 13)
+                                            mstrMAPNField(1, intM - 1) = tmpList(c + 13)
                                         End If
                                     Next
                                     ' All tokens past column 12 were consumed at i = 13, so the
@@ -114,11 +119,9 @@ Public Module mdlMap
                                 intLine += 1
                             Next
                             intI += 1
-                            intM += 1
-                            ' c is left equal to intcount when the pair loop ends, and CInt rounds
-                            ' half to even, so 1 trailing token adds 0, 3 add 2 and 5 add 2 (2.5
-                            ' rounds to 2).
-                            mlngMAPmultiRec += CInt(c / 2)
+                            ' intM moves on only for date rows, so a sheet without dates gives no
+                            ' row, and a lone last date gives a row of its own.
+                            mlngMAPmultiRec = intM
                         End If
                     Loop
 
@@ -358,8 +361,8 @@ Public Module mdlMap
 
         Dim pRB As IRowBuffer = pTable.CreateRowBuffer
 
-        ' The loop bound is the pair count summed in GetMAPDataFromTxtFile, and each row reads
-        ' mstrMAPNField at the same index as the text line.
+        ' The loop bound is the date row count from GetMAPDataFromTxtFile, and each row carries
+        ' its own sheet's MAPNO in column 2.
         For intRow = 0 To mlngMAPmultiRec - 1
 
             intIndex = pRB.Fields.FindField("CHOUSAYM")

@@ -65,7 +65,7 @@ Public Class ChisekiTests
         Assert.Equal({2210.0, -950.0, 2240.0, -950.0, 2240.0, -980.0, 2210.0, -980.0, 2210.0, -950.0}, Points(pol(0)))
         Assert.Equal(8, Rows(ws, "POL_CHIKU02_LINE").Count)
 
-        Dim map As IRow = Rows(ws, "MAP_CHIKU01").First()
+        Dim map As IRow = Rows(ws, "MAP_CHIKU01")(1)
         Assert.Equal("MAP01", Value(map, "MAPNO"))
         Assert.Equal({2000.0, -1000.0, 2000.0, -900.0, 2100.0, -900.0, 2100.0, -1000.0, 2000.0, -1000.0}, Points(map))
 
@@ -151,9 +151,19 @@ Public Class ChisekiTests
 
     <Fact>
     Public Sub MapLineWithoutDatesGetsNoDateRow()
-        ' CHIKU01.MAP の MAP02 には調査・測図年月がない
+        ' CHIKU01.MAP の 1 行目 MAP02 には調査・測図年月がなく、2 行目 MAP01 にある
         Dim rows As List(Of IRow) = ToolRun.Rows(Import("out.gdb", "false"), "MAP_CHIKU01_N")
-        Assert.Equal({"MAP01"}, rows.Select(Function(r) CStr(Value(r, "KEYFLD"))).ToArray())
+        Assert.Equal({"MAP01 R01.10 R02.03"}, rows.Select(Function(r) Value(r, "KEYFLD") & " " & Value(r, "CHOUSAYM") & " " & Value(r, "SOKUZUYM")).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FailedWriterIsReportedAsError()
+        ' ATR に HED のテーブルを指定すると筆属性情報ファイルは書けない
+        Dim ws As String = Import("out.gdb", "false")
+        Dim output As String = Nothing
+        Assert.Equal(1, Run(output, "Geodatabasetochiseki2000", ws & "/HED_CHIKU01", "#", "#", "#", "HED_CHIKU01", "#", "#", "#", "#", "#", Path.Combine(NewDir(), "CHIKU01")))
+        Assert.Contains("筆属性情報ファイル(ATR)を出力できませんでした", output)
+        Assert.Contains("（データ名：HED_CHIKU01）", output)
     End Sub
 
     <Fact>
