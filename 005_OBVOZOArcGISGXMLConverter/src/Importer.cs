@@ -216,8 +216,7 @@ namespace OBVOZO.ArcGIS.GXMLConverter
                     if (File.Exists(_gxmlFilePath))
                     {
                         // XMLファイルか
-                        string ext = Path.GetExtension(_gxmlFilePath);
-                        // The extension comparison is case-sensitive, so ".XML" is rejected.
+                        string ext = Path.GetExtension(_gxmlFilePath).ToLower();
                         if (ext == ".xml" || ext == ".gxml")
                         {
                             // ファイル名

@@ -14,9 +14,12 @@ namespace OBVOZO.ArcGIS.Tests
         public void GXMLtoGeodatabaseMakesOneClassPerCategory()
         {
             string gdb = NewGdb();
+            // 拡張子が大文字 (.XML) のファイル
+            string input = Path.Combine(ToolRun.NewDir(), "KASEN.XML");
+            File.Copy(ToolRun.Data("gxml/sample.xml"), input);
             string output;
             // 文字列長 100、整数 5 桁、実数 10 桁 (小数部 3 桁)
-            int rc = ToolRun.Run(out output, "GXMLtoGeodatabase", ToolRun.Data("gxml/sample.xml"), gdb, "100", "5", "10", "3");
+            int rc = ToolRun.Run(out output, "GXMLtoGeodatabase", input, gdb, "100", "5", "10", "3");
             Assert.True(rc == 0, output);
 
             IFeatureWorkspace fws = ToolRun.OpenGdb(gdb);
