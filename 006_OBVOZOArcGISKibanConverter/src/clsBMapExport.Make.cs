@@ -456,7 +456,7 @@ namespace OBVOZO.ArcGIS.KibanConverter
 
 					// ワークスペースファクトリ
 					IRasterWorkspace2 pRasterWorkspace;
-					// OutDataType 2 writes IMAGINE .img files into a folder. OutDataType 1 creates
+					// OutDataType 2 writes IMAGINE .img files into a folder. OutDataType 1 and 4 create
 					// a geodatabase raster through IRasterWorkspaceEx. Any other value uses
 					// CreateRasterDataset on the workspace opened from OutiName.
 					if ((m_memory.OutDataType == 2))
@@ -497,7 +497,7 @@ namespace OBVOZO.ArcGIS.KibanConverter
 							//3.Create an empty raster from the raster dataset
 							pRaster = pRasterDataset2.CreateFullRaster();
 						}
-						else if ((m_memory.OutDataType == 1))
+						else if ((m_memory.OutDataType == 1) || (m_memory.OutDataType == 4))
 						{
 							// 出力先ラスタ名の安全な名前を作成
 							string outName = CheckExist2(pRasterWorkspace, pTag + strRasterName);
@@ -588,7 +588,7 @@ namespace OBVOZO.ArcGIS.KibanConverter
 							//3.Create an empty raster from the raster dataset
 							pRaster = pRasterDataset2.CreateFullRaster();
 						}
-						else if ((m_memory.OutDataType == 1))
+						else if ((m_memory.OutDataType == 1) || (m_memory.OutDataType == 4))
 						{
 							// 出力先ラスタ名の安全な名前を作成
 							string outName = CheckExist2(pRasterWorkspace, pTag);

@@ -97,6 +97,20 @@ namespace OBVOZO.ArcGIS.Tests
             Assert.Equal(new float[,] { { 10.5f, 20.5f }, { 11.25f, 21.75f }, { 12f, 22.5f }, { 30.5f, 40.5f }, { 31.25f, 41.75f }, { 32f, 42f } }, v);
         }
 
+        /// <summary>SDE (接続プロパティが指すフォルダ) にも DEM は図郭ごと・結合ともラスタで入る</summary>
+        [Theory]
+        [InlineData("false", "DEM5m標高53394533", 4612)]
+        [InlineData("true", "DEM5m結合", 104020)]
+        public void ImportFGDGMLWritesDEMToSDE(string merge, string name, int code)
+        {
+            string sde = Path.Combine(ToolRun.NewDir(), "out.sde");
+            Directory.CreateDirectory(sde);
+            string output;
+            int rc = ToolRun.Run(out output, "ImportFGDGML", ToolRun.Data(DEM33), sde, merge, merge);
+            Assert.True(rc == 0, output);
+            Assert.Equal(new float[,] { { 10.5f, 20.5f }, { 11.25f, 21.75f }, { 12f, float.NaN } }, ReadRaster(sde, name, code));
+        }
+
         [Fact]
         public void ImportKGGMLMakesTheLayersClass()
         {
@@ -174,7 +188,7 @@ namespace OBVOZO.ArcGIS.Tests
         /// <summary>ラスタを升目 [列, 行] で読む (NoData は NaN)</summary>
         private static float[,] ReadRaster(string gdb, string name, int code)
         {
-            IRasterWorkspaceEx rws = (IRasterWorkspaceEx)new FileGDBWorkspaceFactoryClass().OpenFromFile(gdb, 0);
+            IRasterWorkspaceEx rws = (IRasterWorkspaceEx)(gdb.EndsWith(".sde") ? new SdeWorkspaceFactoryClass() : (IWorkspaceFactory)new FileGDBWorkspaceFactoryClass()).OpenFromFile(gdb, 0);
             IRaster raster = ((IRasterDataset2)rws.OpenRasterDataset(name)).CreateFullRaster();
             IRasterProps props = (IRasterProps)raster;
             Assert.Equal(code, props.SpatialReference.FactoryCode);
