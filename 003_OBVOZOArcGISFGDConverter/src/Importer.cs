@@ -12,7 +12,7 @@ namespace OBVOZO.ArcGIS.FGDConverter
     public class Importer : IDisposable
     {
         private bool _isMerge;
-        public string _geographicCoordinate = "JGD2000";
+        public string _geographicCoordinate;
 
         public string GeographicCoordinate
         {

@@ -1,6 +1,6 @@
 // 003 (OBVOZO.ArcGIS.FGDConverter) の呼び出し側の役だけをする例。
 //   FGDConverter import <FGD ファイル (.xml か .zip)> <出力ジオデータベース> <まとめるか (true/false)>
-//       … Importer: SetOutputWorkspace、IsMerge、AddFile、Execute
+//       … Importer: SetOutputWorkspace、IsMerge、GeographicCoordinate (JGD2000)、AddFile、Execute
 //   FGDConverter export <ジオデータベース> <フィーチャクラス> <データの型 (RdEdg など)> <出力 XML>
 //                       [<スキーマ ("Schema 1.0"/"Schema 3.0")> <データ名> <データ作成年月日> <メタデータID> <メタデータ作成年月日>]
 //       … clsBMapWriter: WriterParameter を埋めて BMapWriterMain ("#" と省略は設定しない)
@@ -49,6 +49,7 @@ namespace FGDConverter
                 ((IGPValue)workspace).SetAsText(gdb);
                 importer.SetOutputWorkspace(workspace, gdb);
                 importer.IsMerge = merge;
+                importer.GeographicCoordinate = "JGD2000";
                 importer.AddFile(file);
                 importer.Execute(new TrackCancelClass(), messages);
             }
