@@ -82,7 +82,6 @@ public class clsAoSymbol
 
         try
         {
-            // If this ProgID is not registered, the type is null and CreateInstance throws.
             Type pMyType = typeof(ESRI.ArcGIS.Framework.StyleGalleryClass);
             pStyleGallery = (IStyleGallery)Activator.CreateInstance(pMyType);
 

@@ -27,8 +27,6 @@ namespace OBVOZO.ArcGIS.GPJPDataCnv
         {
             try
             {
-                // The factory is created from its ProgID at run time, so this only works where
-                // that ArcObjects COM class is registered.
                 Type t = typeof(ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass);
                 IWorkspaceFactory pWorkspaceFactory = (IWorkspaceFactory)Activator.CreateInstance(t);
                 // The second argument is the parent window handle; 0 means no window is given for

@@ -26,7 +26,7 @@ namespace OBVOZO.ArcGIS.GPTool
         {
             //GPUtilitiesオブジェクトを取得
             Type type = typeof(GPUtilitiesClass);
-            // The GPUtilities object is created through its ProgID at construction and is shared
+            // The GPUtilities object is created at construction and is shared
             // by Validate and Execute for the whole life of the instance.
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(type);
         }

@@ -26,7 +26,7 @@ namespace OBVOZO.ArcGIS.GPTool
         {
             //GPUtilitiesオブジェクトを取得
             Type type = typeof(GPUtilitiesClass);
-            // The GPUtilities object is created through its ProgID once per instance and is used
+            // The GPUtilities object is created once per instance and is used
             // by both Validate and Execute.
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(type);
         }
