@@ -38,7 +38,7 @@ namespace OBVOZO.ArcGIS.GPTool
         /// </summary>
         public ChisekiExporterFunction()
         {
-            // GPUtilities is created from its ProgID as a COM object; the finalizer releases it.
+            // GPUtilities is created here; the finalizer releases it.
             Type type = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(type);
 

@@ -29,8 +29,6 @@ namespace OBVOZO.ArcGIS.GPTool
 
         public DMCheckFunction()
         {
-            // GPUtilities is created by ProgID through COM, so this constructor fails if the
-            // ArcGIS geoprocessing library is not registered on the machine.
             Type t = typeof(GPUtilitiesClass);
             m_GPUtilities = (IGPUtilities3)Activator.CreateInstance(t);
         }
