@@ -1230,7 +1230,7 @@ ExitLoop:
         With pSpatFilter
             .Geometry = pFeature.Shape
             .GeometryField = pFClass.ShapeFieldName
-            .SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
+            .SpatialRel = esriSpatialRelEnum.esriSpatialRelWithin
         End With
 
         Dim strNo As String
@@ -1239,9 +1239,9 @@ ExitLoop:
         pF = pFCursor.NextFeature()
 
         If Not pF Is Nothing Then
-            ' Only the first D00 feature the triangle intersects is checked. The triangle is
-            ' written under the current parcel only when that feature's KAKUCHINO equals the
-            ' current one. The comparison is done as integers, so KAKUCHINO must be numeric.
+            ' The D00 feature the triangle lies within is checked. The triangle is written
+            ' under the current parcel only when that feature's KAKUCHINO equals the current
+            ' one. The comparison is done as integers, so KAKUCHINO must be numeric.
             ' Triangles belonging to other parcels are skipped without error.
             If CInt(pF.Value(pF.Fields.FindField("KAKUCHINO"))) = CInt(pFD00.Value(pFD00.Fields.FindField("KAKUCHINO"))) Then
 

@@ -1059,14 +1059,14 @@ Class SIMAImporter
                     If bFlag = True Then
                         Select Case strEachFields(0)
                             Case "B01"
-                                ReDim Preserve strPntNo(i_count)
-                                strPntNo(i_count) = Trim(strEachFields(1))
                                 'A01で格納したフィーチャを点番号で取得
-                                pFeature = m_dcFeatA01(CLng(strEachFields(1)))
+                                m_dcFeatA01.TryGetValue(CLng(strEachFields(1)), pFeature)
                                 If pFeature Is Nothing Then
                                     lngNotFoundCount = lngNotFoundCount + 1
                                 Else
                                     m_blnB01 = True
+                                    ReDim Preserve strPntNo(i_count)
+                                    strPntNo(i_count) = Trim(strEachFields(1))
                                     pPointB01 = CType(pFeature.Shape, IPoint)
                                     ReDim Preserve strPntName(i_count), dblXs(i_count), dblYs(i_count), dblZs(i_count), strDistance(i_count), strWidth(i_count)
                                     strPntName(i_count) = RTrim(CStr(pFeature.Value(pFeature.Fields.FindField("PNTNAME"))))
@@ -1259,8 +1259,8 @@ Class SIMAImporter
         p1stPointArray(0) = New Point
         pB01Point = New Point
 
-        ' One buffer is reused for every parcel, so a field not assigned for a record keeps the
-        ' value from the previous parcel.
+        ' One buffer is reused for every parcel, so each D00 sets every field, an empty one
+        ' included.
         pPointBuffer = pFeatureClass.CreateFeatureBuffer
 
         strDF_Pnt = New System.IO.StreamReader(strSIMFile, System.Text.Encoding.GetEncoding("shift_jis"))
@@ -1292,6 +1292,8 @@ Class SIMAImporter
                             intFldIdx = pPointBuffer.Fields.FindField("CHIBAN")
                             pField = pPointBuffer.Fields.Field(intFldIdx)
                             pPointBuffer.Value(intFldIdx) = UtlString.LeftB(Trim(strValueFields(2)), pField.Length)
+                        Else
+                            pPointBuffer.Value(pPointBuffer.Fields.FindField("CHIBAN")) = ""
                         End If
 
                         '種別
@@ -1557,7 +1559,7 @@ Class SIMAImporter
                         ' order.
                         If bFlgHD00 Then
                             'A01で格納したフィーチャを点番号で取得
-                            pPointD00F = m_dcFeatA01(CLng(strValueFields(1)))
+                            m_dcFeatA01.TryGetValue(CLng(strValueFields(1)), pPointD00F)
                             If Not pPointD00F Is Nothing Then
                                 pB01Point = CType(pPointD00F.Shape, IPoint)
                                 ReDim Preserve dblX(intPntCount), dblY(intPntCount), dblZ(intPntCount)
@@ -1710,6 +1712,8 @@ Class SIMAImporter
 
                         If Not strValueFields(2) = "" Then
                             strB01PntName(point_count) = Trim(strValueFields(2))
+                        Else
+                            strB01PntName(point_count) = ""
                         End If
 
                         If Not strValueFields(3) = "" Then
@@ -1720,6 +1724,8 @@ Class SIMAImporter
 
                         If Not strValueFields(4) = "" Then
                             strB02PntName(point_count) = Trim(strValueFields(4))
+                        Else
+                            strB02PntName(point_count) = ""
                         End If
 
                         If Not strValueFields(5) = "" Then
@@ -1730,15 +1736,17 @@ Class SIMAImporter
 
                         If Not strValueFields(6) = "" Then
                             strC01PntName(point_count) = Trim(strValueFields(6))
+                        Else
+                            strC01PntName(point_count) = ""
                         End If
 
                         ReDim Preserve dblX1(point_count), dblY1(point_count), dblX2(point_count), dblY2(point_count), dblX3(point_count), dblY3(point_count), dblZ1(point_count), dblZ2(point_count), dblZ3(point_count)
 
                         '点Ａ
-                        pFeatureBuf = m_dcFeatA01(lngPosiIDA01(point_count))
-                        pPointCurvD00 = CType(pFeatureBuf.Shape, IPoint)
+                        m_dcFeatA01.TryGetValue(lngPosiIDA01(point_count), pFeatureBuf)
 
                         If Not pFeatureBuf Is Nothing Then
+                            pPointCurvD00 = CType(pFeatureBuf.Shape, IPoint)
                             dblX1(point_count) = pPointCurvD00.X
                             dblY1(point_count) = pPointCurvD00.Y
                             If IsNothing(pPointCurvD00.Z) Or m_WithZ = False Then
@@ -1750,10 +1758,10 @@ Class SIMAImporter
                         End If
 
                         '点Ｂ
-                        pFeatureBuf = m_dcFeatA01(lngPosiIDB01(point_count))
-                        pPointCurvD00 = CType(pFeatureBuf.Shape, IPoint)
+                        m_dcFeatA01.TryGetValue(lngPosiIDB01(point_count), pFeatureBuf)
 
                         If Not pFeatureBuf Is Nothing Then
+                            pPointCurvD00 = CType(pFeatureBuf.Shape, IPoint)
                             dblX2(point_count) = pPointCurvD00.X
                             dblY2(point_count) = pPointCurvD00.Y
                             If IsNothing(pPointCurvD00.Z) Or m_WithZ = False Then
@@ -1765,10 +1773,10 @@ Class SIMAImporter
                         End If
 
                         '点Ｃ
-                        pFeatureBuf = m_dcFeatA01(lngPosiIDC01(point_count))
-                        pPointCurvD00 = CType(pFeatureBuf.Shape, IPoint)
+                        m_dcFeatA01.TryGetValue(lngPosiIDC01(point_count), pFeatureBuf)
 
                         If Not pFeatureBuf Is Nothing Then
+                            pPointCurvD00 = CType(pFeatureBuf.Shape, IPoint)
                             dblX3(point_count) = pPointCurvD00.X
                             dblY3(point_count) = pPointCurvD00.Y
                             If IsNothing(pPointCurvD00.Z) Or m_WithZ = False Then
@@ -2060,7 +2068,7 @@ Class SIMAImporter
                 Case "B01"
                     If bFlg = True Then
 
-                        pFeatureD00F = m_dcFeatA01(CLng(strValueFields(1)))
+                        m_dcFeatA01.TryGetValue(CLng(strValueFields(1)), pFeatureD00F)
 
                         If Not pFeatureD00F Is Nothing Then
 
@@ -2379,8 +2387,8 @@ Class SIMAImporter
         Dim strEachFields() As String
         ' Writes one row per curve. The B01 before a C01 is the from point, and the first B01
         ' after it is the to point. Example: B01,10 / C01,0,30 / B01,11 gives KUBUN 0, RADIUS 30,
-        ' FRMPNTNO 10, TOPNTNO 11. The radius keeps its sign, and the whole file is scanned
-        ' regardless of block type.
+        ' FRMPNTNO 10, TOPNTNO 11. A C01 after the block's last B01 closes the block, and its to
+        ' point is the block's first B01. The radius keeps its sign.
         Dim bFlag As Boolean
         Dim lngB01PntNo As Long
 
@@ -2389,6 +2397,7 @@ Class SIMAImporter
         Dim dblBR As Double
 
         Dim lngC01s As Long, lngC01e As Long
+        Dim lngFirst As Long, bFirst As Boolean
 
         '-------------------------------------------------------
         'レコード(1レコード)毎の RowBuffer インスタンス
@@ -2405,10 +2414,12 @@ Class SIMAImporter
 
 
             Select Case strEachFields(0)
-                Case "B01"
+                Case "D00", "F00"
+                    bFirst = True
+                Case "B01", "D99", "F99"
                     If bFlag = True Then
-                        '直前の点から現在の点までの曲線を書き込む
-                        lngB01PntNo = CLng(Trim(strEachFields(1)))
+                        '直前の点から現在の点（ブロックの終わりでは、ブロックの始点）までの曲線を書き込む
+                        lngB01PntNo = If(strEachFields(0) = "B01", CLng(Trim(strEachFields(1))), lngFirst)
                         pC01RowCur.Value(pTable.FindField("KUBUN")) = CInt(intKubun)
                         pC01RowCur.Value(pTable.FindField("RADIUS")) = CDbl(dblBR)
                         pC01RowCur.Value(pTable.FindField("FRMPNTNO")) = CLng(lngC01s)
@@ -2420,8 +2431,9 @@ Class SIMAImporter
                         bFlag = False
                         ' The to point becomes the from point of any curve that follows.
                         lngC01s = lngB01PntNo
-                    Else
+                    ElseIf strEachFields(0) = "B01" Then
                         lngC01s = CLng(Trim(strEachFields(1)))
+                        If bFirst Then lngFirst = lngC01s : bFirst = False
                     End If
                 Case "C01"
                     bFlag = True

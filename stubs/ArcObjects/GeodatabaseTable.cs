@@ -433,14 +433,30 @@ namespace ESRI.ArcGIS.Geodatabase
         public esriSpatialRelEnum SpatialRel { get; set; } = esriSpatialRelEnum.esriSpatialRelIntersects;
         public esriSearchOrder SearchOrder { get; set; }
 
-        /// <summary>交差: 範囲が重なり、頂点が相手の内側にあるか、辺が交わるか、点が一致する</summary>
+        /// <summary>交差: 範囲が重なり、頂点が相手の内側にあるか、辺が交わるか、点が一致する。
+        /// 内包 (Within): 検索の形の頂点と辺の中点がすべて相手のポリゴンの内側か辺の上にある</summary>
         internal static bool Relates(ISpatialFilter f, IGeometry g)
         {
             if (g == null) return false;
             EnvelopeClass a = (EnvelopeClass)f.Geometry.Envelope, b = (EnvelopeClass)g.Envelope;
             if (!a.Intersects(b)) return false;
             if (f.SpatialRel == esriSpatialRelEnum.esriSpatialRelEnvelopeIntersects) return true;
+            if (f.SpatialRel == esriSpatialRelEnum.esriSpatialRelWithin) return Within(AsArea(f.Geometry), AsArea(g) as PolygonClass);
             return Intersects(AsArea(f.Geometry), AsArea(g)) || Intersects(AsArea(g), AsArea(f.Geometry));
+        }
+
+        private static bool Within(GeometryBase a, PolygonClass b)
+        {
+            if (b == null) return false;
+            List<PointClass[]> eb = Edges(b);
+            IEnumerable<PointClass> pts = a.Vertices().Concat(Edges(a).Select(e => new PointClass { X = (e[0].X + e[1].X) / 2, Y = (e[0].Y + e[1].Y) / 2 }));
+            return pts.All(p => b.Rings.Sum(r => r.Contains(p.X, p.Y) ? 1 : 0) % 2 == 1 || eb.Any(e => OnEdge(p, e[0], e[1])));
+        }
+        private static bool OnEdge(PointClass p, PointClass s, PointClass t)
+        {
+            double len = Math.Sqrt((t.X - s.X) * (t.X - s.X) + (t.Y - s.Y) * (t.Y - s.Y));
+            return Math.Abs((t.X - s.X) * (p.Y - s.Y) - (t.Y - s.Y) * (p.X - s.X)) <= 1e-9 * len
+                && p.X >= Math.Min(s.X, t.X) - 1e-9 && p.X <= Math.Max(s.X, t.X) + 1e-9 && p.Y >= Math.Min(s.Y, t.Y) - 1e-9 && p.Y <= Math.Max(s.Y, t.Y) + 1e-9;
         }
 
         /// <summary>エンベロープは長方形のポリゴンとして比べる</summary>

@@ -6,17 +6,19 @@ Imports Xunit
 
 ''' <summary>
 ''' SIMAtoGeodatabase と GeodatabasetoSIMA (007)。入力は tests/data/sima/sample.sim:
-''' 画地 1 (途中に C01 の小円弧)、画地 2 (三斜 E00…E99)、路線 F00…F99、画地 3 (閉じる C01 の大円弧)、画地 4、構成点のない画地 5
+''' 画地 1 (途中に C01 の小円弧)、画地 2 (三斜 E00…E99)、路線 F00…F99、画地 3 (閉じる C01 の大円弧)、画地 4、構成点のない画地 5。
+''' adjacent.sim: 辺と角を共有する画地 11・12 (三斜つき)、13、地番が空で A01 の点のない点番号 16 (座標なし)・99 を持つ 14、
+''' 路線、閉じる C01 でファイルが終わる画地 15
 ''' </summary>
 Public Class SIMATests
 
     ''' <summary>
-    ''' sample.sim を新しいジオデータベース (接頭語 SIMA、Z あり) へ取り込み、そのパスを返す
+    ''' tests/data/sima の simName を新しいジオデータベース (接頭語 SIMA、Z あり) へ取り込み、そのパスを返す
     ''' </summary>
-    Private Shared Function Import(ByVal wsName As String) As String
+    Private Shared Function Import(ByVal wsName As String, Optional ByVal simName As String = "sample.sim") As String
         Dim ws As String = NewWorkspace(NewDir(), wsName)
         Dim output As String = Nothing
-        Assert.Equal(0, Run(output, "SIMAtoGeodatabase", Data("sima/sample.sim"), ws, "SIMA", "#", "true"))
+        Assert.Equal(0, Run(output, "SIMAtoGeodatabase", Data("sima/" & simName), ws, "SIMA", "#", "true"))
         Assert.Equal("", output)
         Return ws
     End Function
@@ -24,8 +26,8 @@ Public Class SIMATests
     ''' <summary>
     ''' ファイル ジオデータベースへ取り込んで SIMA ファイルへ書き出し、その行を返す
     ''' </summary>
-    Private Shared Function Export() As String()
-        Dim ws As String = Import("out.gdb")
+    Private Shared Function Export(Optional ByVal simName As String = "sample.sim") As String()
+        Dim ws As String = Import("out.gdb", simName)
         Dim sim As String = Path.Combine(NewDir(), "out.sim")
         Dim output As String = Nothing
         Assert.Equal(0, Run(output, "GeodatabasetoSIMA", ws & "/SIMA_A01", "#", "#", "#", "#", "#", sim))
@@ -174,5 +176,34 @@ Public Class SIMATests
         Dim lines() As String = Export()
         Assert.Equal("C01,1,-30", Block(lines, "D00,3")(4))
         Assert.Equal("C01,0,-25", Block(lines, "D00,1")(3))
+    End Sub
+
+    <Fact>
+    Public Sub ImportKeepsEmptyValuesSkipsUnknownPointsAndClosesArcsAtTheFirstPoint()
+        Dim ws As String = Import("out.gdb", "adjacent.sim")
+
+        ' 空の地番 (画地 14) と空の点名は前のレコードの値を引き継がない
+        Assert.Equal({"５０", "５２", "５１", "", "５３"}, Rows(ws, "SIMA_D00").Select(Function(r) CStr(Value(r, "CHIBAN"))).ToArray())
+        Dim e01 As List(Of IRow) = Rows(ws, "SIMA_E01")
+        Assert.Equal({"北東角,,K6", "北東角,K6,"}, e01.Skip(2).Take(2).Select(Function(r) Value(r, "APNTNAME") & "," & Value(r, "BPNTNAME") & "," & Value(r, "CPNTNAME")).ToArray())
+
+        ' A01 の点のない点番号 (16, 99) は構成点にならず、取り込みは続く
+        Assert.Equal(5, CType(Parcel(ws, 14), IPointCollection).PointCount)
+        Assert.Equal({7, 9, 10, 8}, Rows(ws, "SIMA_B01").Where(Function(r) CInt(Value(r, "DFNO")) = 14).Select(Function(r) CInt(Value(r, "PNTNO"))).ToArray())
+        Assert.Equal("16-9-99", Value(e01(4), "APNTNO") & "-" & Value(e01(4), "BPNTNO") & "-" & Value(e01(4), "CPNTNO"))
+
+        ' 最後の B01 の後の C01 (閉じる円弧) の終点はブロックの始点
+        Assert.Equal({-10.0, 22.0, 20.0}, Rows(ws, "SIMA_C01").Select(Function(r) {CDbl(Value(r, "RADIUS")), CDbl(Value(r, "FRMPNTNO")), CDbl(Value(r, "TOPNTNO"))}).Single())
+    End Sub
+
+    <Fact>
+    Public Sub ExportWritesTrianglesUnderTheParcelTheyLieIn()
+        ' 画地 12 の三角形は画地 11 と角や辺を共有しても 12 に書く。空の地番は空のまま書く
+        Dim input() As String = File.ReadAllLines(Data("sima/adjacent.sim"), Encoding.GetEncoding("shift_jis"))
+        Dim lines() As String = Export("adjacent.sim")
+        For Each head As String In {"D00,11", "D00,12"}
+            Assert.Equal(Block(input, head).Where(Function(l) l.StartsWith("E01,")), Block(lines, head).Where(Function(l) l.StartsWith("E01,")))
+        Next
+        Assert.Equal("D00,14,,1", Block(lines, "D00,14")(0))
     End Sub
 End Class
