@@ -32,9 +32,10 @@ namespace ESRI.ArcGIS.DataSourcesGDB
         public override esriWorkspaceType WorkspaceType { get { return esriWorkspaceType.esriRemoteDatabaseWorkspace; } }
         internal override string DataFile(string path) { return Path.Combine(path, "workspace.json"); }
         /// <summary>接続ファイル (.sde) はその中に書かれたフォルダを指す</summary>
+        internal static string Folder(string fileName) { return File.Exists(fileName) ? File.ReadAllText(fileName).Trim() : fileName; }
         public override IWorkspace OpenFromFile(string fileName, int hWnd)
         {
-            string folder = File.Exists(fileName) ? File.ReadAllText(fileName).Trim() : fileName;
+            string folder = Folder(fileName);
             return new WorkspaceClass(this, Path.GetFullPath(folder), DataFile(folder), WorkspaceType, null, true);
         }
         public override IWorkspace Open(IPropertySet connectionProperties, int hWnd)

@@ -112,8 +112,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             {
                 if (m_Props != null) return m_Props;
                 IPropertySet ps = new PropertySetClass();
-                // 接続ファイル (.sde) はその中に書かれたフォルダを指す
-                ps.SetProperty("DATABASE", m_Text.EndsWith(".sde", StringComparison.OrdinalIgnoreCase) && File.Exists(m_Text) ? File.ReadAllText(m_Text).Trim() : m_Text);
+                ps.SetProperty("DATABASE", m_Text.EndsWith(".sde", StringComparison.OrdinalIgnoreCase) ? SdeWorkspaceFactoryClass.Folder(m_Text) : m_Text);
                 return ps;
             }
             set { m_Props = value; }
