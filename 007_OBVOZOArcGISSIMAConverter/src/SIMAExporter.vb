@@ -1230,7 +1230,7 @@ ExitLoop:
         With pSpatFilter
             .Geometry = pFeature.Shape
             .GeometryField = pFClass.ShapeFieldName
-            .SpatialRel = esriSpatialRelEnum.esriSpatialRelWithin
+            .SpatialRel = If(pFCD00.ShapeType = esriGeometryType.esriGeometryPolygon, esriSpatialRelEnum.esriSpatialRelWithin, esriSpatialRelEnum.esriSpatialRelIntersects)
         End With
 
         Dim strNo As String
@@ -1239,7 +1239,8 @@ ExitLoop:
         pF = pFCursor.NextFeature()
 
         If Not pF Is Nothing Then
-            ' The D00 feature the triangle lies within is checked. The triangle is written
+            ' The D00 feature the triangle lies within (for D00 lines, the first one it
+            ' intersects) is checked. The triangle is written
             ' under the current parcel only when that feature's KAKUCHINO equals the current
             ' one. The comparison is done as integers, so KAKUCHINO must be numeric.
             ' Triangles belonging to other parcels are skipped without error.

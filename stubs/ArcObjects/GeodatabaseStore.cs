@@ -45,7 +45,7 @@ namespace ESRI.ArcGIS.Geodatabase
                 file = Path.GetFullPath(file);
                 WorkspaceData d;
                 bool exists = System.IO.File.Exists(file);
-                if (s_Cache.TryGetValue(file, out d) && (d.Dirty || (exists && System.IO.File.GetLastWriteTimeUtc(file) == d.Stamp)))
+                if (s_Cache.TryGetValue(file, out d) && (d.Dirty || !exists || System.IO.File.GetLastWriteTimeUtc(file) == d.Stamp))
                     return d;
                 if (exists)
                     d = JsonConvert.DeserializeObject<WorkspaceData>(System.IO.File.ReadAllText(file), Settings) ?? new WorkspaceData();

@@ -24,13 +24,13 @@ Public Class SIMATests
     End Function
 
     ''' <summary>
-    ''' ファイル ジオデータベースへ取り込んで SIMA ファイルへ書き出し、その行を返す
+    ''' ファイル ジオデータベースへ取り込んで SIMA ファイルへ書き出し (画地は d00、三角形は e01 のクラスから)、その行を返す
     ''' </summary>
-    Private Shared Function Export(Optional ByVal simName As String = "sample.sim") As String()
+    Private Shared Function Export(Optional ByVal simName As String = "sample.sim", Optional ByVal d00 As String = "#", Optional ByVal e01 As String = "#") As String()
         Dim ws As String = Import("out.gdb", simName)
         Dim sim As String = Path.Combine(NewDir(), "out.sim")
         Dim output As String = Nothing
-        Assert.Equal(0, Run(output, "GeodatabasetoSIMA", ws & "/SIMA_A01", "#", "#", "#", "#", "#", sim))
+        Assert.Equal(0, Run(output, "GeodatabasetoSIMA", ws & "/SIMA_A01", d00, e01, "#", "#", "#", sim))
         Assert.Equal("", output)
         Return File.ReadAllLines(sim, Encoding.GetEncoding("shift_jis"))
     End Function
@@ -205,5 +205,13 @@ Public Class SIMATests
             Assert.Equal(Block(input, head).Where(Function(l) l.StartsWith("E01,")), Block(lines, head).Where(Function(l) l.StartsWith("E01,")))
         Next
         Assert.Equal("D00,14,,1", Block(lines, "D00,14")(0))
+    End Sub
+
+    <Fact>
+    Public Sub ExportFromD00LinesWritesTheTrianglesUnderTheirParcel()
+        ' 画地が線 (SIMA_D00_Line) でも、画地 2 の三角形 E00…E99 を画地 2 の下に書く
+        Dim input() As String = File.ReadAllLines(Data("sima/sample.sim"), Encoding.GetEncoding("shift_jis"))
+        Dim lines() As String = Export(d00:="SIMA_D00_Line", e01:="SIMA_E01")
+        Assert.Equal(Block(input, "D00,2").Where(Function(l) l.StartsWith("E0")), Block(lines, "D00,2").Where(Function(l) l.StartsWith("E0")))
     End Sub
 End Class

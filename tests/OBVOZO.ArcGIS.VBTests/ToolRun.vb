@@ -37,10 +37,14 @@ Module ToolRun
     End Function
 
     ''' <summary>
-    ''' フォルダ dir に空のジオデータベース name (.gdb または .mdb) を作り、そのパスを返す
+    ''' フォルダ dir に空のジオデータベース name を作り、そのパスを返す。.gdb は README と同じく空のフォルダ、.mdb はファクトリで作る
     ''' </summary>
     Public Function NewWorkspace(ByVal dir As String, ByVal name As String) As String
-        Factory(name).Create(dir, name, Nothing, 0)
+        If name.EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) Then
+            Directory.CreateDirectory(Path.Combine(dir, name))
+        Else
+            Factory(name).Create(dir, name, Nothing, 0)
+        End If
         Return Path.Combine(dir, name)
     End Function
 
