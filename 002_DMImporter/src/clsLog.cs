@@ -58,7 +58,7 @@ public sealed class clsLog : IDisposable
     /// <param name="type">ãã¬ã¼ã¹ã¤ãã³ãç¨®å¥</param>
     public void WriteLog(string message, TraceEventType type = TraceEventType.Information)
     {
-        appTrace.TraceEvent(type, 0, string.Format("{0} : " + message, System.DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss")));
+        appTrace.TraceEvent(type, 0, string.Format("{0} : {1}", System.DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss"), message));
         // Flushing after every entry keeps the log file current if the process stops.
         appTrace.Flush();
     }
