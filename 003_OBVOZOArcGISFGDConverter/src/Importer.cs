@@ -205,6 +205,7 @@ namespace OBVOZO.ArcGIS.FGDConverter
                     while ((targetXML = enumBSTR.Next()) != null)
                     {
                         string fileName = System.IO.Path.GetFileNameWithoutExtension(targetXML).ToUpper();
+                        if (fileName.Substring(0, 7) != "FG-JPS-") continue;
                         foreach (CheckList listValue in CheckListValues)
                         {
                             if (fileName.IndexOf(listValue.Type.ToUpper()) > 0)

@@ -23,6 +23,8 @@ namespace OBVOZO.ArcGIS.Tests
             string dir = ToolRun.NewDir();
             Directory.CreateDirectory(Path.Combine(dir, "zip", "BldA"));
             File.Copy(ToolRun.Data(BldA), Path.Combine(dir, "zip", "BldA", Path.GetFileName(BldA)));
+            // 接頭辞のない項目は名前にレイヤ名があっても数えない
+            File.WriteAllText(Path.Combine(dir, "zip", "BldA", "readme-BldA.txt"), "");
             string zip = Path.Combine(dir, "FG-GML-533945-BldA-20161001.zip");
             ZipFile.CreateFromDirectory(Path.Combine(dir, "zip"), zip);
             string gdb = NewGdb();
