@@ -39,6 +39,8 @@ namespace OBVOZO.ArcGIS.FGDConverter
                 {
                     // 出力レイヤ数をクリア
                     ExportCnt = 0;
+                    // 前回実行時のラスタワークスペースをクリア
+                    pRFWS = null;
                     // 処理結果
                     bool Fresult = true;
                     // 処理済みのDEMタグ

@@ -40,6 +40,8 @@ namespace OBVOZO.ArcGIS.KibanConverter
 				using (ComReleaser pComReleaser = new ComReleaser())
 				{
 	                ExportCnt = 0;
+					//前回実行時のラスタワークスペースをクリア
+					m_RFWS = null;
 				
 					//処理用正常・異常フラグ
 					bolFlg	= true;
