@@ -556,6 +556,7 @@ namespace OBVOZO.ArcGIS.FGDConverter
                 // Recycling cursor: the feature object is reused on each NextFeature, so nothing
                 // may keep a reference to pFeature past one iteration.
                 IFeatureCursor fCursor = featureClass.Search(null, true);
+                comReleaser.ManageLifetime(fCursor);
                 IFeature pFeature;
                 XMLConfig lstMemory = getMemory(this.m_parameter.DataType);
                 // The common entry holds the tag list shared by all feature types; a tag name
@@ -1301,7 +1302,7 @@ namespace OBVOZO.ArcGIS.FGDConverter
                     // been written under that tag for points.
                     if (strFld != null && strFld.ToLower() != "pos" && featureClass.FindField(strFld) > 0)
                     {
-                        strBasText += "<" + strTag + ">" + feature.get_Value(featureClass.FindField(strFld)).ToString();
+                        strBasText += "<" + strTag + ">" + System.Security.SecurityElement.Escape(feature.get_Value(featureClass.FindField(strFld)).ToString());
                         strBasText += "</" + strTag + ">";
                         strBasText += System.Environment.NewLine;
                     }

@@ -82,6 +82,11 @@ namespace OBVOZO.ArcGIS.Tests
             Assert.Equal("2008-04-01", f.get_Value(fc.FindField("LFSPANFR")));
             Assert.Equal("2500", f.get_Value(fc.FindField("ORGGILVL")));
             Assert.Equal("表示", f.get_Value(fc.FindField("VIS")));
+            // 名称の & と < は文字のまま書き出して読み戻す
+            f = fc.GetFeature(2);
+            f.set_Value(fc.FindField("NAME"), "中央&<通り>");
+            f.Store();
+            rows[1][3] = "中央&<通り>";
 
             // 書き出した FGD ファイル (Shift_JIS)
             string xml = Path.Combine(ToolRun.NewDir(), "FG-JPS-533945-RdEdg-20080401-0001.xml");
@@ -105,7 +110,7 @@ namespace OBVOZO.ArcGIS.Tests
             Assert.Equal("fguuid:jgd2000.bl", ((XmlElement)e.SelectSingleNode("f:loc/jps:CRS", ns)).GetAttribute("uuidref"));
             Assert.Equal(new[] { "35.702 139.664", "35.7025 139.6648" },
                 e.SelectNodes("f:loc/jps:segment/jps:GM_LineString/jps:controlPoint/jps:column", ns).Cast<XmlNode>().Select(n => n.InnerText).ToArray());
-            Assert.Equal(new[] { "庭園路等", "中央通り", "都道府県" },
+            Assert.Equal(new[] { "庭園路等", "中央&<通り>", "都道府県" },
                 new[] { "type", "name", "admOffice" }.Select(t => e.SelectSingleNode("f:" + t, ns).InnerText).ToArray());
 
             // 書き出したファイルを取り込み直すと同じフィーチャ (なかった名称は空文字列で書かれる)
