@@ -135,7 +135,7 @@ namespace OBVOZO.ArcGIS.FGDConverter
                 this.m_manager.Add(config);
 
                 // DEMPt
-                config = new XMLConfig("DEMPt", esriGeometryType.esriGeometryPolyline, "DEM構成点");
+                config = new XMLConfig("DEMPt", esriGeometryType.esriGeometryPoint, "DEM構成点");
                 config.Add(new FieldConfig("type", "DEM種別", esriFieldType.esriFieldTypeString, 50));
                 config.Add(new FieldConfig("alti", "標高値", esriFieldType.esriFieldTypeString, 50));
                 this.m_manager.Add(config);
