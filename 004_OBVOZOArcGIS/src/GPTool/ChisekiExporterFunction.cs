@@ -255,6 +255,7 @@ namespace OBVOZO.ArcGIS.GPTool
                             // Returns at once, so the other parameters keep their previous
                             // domains.
                             pMessages.ReplaceError(0, -1, "パーソナルジオデータベースは使用できません:" + pWorkspace.PathName);
+                            m_strHED = "";
                             return pMessages;
                         }
                     }
@@ -391,7 +392,7 @@ namespace OBVOZO.ArcGIS.GPTool
             {
                 // An existing output file is reported as an error, which stops the tool from
                 // running and overwriting it.
-                message.AddError(-1, "「出力ファイル名」に既存ファイルが指定されています");
+                message.ReplaceError(10, -1, "「出力ファイル名」に既存ファイルが指定されています");
                 return message;
             }
 
