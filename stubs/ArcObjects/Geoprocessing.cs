@@ -370,6 +370,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         public void AddMessage(string message) { m_Items.Add(new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeInformative, Description = message }); }
         public void AddWarning(string message) { m_Items.Add(new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeWarning, Description = message }); }
         public void AddError(int errorCode, string message) { m_Items.Add(new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeError, ErrorCode = errorCode, Description = message }); }
+        public void AddMessages(IGPMessages messages) { for (int i = 0; i < messages.Count; i++) m_Items.Add(messages.GetMessage(i)); }
         private void Put(int index, IGPMessage m) { while (m_Items.Count <= index) m_Items.Add(new GPMessageClass()); m_Items[index] = m; }
         public void ReplaceError(int index, int errorCode, string message) { Put(index, new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeError, ErrorCode = errorCode, Description = message }); }
         public void ReplaceWarning(int index, string message) { Put(index, new GPMessageClass { Type = esriGPMessageType.esriGPMessageTypeWarning, Description = message }); }

@@ -410,10 +410,14 @@ namespace OBVOZO.ArcGIS.GPTool
         {
             // 入力パラメータの検証
             IGPMessages pInternalValidate = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, false, false, envMgr) ;
-            // Execute runs internal validation again and returns without a message if it fails;
+            // Execute runs internal validation again and returns with its messages if it fails;
             // the domain setup from Validate is not repeated here.
             IGPMessage pMsg = (IGPMessage)pInternalValidate;
-            if (pMsg.IsError()) return;
+            if (pMsg.IsError())
+            {
+                message.AddMessages(pInternalValidate);
+                return;
+            }
             try
             {
                 // Get parameters

@@ -356,6 +356,7 @@ namespace OBVOZO.ArcGIS.GPTool
             IGPMessage pInternalVal2 = (IGPMessage)pInternalVal;
             if (pInternalVal2.IsError())
             {
+                message.AddMessages(pInternalVal);
                 return;
             }
 

@@ -435,11 +435,15 @@ namespace OBVOZO.ArcGIS.GPTool
 
         public void Execute(IArray paramvalues, ITrackCancel TrackCancel, IGPEnvironmentManager envMgr, IGPMessages message)
         {
-            // Execute validates again without updating values; on error it returns without adding
-            // any message of its own.
+            // Execute validates again without updating values; on error it returns with the
+            // validation messages.
             IGPMessages validateMessages = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, false, false, envMgr);
             IGPMessage validateMessage = (IGPMessage)validateMessages;
-            if (validateMessage.IsError()) return;
+            if (validateMessage.IsError())
+            {
+                message.AddMessages(validateMessages);
+                return;
+            }
 
             try
             {

@@ -249,7 +249,11 @@ namespace OBVOZO.ArcGIS.GPTool
             // tool validation
             IGPMessages retMsgs = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, false, false, envMgr);
             IGPMessage retIGPMsg = (IGPMessage)retMsgs;
-            if (retIGPMsg.IsError()) return;
+            if (retIGPMsg.IsError())
+            {
+                message.AddMessages(retMsgs);
+                return;
+            }
             try
             {
                 // GXML 2 Geodatabase

@@ -274,7 +274,10 @@ namespace OBVOZO.ArcGIS.GPTool
             IGPMessages errmessage = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, false, false, envMgr);
             IGPMessage errmessage2 = (IGPMessage)errmessage;
             if (errmessage2.IsError())
+            {
+                message.AddMessages(errmessage);
                 return;
+            }
 
             try
             {

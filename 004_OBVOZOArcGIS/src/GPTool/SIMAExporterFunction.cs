@@ -374,9 +374,13 @@ namespace OBVOZO.ArcGIS.GPTool
             pEvalMsgs = m_GPUtilities.InternalValidate(m_Parameters,
                        paramvalues, false, false, envMgr);
             IGPMessage pEvalMsg = (IGPMessage)pEvalMsgs;
-            // Execute stops silently when internal validation fails; the errors are not copied
-            // into the message object.
-            if (pEvalMsg.IsError()) return;
+            // Execute stops when internal validation fails; the errors are copied into the
+            // message object.
+            if (pEvalMsg.IsError())
+            {
+                message.AddMessages(pEvalMsgs);
+                return;
+            }
 
             try
             {

@@ -194,7 +194,11 @@ namespace OBVOZO.ArcGIS.GPTool
             IGPMessage messageValidate = (IGPMessage)valMessages;
 
             // Validateでエラーならば、処理終了
-            if (messageValidate.IsError()) return;
+            if (messageValidate.IsError())
+            {
+                message.AddMessages(valMessages);
+                return;
+            }
 
             try
             {

@@ -569,6 +569,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Sub AddMessage(ByVal message As String)
         Sub AddWarning(ByVal message As String)
         Sub AddError(ByVal errorCode As Integer, ByVal message As String)
+        Sub AddMessages(ByVal messages As IGPMessages)
         Sub ReplaceError(ByVal index As Integer, ByVal errorCode As Integer, ByVal message As String)
         Sub ReplaceWarning(ByVal index As Integer, ByVal message As String)
         Sub Replace(ByVal index As Integer, ByVal message As IGPMessage)
