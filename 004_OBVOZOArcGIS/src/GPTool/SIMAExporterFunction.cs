@@ -196,6 +196,7 @@ namespace OBVOZO.ArcGIS.GPTool
                         {
                             // Returning here skips InternalValidate, so the error on parameter 0
                             // is the only message shown.
+                            m_strA01 = "";
                             validateMsgs.ReplaceError(0, -1, "パーソナルジオデータベースは使用できません:" + pInWorkspace.PathName);
                             return validateMsgs;
                         }
