@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.IO;
+using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.Geodatabase;
 using ESRI.ArcGIS.Geoprocessing;
 using OBVOZO.ArcGIS.GPTool;
@@ -36,6 +37,26 @@ namespace OBVOZO.ArcGIS.Tests
             int rc = ToolRun.Run(out output, "SIMAtoGeodatabase", Path.Combine(dir, "none.sim"), Path.Combine(dir, "out.gdb"));
             Assert.Equal(1, rc);
             Assert.Contains("ERROR: パラメータ 0", output);
+        }
+
+        /// <summary>検証を経ずに Execute が呼ばれても、検証のエラーを実行のメッセージに返す</summary>
+        [Theory]
+        [InlineData("DMtoGeodatabase")]
+        [InlineData("GXMLtoGeodatabase")]
+        [InlineData("SIMAtoGeodatabase")]
+        [InlineData("GeodatabasetoSIMA")]
+        [InlineData("SXFtoGeodatabase")]
+        [InlineData("ExporttoSXF")]
+        [InlineData("chiseki2000toGeodatabase")]
+        [InlineData("Geodatabasetochiseki2000")]
+        [InlineData("ImportFGDGML")]
+        [InlineData("ImportKGGML")]
+        public void ExecuteWithoutValuesReportsTheValidationErrors(string name)
+        {
+            IGPFunction tool = new GPFunctionFactory().GetFunction(name);
+            IGPMessages messages = new GPMessagesClass();
+            tool.Execute(tool.ParameterInfo, new TrackCancelClass(), null, messages);
+            Assert.True(messages.IsError());
         }
 
         [Fact]

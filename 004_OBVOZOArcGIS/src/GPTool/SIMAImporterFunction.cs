@@ -307,12 +307,14 @@ namespace OBVOZO.ArcGIS.GPTool
 		{
 
 			// Parameters are validated again at run time, because Execute can be called without
-			// the dialog. Any error stops the run silently, since the messages are not copied to
-			// the output.
+			// the dialog. Any error stops the run, and the messages are copied to the output.
 			IGPMessages returnMsg		= m_GPUtilities.InternalValidate(m_Parameters, paramvalues, false, false, envMgr);
 			IGPMessage errMsg			= returnMsg as IGPMessage;
 			if(errMsg.IsError())
+			{
+				message.AddMessages(returnMsg);
 				return;
+			}
 
 			try
 			{
