@@ -27,9 +27,9 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 					}
 					else
 					{
-						// The plane number is the factory code minus 2444, so code 2452 gives "JGD
-						// 2000 / 8 (X, Y)".
-						SpatialRefernce2StringRet = "JGD 2000 / " + (EPSGCode - 2444) + " (X, Y)";
+						// The plane number is the factory code minus 2442, so code 2452 gives "JGD
+						// 2000 / 10 (X, Y)".
+						SpatialRefernce2StringRet = "JGD 2000 / " + (EPSGCode - 2442) + " (X, Y)";
 					}
 				}
 				else
