@@ -213,6 +213,11 @@ namespace OBVOZO.ArcGIS.KibanConverter
                     while ((itemName = itemNames.Next()) != null)
                     {
                         file = Path.GetFileNameWithoutExtension(itemName).ToUpper();
+                        if (!(file.StartsWith("FG-GML-")
+                            || file.StartsWith("DKG-GML-")
+                            || file.StartsWith("KKG-GML-")
+                            || file.StartsWith("DKGNI-GML-")))
+                            continue;
                         foreach (KeyValuePair<string, string> layer in Const.CheckListValues)
                         {
                             if (file.IndexOf(layer.Key.ToUpper()) > 0)
