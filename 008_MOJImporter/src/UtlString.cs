@@ -24,8 +24,8 @@ internal class UtlString
 		jisBytes[head++] = 0x1B;
 		jisBytes[head++] = 0x28;	// ASCII : ESC ( B
 		jisBytes[head++] = 0x42;
-		// The Shift_JIS bytes are decoded as if they were the body of a JIS X 0208 run.
-		return jis.GetString(jisBytes);
+		// The text is encoded to ISO-2022-JP and decoded back with the same encoding.
+		return jis.GetString(jis.GetBytes(str));
 	}
 
 	public static short ToSht(string str)
