@@ -255,6 +255,7 @@ namespace OBVOZO.ArcGIS.GPTool
                             // Returns at once, so the other parameters keep their previous
                             // domains.
                             pMessages.ReplaceError(0, -1, "パーソナルジオデータベースは使用できません:" + pWorkspace.PathName);
+                            m_strHED = "";
                             return pMessages;
                         }
                     }
@@ -391,7 +392,7 @@ namespace OBVOZO.ArcGIS.GPTool
             {
                 // An existing output file is reported as an error, which stops the tool from
                 // running and overwriting it.
-                message.AddError(-1, "「出力ファイル名」に既存ファイルが指定されています");
+                message.ReplaceError(10, -1, "「出力ファイル名」に既存ファイルが指定されています");
                 return message;
             }
 
@@ -409,10 +410,14 @@ namespace OBVOZO.ArcGIS.GPTool
         {
             // 入力パラメータの検証
             IGPMessages pInternalValidate = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, false, false, envMgr) ;
-            // Execute runs internal validation again and returns without a message if it fails;
+            // Execute runs internal validation again and returns with its messages if it fails;
             // the domain setup from Validate is not repeated here.
             IGPMessage pMsg = (IGPMessage)pInternalValidate;
-            if (pMsg.IsError()) return;
+            if (pMsg.IsError())
+            {
+                message.AddMessages(pInternalValidate);
+                return;
+            }
             try
             {
                 // Get parameters

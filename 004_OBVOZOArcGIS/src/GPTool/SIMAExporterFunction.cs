@@ -196,6 +196,7 @@ namespace OBVOZO.ArcGIS.GPTool
                         {
                             // Returning here skips InternalValidate, so the error on parameter 0
                             // is the only message shown.
+                            m_strA01 = "";
                             validateMsgs.ReplaceError(0, -1, "パーソナルジオデータベースは使用できません:" + pInWorkspace.PathName);
                             return validateMsgs;
                         }
@@ -374,9 +375,13 @@ namespace OBVOZO.ArcGIS.GPTool
             pEvalMsgs = m_GPUtilities.InternalValidate(m_Parameters,
                        paramvalues, false, false, envMgr);
             IGPMessage pEvalMsg = (IGPMessage)pEvalMsgs;
-            // Execute stops silently when internal validation fails; the errors are not copied
-            // into the message object.
-            if (pEvalMsg.IsError()) return;
+            // Execute stops when internal validation fails; the errors are copied into the
+            // message object.
+            if (pEvalMsg.IsError())
+            {
+                message.AddMessages(pEvalMsgs);
+                return;
+            }
 
             try
             {
