@@ -71,12 +71,12 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 			try
 			{
 				ISpatialReferenceFactory2 SpatialRefFactory = new SpatialReferenceEnvironment();
-				string strCRS = SpRefStr.Trim().ToUpper().ToString();
+				string strCRS = SpRefStr.Trim().ToUpper();
 				// A leading digit means a factory code. It is tried as geographic first, then as
 				// projected.
 				if (strCRS[0] >= '0' && strCRS[0] <= '9')
 				{
-					int iCode = (int)(double)Microsoft.VisualBasic.Conversion.Val(strCRS);
+					int iCode = (int)Microsoft.VisualBasic.Conversion.Val(strCRS);
 					try
 					{
 						pSpatialRefernce = SpatialRefFactory.CreateGeographicCoordinateSystem(iCode);
@@ -105,7 +105,7 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 					// and "N" select a UTM zone.
 					if (strCRS.IndexOf("X", iCS) >0 && strCRS.IndexOf("Y", iCS) >0)
 					{
-						int numc = (int)(double)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
+						int numc = (int)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
 						if (numc >= 1 && numc <= 19)
 						{
 							// Planes 1 to 19 map onto consecutive enum values, so plane 3 is Plane
@@ -115,7 +115,7 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 					}
 					else if (strCRS.IndexOf("E", iCS) > 0 && strCRS.IndexOf("N", iCS) > 0)
 					{
-						int numc = (int)(double)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
+						int numc = (int)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
 						if ( numc >= 51 && numc <= 56)
 						{
 							pSpatialRefernce = SpatialRefFactory.CreateProjectedCoordinateSystem((int)(esriSRProjCS2Type.esriSRProjCS_Tokyo_UTM_zone_51N) + numc - 51);
@@ -132,7 +132,7 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 					int iCS = strCRS.IndexOf("/", 7) + 1;
 					if (strCRS.IndexOf("X", iCS) > 0 && strCRS.IndexOf("Y", iCS) > 0)
 					{
-						int numc = (int)(double)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
+						int numc = (int)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
 						if (numc >= 1 && numc <= 19)
 						{
 							pSpatialRefernce = SpatialRefFactory.CreateProjectedCoordinateSystem((int)(esriSRProjCS4Type.esriSRProjCS_JGD2000_Japan_Plane_I) + numc - 1);
@@ -140,7 +140,7 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 					}
 					else if (strCRS.IndexOf("E", iCS) > 0 && strCRS.IndexOf("N", iCS) > 0)
 					{
-						int numc = (int)(double)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
+						int numc = (int)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
 						if (numc >= 51 && numc <= 55)
 						{
 							// UTM 51N to 55N use the consecutive codes 3097 to 3101, and zone 56
@@ -163,7 +163,7 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 					int iCS = strCRS.IndexOf("/", 5) + 1;
 					if (strCRS.IndexOf("E", iCS) > 0 && strCRS.IndexOf("N", iCS) > 0)
 					{
-						int numc = (int)(double)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
+						int numc = (int)Microsoft.VisualBasic.Conversion.Val(strCRS.Substring(iCS));
 						if (numc >= 51 && numc <= 56)
 						{
 							pSpatialRefernce = SpatialRefFactory.CreateProjectedCoordinateSystem((int)(esriSRProjCSType.esriSRProjCS_WGS1984UTM_51N) + numc - 51);
