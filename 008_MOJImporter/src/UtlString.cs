@@ -8,22 +8,6 @@ internal class UtlString
 	public static string ToIso2022Jp(string str) 
 	{
 		System.Text.Encoding jis = System.Text.Encoding.GetEncoding("iso-2022-jp");
-		System.Text.Encoding sjis = System.Text.Encoding.GetEncoding("shift_jis");
-		byte[] bytes = sjis.GetBytes(str);
-		int head = 0;
-		// Six extra bytes hold the two 3-byte escape sequences. For example, 2 Shift_JIS bytes
-		// give an 8-byte buffer.
-		byte[] jisBytes = new byte[bytes.Length + 6];
-		jisBytes[head++] = 0x1B;
-		jisBytes[head++] = 0x24; // JIS X 0208-1983 : ESC $ B
-		jisBytes[head++] = 0x42;
-		foreach (byte b in bytes) 
-		{
-			jisBytes[head++] = b;
-		}
-		jisBytes[head++] = 0x1B;
-		jisBytes[head++] = 0x28;	// ASCII : ESC ( B
-		jisBytes[head++] = 0x42;
 		// The text is encoded to ISO-2022-JP and decoded back with the same encoding.
 		return jis.GetString(jis.GetBytes(str));
 	}
