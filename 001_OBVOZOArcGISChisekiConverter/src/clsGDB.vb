@@ -819,18 +819,19 @@ Class clsGDB
             pFlCs = pFC.Search(Nothing, True)
             pF = pFlCs.NextFeature
             dblSize = 0
-            lngC = 1
+            lngC = 0
 
             Do Until pF Is Nothing
                 ' Each feature adds the mean of its padded extent, which is (height + width) / 2 +
-                ' 10. lngC starts at 1 and is bumped once per feature, so the divisor is always
-                ' the feature count plus one.
+                ' 10. lngC starts at 0 and is bumped once per feature, so the divisor is the
+                ' feature count.
                 dblSize += ((pF.Extent.Height + 10 + pF.Extent.Width + 10) / 2)
                 pF = pFlCs.NextFeature
                 lngC += 1
             Loop
+            If System.Runtime.InteropServices.Marshal.IsComObject(pFlCs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFlCs)
             'セルサイズを小さくするためと、ArcObjectsサンプルに精度に関する記述あり
-            Return Math.Round(dblSize / lngC * 3, 2)
+            Return Math.Round(dblSize / Math.Max(lngC, 1) * 3, 2)
         Catch ex As System.Runtime.InteropServices.COMException
             Throw
         Catch ex As Exception
