@@ -258,9 +258,9 @@ Friend Class clsGDBElm
                     pTmpFCursor.DeleteFeature()
                     pTmpFeat = pTmpFCursor.NextFeature
                 Loop
-                ReleaseComObject(pTmpFCursor)
-                pTmpFCursor = Nothing
             End If
+            ReleaseComObject(pTmpFCursor)
+            pTmpFCursor = Nothing
             ' Rebuilds the buffer and working cursor with the type in use before clearing.
             Return SetFC(m_pFC, m_pCursorType)
 
@@ -284,12 +284,14 @@ Friend Class clsGDBElm
             ' Text size follows the map scale rather than staying fixed on screen.
             pTxtElm.ScaleText = True
             Dim pEnc As Encoding = Encoding.GetEncoding("shift_jis")
-            ' Text longer than 254 Shift_JIS bytes is cut to its first 254 bytes; for example a
-            ' 300-byte label keeps 254.
+            ' Text longer than 254 Shift_JIS bytes is cut to at most its first 254 bytes without
+            ' splitting a character; for example a 300-byte label keeps 254 or 253.
             Dim int As Integer = pEnc.GetByteCount(stPrm.strText)
             If int > 254 Then
                 Dim strBytes As Byte() = pEnc.GetBytes(stPrm.strText)
-                stPrm.strText = pEnc.GetString(strBytes, 0, 254)
+                Dim intCut As Integer = 254
+                If Not pEnc.GetString(strBytes).StartsWith(pEnc.GetString(strBytes, 0, intCut), StringComparison.Ordinal) Then intCut = 253
+                stPrm.strText = pEnc.GetString(strBytes, 0, intCut)
             End If
 
             pTxtElm.Text = stPrm.strText
@@ -377,6 +379,10 @@ Friend Class clsGDBElm
             m_pSFilter.SpatialRel = enmSpaType
             m_pSFilter.WhereClause = strSql
 
+            If Not m_pFCursor Is Nothing Then
+                ReleaseComObject(m_pFCursor)
+                m_pFCursor = Nothing
+            End If
             If enmCursorType = CursorType.UPDATE Then
                 m_pFCursor = m_pFC.Update(m_pSFilter, False)
             Else
@@ -406,6 +412,10 @@ Friend Class clsGDBElm
             If enmCursorType = CursorType.INSERT Then Return False
 
             m_pQFilter.WhereClause = strSql
+            If Not m_pFCursor Is Nothing Then
+                ReleaseComObject(m_pFCursor)
+                m_pFCursor = Nothing
+            End If
             If enmCursorType = CursorType.UPDATE Then
                 m_pFCursor = m_pFC.Update(m_pQFilter, False)
             Else
@@ -465,6 +475,10 @@ Friend Class clsGDBElm
             pTmpTS.Sort(Nothing)
             ' GetFeature then walks the features in sorted order; m_pCursorType is not changed
             ' here.
+            If Not m_pFCursor Is Nothing Then
+                ReleaseComObject(m_pFCursor)
+                m_pFCursor = Nothing
+            End If
             m_pFCursor = pTmpTS.Rows
 
             Return True
