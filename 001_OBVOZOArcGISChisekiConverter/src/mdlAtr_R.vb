@@ -53,12 +53,12 @@ Module mdlAtr_R
         Dim _KEYIdx2 As Integer
         Dim _MAPNOIdx2 As Integer
         Dim _NUMMAPSIdx1 As Integer
-        ' These indexes come from the first row of each cursor and are reused for every later row
+        ' These indexes come from the field list of each table and are reused for every row
         ' of the same table.
-        _KEYIdx1 = pRowT.Fields.FindField("KEYFLD")
-        _KEYIdx2 = pRowTN.Fields.FindField("KEYFLD")
-        _MAPNOIdx2 = pRowTN.Fields.FindField("MAPNO")
-        _NUMMAPSIdx1 = pRowT.Fields.FindField("NUMMAPS")
+        _KEYIdx1 = pTableT.Fields.FindField("KEYFLD")
+        _KEYIdx2 = pTableTN.Fields.FindField("KEYFLD")
+        _MAPNOIdx2 = pTableTN.Fields.FindField("MAPNO")
+        _NUMMAPSIdx1 = pTableT.Fields.FindField("NUMMAPS")
         ' A missing key, map number or count field returns False before the output file is
         ' created.
         If _KEYIdx1 = -1 Or _KEYIdx2 = -1 Or _MAPNOIdx2 = -1 Or _NUMMAPSIdx1 = -1 Then
@@ -72,6 +72,7 @@ Module mdlAtr_R
         'VB-ADD-20150115 ++++
         '[地番]地番テーブルを１行ずつ読む
         fs = New StreamWriter(strPath, False, Encoding.GetEncoding("shift_jis"))
+        Try
         Do Until pRowT Is Nothing
             strLineBuffer = ""
             'ATR_D GT_D
@@ -204,8 +205,10 @@ Module mdlAtr_R
             strLineBuffer = ""
             'ＡＴＲ地図対象として[地目名称テーブルＭＡＰＮＯ]取得
             pQFilter.WhereClause = "KEYFLD = '" & Replace(CStr(pRowT.Value(_KEYIdx1)), "'", "''") & "'"
+            If Marshal.IsComObject(icurTN) Then Marshal.ReleaseComObject(icurTN)
             icurTN = pTableTN.Search(pQFilter, False)
             pRowTN = icurTN.NextRow
+            iMapNoCount = 0
             'ループ処理    '*****[地目名称テーブルを１行をずつ読む]*****-------Start
             Do Until pRowTN Is Nothing
                 '[地番テーブル]と[地目名称テーブル]とのジョインフィールドの一致条件
@@ -218,7 +221,7 @@ Module mdlAtr_R
                     iMapNoCount = iMapNoCount + 1
                 End If
                 '地番テーブルの地図番号と地目テーブルの取得地図数をチェック
-                If iMapNoCount = CInt(pRowT.Value(_NUMMAPSIdx1)) Then
+                If Not IsDBNull(pRowT.Value(_NUMMAPSIdx1)) AndAlso iMapNoCount = CInt(pRowT.Value(_NUMMAPSIdx1)) Then
                     iMapNoCount = 0
                     pRowTN = Nothing   '抜ける
                     Exit Do
@@ -238,6 +241,7 @@ Module mdlAtr_R
             pRowT = icurT.NextRow
             iDanRow1 = iDanRow1 + 1
         Loop
+        Finally
         'End(Cursor,Instance Close)
         fs.Close()  '閉じる
         fs.Dispose()
@@ -247,6 +251,11 @@ Module mdlAtr_R
             If Marshal.IsComObject(icurT) Then Marshal.ReleaseComObject(icurT)
             icurT = Nothing
         End If
+        If Not icurTN Is Nothing Then
+            If Marshal.IsComObject(icurTN) Then Marshal.ReleaseComObject(icurTN)
+            icurTN = Nothing
+        End If
+        End Try
         ' The result is False only when a field lookup last returned -1, which means a missing
         ' column stopped the export partway; lines written before that stay in the file.
         GetATRAttributes = IIf(iIdx = -1, False, True)
