@@ -74,13 +74,13 @@ Public Module mdlCommon
                 SetFields_POL2(pFieldsEdit)
         End Select
 
-        ' From here on every error is skipped. A missing table leaves pTable Nothing, so the
-        ' delete is skipped, but a failing CreateTable is skipped too and the function returns
-        ' Nothing.
+        ' Only the open may fail silently. A missing table leaves pTable Nothing, so the
+        ' delete is skipped. Errors from the delete or CreateTable reach the caller.
         On Error Resume Next
         Dim pTable As ITable
         pTable = Nothing
         pTable = pFeatureWorkspace.OpenTable(FileName)
+        On Error GoTo 0
         If Not pTable Is Nothing Then
             CType(pTable, IDataset).Delete()
         End If
@@ -104,8 +104,8 @@ Public Module mdlCommon
         Dim pFieldsEdit As IFieldsEdit
         Dim pUID As UID
 
-        ' Any other ShapeOrGDB, including 0, leaves pFeatureWorkspace Nothing. The skipped errors
-        ' below then make the function return Nothing.
+        ' Any other ShapeOrGDB, including 0, leaves pFeatureWorkspace Nothing. CreateTable below
+        ' then raises an error to the caller.
         If ShapeOrGDB = 1 Then
             WorkspaceFactory = New AccessWorkspaceFactory
             pFeatureWorkspace = CType(WorkspaceFactory.OpenFromFile(OutputFolder, 0), IFeatureWorkspace)
@@ -160,6 +160,7 @@ Public Module mdlCommon
         Dim pTable As ITable
         pTable = Nothing
         pTable = pFeatureWorkspace.OpenTable(FileName)
+        On Error GoTo 0
         If Not pTable Is Nothing Then
             pDataset = CType(pTable, IDataset)
             pDataset.Delete()
