@@ -35,20 +35,23 @@ Public Module mdlCos_R
         cuD = FC_D.Search(Nothing, False)
         cuN = FC_N.Search(Nothing, False)
 
-        ' The first parcel row is also the first record written. The first owner row is read only
-        ' to locate KEYFLD, so each table needs at least one row.
+        ' The first parcel row is also the first record written. KEYFLD is located from the table
+        ' fields, so either table may be empty.
         pRowD = cuD.NextRow
         pRowN = cuN.NextRow
-        intKID = pRowD.Fields.FindField("KEYFLD")
-        Dim intKIDN As Integer = pRowN.Fields.FindField("KEYFLD")
+        intKID = FC_D.FindField("KEYFLD")
+        Dim intKIDN As Integer = FC_N.FindField("KEYFLD")
         If intKID = -1 Or intKIDN = -1 Then
             GetCOSAttributes = False
             If System.Runtime.InteropServices.Marshal.IsComObject(cuD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(cuD)
             If System.Runtime.InteropServices.Marshal.IsComObject(cuN) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(cuN)
             Exit Function
         End If
+        If System.Runtime.InteropServices.Marshal.IsComObject(cuN) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(cuN)
+        cuN = Nothing
         ' Overwrites any existing file and encodes in Shift-JIS.
         FS = New System.IO.StreamWriter(strPath, False, System.Text.Encoding.GetEncoding("shift_jis"))
+        Try
 
         While Not pRowD Is Nothing
             readValue = ""
@@ -105,6 +108,7 @@ Public Module mdlCos_R
             If intC = -1 Then
                 Exit While
             End If
+            intNum = 0
             If Not IsDBNull(pRowD.Value(intC)) Then
                 readValue = readValue + Trim(CStr(pRowD.Value(intC)))
                 ' NUMRECORDS is the number of owner lines written after this parcel.
@@ -117,6 +121,7 @@ Public Module mdlCos_R
             qFilter.WhereClause = "KEYFLD = '" & Replace(CStr(pRowD.Value(intKID)), "'", "''") & "'"
             cuN = FC_N.Search(qFilter, False)
             pRowN = cuN.NextRow
+            intK = 0
             Do While Not pRowN Is Nothing
                 readValue = ""
                 ' Only owner rows whose KEYFLD text equals the parcel's are written and counted.
@@ -226,6 +231,7 @@ Public Module mdlCos_R
             intRecord = intRecord + 1
         End While
 
+        Finally
         ' Reached both at the normal end and after a missing column, so the file is always closed
         ' with whatever was written.
         FS.Close()
@@ -236,6 +242,11 @@ Public Module mdlCos_R
             If System.Runtime.InteropServices.Marshal.IsComObject(cuD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(cuD)
             cuD = Nothing
         End If
+        If Not cuN Is Nothing Then
+            If System.Runtime.InteropServices.Marshal.IsComObject(cuN) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(cuN)
+            cuN = Nothing
+        End If
+        End Try
 
         ' False when the loop ended on a missing column, even though a partial file exists.
         GetCOSAttributes = IIf(intC = -1, False, True)
