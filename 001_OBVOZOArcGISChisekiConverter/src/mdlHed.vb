@@ -154,6 +154,7 @@ Public Module mdlHed
             End If
 
             FSread = New System.IO.StreamReader(strFile, System.Text.Encoding.GetEncoding("shift_jis"))
+            Try
             i = 0
             Do While Not FSread.EndOfStream
                 strHEDReadValue = FSread.ReadLine()
@@ -183,9 +184,11 @@ Public Module mdlHed
             Else
                 intSokuchi = CInt(mstrHEDField(8, j))
             End If
+            Finally
             FSread.Close()
             FSread.Dispose()
             FSread = Nothing
+            End Try
         Next
         GetHEDDataFromTxtFile = True
     End Function
