@@ -429,9 +429,10 @@ Public Module mdlPnt
             pPoint(lngRowCnt) = New ESRI.ArcGIS.Geometry.Point
             CType(pPoint(lngRowCnt), ESRI.ArcGIS.Geometry.IZAware).ZAware = True
 
-            ' Unlike PointFeature_PNT, empty coordinate text is not replaced with "0" here, so
-            ' columns 1 and 2 must hold numbers.
-            pPoint(lngRowCnt).PutCoords(mstrPNTfield(2, lngRowCnt), mstrPNTfield(1, lngRowCnt))
+            ' Unlike PointFeature_PNT, empty coordinate text is not replaced with "0" here; the
+            ' shape uses 0 for it while the X and Y fields below receive DBNull.
+            pPoint(lngRowCnt).PutCoords(If(mstrPNTfield(2, lngRowCnt) = "", 0.0, CDbl(mstrPNTfield(2, lngRowCnt))), _
+                                        If(mstrPNTfield(1, lngRowCnt) = "", 0.0, CDbl(mstrPNTfield(1, lngRowCnt))))
 
             If mstrPNTfield(3, lngRowCnt) <> "" Then
                 pPoint(lngRowCnt).Z = mstrPNTfield(3, lngRowCnt)
