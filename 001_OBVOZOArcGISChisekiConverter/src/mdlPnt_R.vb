@@ -57,7 +57,7 @@ Public Module mdlPnt_R
         pFeatureClass = pLayer.FeatureClass
 
         ' フィーチャカーソルを作成
-        pFeatureCur = pFeatureClass.Update(Nothing, False)
+        pFeatureCur = pFeatureClass.Search(Nothing, False)
 
         'フィーチャカーソルで最初の値を取得
         pFeature = pFeatureCur.NextFeature
@@ -86,6 +86,7 @@ Public Module mdlPnt_R
             .Fields = "SORTID"
         End With
         pTableSort2.Sort(Nothing)
+        If Runtime.InteropServices.Marshal.IsComObject(pCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
         pCursor = pTableSort2.Rows
         cKoutan = pCursor.NextRow
 
@@ -101,10 +102,9 @@ Public Module mdlPnt_R
             '初期化
             strValue = ""
 
-            ' Coordinates come from the unsorted feature cursor and attributes from the
-            ' SORTID-sorted rows; they are paired by position only, so a line is consistent only
-            ' when both cursors yield rows in the same order.
-            pPNT = pFeature.Shape
+            ' Coordinates come from the feature whose OID matches the SORTID-sorted row, so each
+            ' line pairs a point with its own attributes.
+            pPNT = pFeatureClass.GetFeature(cKoutan.OID).Shape
 
             'PNTNAME
             lngFieldPos = cKoutan.Fields.FindField("PNTNAME")
