@@ -815,6 +815,7 @@ Public Module mdlPol
             ln = 0
             lngPntCnt2 = 0
             lngSts = 0
+            m_GetPolFlg = 0
             ' Both points are emptied so the first segment of the next polygon does not start from
             ' this polygon's last point.
             pPntAry(0) = New PointClass
