@@ -220,7 +220,7 @@ Public Module mdlTcp
             ReDim Preserve objPoint(i)
             objPoint(i) = New Point()
             '読み取った座標をObjPointに代入# 座標はGM2TCPに依存する
-            objPoint(i).PutCoords(CDbl(mstrTCPField(2, i)), CDbl(mstrTCPField(1, i))) '座標値
+            objPoint(i).PutCoords(If(mstrTCPField(2, i) <> "", CDbl(mstrTCPField(2, i)), 0.0), If(mstrTCPField(1, i) <> "", CDbl(mstrTCPField(1, i)), 0.0)) '座標値
             zAware = objPoint(i)
             zAware.ZAware = True
             ' The geometry Z falls back to 0 when empty, while the Z attribute below is stored as
