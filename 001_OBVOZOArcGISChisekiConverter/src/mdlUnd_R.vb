@@ -47,9 +47,9 @@ Public Module mdlUnd_R
 
             'フィールドのチェック
             Dim TmpRow As IRow : TmpRow = TmpCursor.NextRow
-            ' KEYFLD is checked only on the first parcel row and its index is reused for every
-            ' later row.
-            Dim flgID As Integer : flgID = TmpRow.Fields.FindField("KEYFLD")
+            ' KEYFLD is looked up once on the parcel table's fields and its index is reused for
+            ' every row.
+            Dim flgID As Integer : flgID = TmpTable.Fields.FindField("KEYFLD")
             If flgID = -1 Then
                 GetUNDAttributes = False
                 ' Nothing else releases these cursors on this early exit, so they are released
@@ -75,6 +75,8 @@ Public Module mdlUnd_R
 
                 Do Until TmpRow Is Nothing
                     strBuf = ""
+                    GetCount = 0
+                    WriteCount = 0
 
                     ' Field indexes are looked up again on each row. A missing column sets the
                     ' result to False and ends the loop without writing the current line.
@@ -114,8 +116,8 @@ Public Module mdlUnd_R
                     Else
                         If IsDBNull(TmpRow.Value(flgBuf)) <> True Then
                             strBuf = strBuf & Trim(TmpRow.Value(flgBuf))
-                            ' GetCount is assigned only when NUMCHIBAN is non-null, so a null
-                            ' value keeps the previous parcel's count. The implicit
+                            ' GetCount is reset for each parcel and assigned only when NUMCHIBAN
+                            ' is non-null, so a null value leaves it at 0. The implicit
                             ' string-to-Integer conversion throws on non-numeric text, and the
                             ' outer handler rethrows it.
                             GetCount = Trim(TmpRow.Value(flgBuf))
@@ -130,6 +132,7 @@ Public Module mdlUnd_R
                     ' Single quotes in the key are doubled to keep the SQL literal intact. For
                     ' example, O'1 becomes KEYFLD = 'O''1'.
                     objTargetQueryFilter.WhereClause = "KEYFLD = '" & Replace(CStr(TmpRow.Value(flgID)), "'", "''") & "'"
+                    If System.Runtime.InteropServices.Marshal.IsComObject(TmpCursor2) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor2)
                     TmpCursor2 = TmpTable2.Search(objTargetQueryFilter, False)
 
                     Dim TmpRow2 As IRow : TmpRow2 = TmpCursor2.NextRow
@@ -287,8 +290,8 @@ Public Module mdlUnd_R
                             WriteCount = WriteCount + 1
                         End If
                         ' Only NUMCHIBAN matching owner rows are written per parcel.
-                        ' WriteCount is reset to 0 only when it reaches GetCount, so a parcel
-                        ' with fewer matching rows carries its count into the next parcel.
+                        ' WriteCount is reset to 0 at the start of each parcel and when it
+                        ' reaches GetCount.
                         If WriteCount = GetCount Then
                             WriteCount = 0
                             Exit Do
@@ -327,6 +330,14 @@ Public Module mdlUnd_R
                 If Not objWriter Is Nothing Then
                     objWriter.Dispose()
                     objWriter = Nothing
+                End If
+                If TmpCursor IsNot Nothing Then
+                    If System.Runtime.InteropServices.Marshal.IsComObject(TmpCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor)
+                    TmpCursor = Nothing
+                End If
+                If TmpCursor2 IsNot Nothing Then
+                    If System.Runtime.InteropServices.Marshal.IsComObject(TmpCursor2) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpCursor2)
+                    TmpCursor2 = Nothing
                 End If
             End Try
         Catch ex As Exception
