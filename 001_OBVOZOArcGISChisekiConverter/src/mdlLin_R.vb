@@ -67,7 +67,7 @@ Public Module mdlLin_R
             pCursor = pTable.Search(Nothing, False)
             pRow = pCursor.NextRow
 
-            intKeyFld = pRow.Fields.FindField("KEYFLD")
+            intKeyFld = pTable.Fields.FindField("KEYFLD")
 
             If intKeyFld = -1 Then
                 boolRet = False
@@ -96,6 +96,8 @@ Public Module mdlLin_R
                     Do While Not pRow Is Nothing
 
                         strOutput = ""
+                        intCount = 0
+                        intNumPntsCnt = 0
 
                         ' Each line record is written as "GYOSEILINE,NUMPNTS", for example "12,3".
                         ' A null value leaves its side of the comma empty.
@@ -136,7 +138,7 @@ Public Module mdlLin_R
 
                         pRow_N = pCursor_N.NextRow
 
-                        intKeyFld_N = pRow_N.Fields.FindField("KEYFLD")
+                        intKeyFld_N = pTable_N.Fields.FindField("KEYFLD")
 
                         If intKeyFld_N = -1 Then
                             boolRet = False
