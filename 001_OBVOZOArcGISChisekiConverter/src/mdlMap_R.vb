@@ -103,10 +103,10 @@ Public Module mdlMap_R
         lyrMap.FeatureClass = workspaceGDB.OpenFeatureClass(strFC)
         '各ﾃﾞｰﾀｾｯﾄ処理----------
         fcMap = lyrMap.FeatureClass
-        ' This update cursor runs alongside curPoly over the same feature class, so fntLine is
+        ' This cursor runs alongside curPoly over the same feature class, so fntLine is
         ' taken to be the feature for rowPoly only while both cursors return rows in the same
         ' order.
-        curFeature = fcMap.Update(Nothing, False)
+        curFeature = fcMap.Search(Nothing, False)
         fntLine = curFeature.NextFeature
 
         rowPoly = curPoly.NextRow '第一行目へ（図郭）

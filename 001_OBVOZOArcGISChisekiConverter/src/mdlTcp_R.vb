@@ -45,7 +45,7 @@ Public Module mdlTcp_R
         FCL = New FeatureLayer
         FCL.FeatureClass = CType(fWorkspace.OpenFeatureClass(strFC), IFeatureClass)
         FC = FCL.FeatureClass
-        TCPFeatureCursor = FC.Update(Nothing, False)
+        TCPFeatureCursor = FC.Search(Nothing, False)
         TCPFeature = TCPFeatureCursor.NextFeature
 
         TCPFields = TCPTable.Fields
