@@ -172,4 +172,50 @@ Public Class ChisekiTests
         Dim lin As List(Of IRow) = Rows(Import("out.gdb", "false"), "LIN_CHIKU01")
         Assert.Equal({2040.0, -950.0, 2070.0, -950.0}, Points(lin(1)))
     End Sub
+
+    <Fact>
+    Public Sub OnePointParcelAndEmptyCoordinatesAreImported()
+        ' 1-2 の前に境界点が 1 点だけの筆 1-9 を入れ、座標が空の点 P7 を足す
+        Dim dir As String = NewDir()
+        Dim sjis As Encoding = Encoding.GetEncoding("shift_jis")
+        For Each kind As String In Kinds
+            File.Copy(Data("chiseki/CHIKU01." & kind), Path.Combine(dir, "CHIKU01." & kind))
+        Next
+        Dim pol As String = Path.Combine(dir, "CHIKU01.POL")
+        Dim lines As List(Of String) = File.ReadAllLines(pol, sjis).ToList()
+        lines.InsertRange(6, {"101,201,千代田,一丁目,1-9,1", "P1,0"})
+        File.WriteAllLines(pol, lines, sjis)
+        File.AppendAllText(Path.Combine(dir, "CHIKU01.PNT"), "P7,,,10.700,1,1,1,R01.10,1,1," & vbCrLf, sjis)
+        Dim ws As String = NewWorkspace(NewDir(), "out.gdb")
+        Dim output As String = Nothing
+        Assert.Equal(0, Run(output, "chiseki2000toGeodatabase", dir, "#", ws, "false"))
+
+        ' 1-2 の境界線は P2 から始まる
+        Assert.Equal({"P2 P5", "P5 P6", "P6 P3", "P3 P2"}, Rows(ws, "POL_CHIKU01_LINE").Skip(4).Select(Function(r) Value(r, "STARTPNT") & " " & Value(r, "ENDPNT")).ToArray())
+        Dim p7 As IRow = Rows(ws, "PNT_CHIKU01").Last()
+        Assert.Equal("P7", Value(p7, "PNTNAME"))
+        Assert.True(IsDBNull(Value(p7, "X")) AndAlso IsDBNull(Value(p7, "Y")))
+    End Sub
+
+    <Fact>
+    Public Sub ExportAfterEditsKeepsEachRecordWithItsOwnData()
+        ' P1 と P2 の SORTID を入れ替え、1 筆目の所有者 S103 を消す (NUMRECORDS は 2 のまま)
+        Dim ws As String = Import("out.gdb", "true")
+        Dim pnt As List(Of IRow) = Rows(ws, "PNT_CHIKU01")
+        pnt(0).Value(pnt(0).Fields.FindField("SORTID")) = 1
+        pnt(0).Store()
+        pnt(1).Value(pnt(1).Fields.FindField("SORTID")) = 0
+        pnt(1).Store()
+        Rows(ws, "COS_CHIKU01_N").Single(Function(r) CStr(Value(r, "SHOYUCODE")) = "S103").Delete()
+        Dim outPath As String = Path.Combine(NewDir(), "CHIKU01")
+        Dim output As String = Nothing
+        Assert.Equal(0, Export(output, ws, "CHIKU01", outPath))
+
+        Dim sjis As Encoding = Encoding.GetEncoding("shift_jis")
+        Dim given() As String = File.ReadAllLines(Data("chiseki/CHIKU01.PNT"), sjis)
+        Assert.Equal({given(1), given(0)}, File.ReadAllLines(outPath & ".PNT", sjis).Take(2).ToArray())
+        ' 2 筆目 (CHIKU02 の 2-1) は所有者 2 人とも書かれる
+        Dim cos() As String = File.ReadAllLines(outPath & ".COS", sjis)
+        Assert.Equal(File.ReadAllLines(Data("chiseki/CHIKU02.COS"), sjis).Skip(1), cos.Skip(3))
+    End Sub
 End Class
