@@ -13,8 +13,6 @@ Public Module mdlPnt_R
                                     , ByRef GDBWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace) As Boolean
 
         Dim pFeatureWork As ESRI.ArcGIS.Geodatabase.IFeatureWorkspace
-        Dim pFeatureCur As ESRI.ArcGIS.Geodatabase.IFeatureCursor
-        Dim pFeature As ESRI.ArcGIS.Geodatabase.IFeature
         Dim pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
         Dim pLayer As ESRI.ArcGIS.Carto.IFeatureLayer
         Dim strText As String
@@ -56,26 +54,19 @@ Public Module mdlPnt_R
 
         pFeatureClass = pLayer.FeatureClass
 
-        ' フィーチャカーソルを作成
-        pFeatureCur = pFeatureClass.Search(Nothing, False)
-
-        'フィーチャカーソルで最初の値を取得
-        pFeature = pFeatureCur.NextFeature
-
         'フィールドのカウント数を取得
         cKoutanFields = ptable.Fields
         lngFieldCnt = cKoutanFields.FieldCount
 
         'PNTのSORTIDでソート
         lngSORTIDPos = ptable.Fields.FindField("SORTID")
-        ' Without SORTID the file order cannot be restored, so nothing is written and both cursors
-        ' opened so far are released.
+        ' Without SORTID the file order cannot be restored, so nothing is written and the cursor
+        ' opened so far is released.
         If lngSORTIDPos = -1 Then
             'SORTIDが無い場合
             GetPNTAttributes = False
             '解放
             If Runtime.InteropServices.Marshal.IsComObject(pCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
-            If Runtime.InteropServices.Marshal.IsComObject(pFeatureCur) Then Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
             Exit Function
         End If
 
@@ -224,11 +215,10 @@ Public Module mdlPnt_R
             End If
 
             cKoutan = pCursor.NextRow
-            pFeature = pFeatureCur.NextFeature
 
         End While
 
-' Reached from the loop end or any GoTo; the file is closed and both cursors released on each of
+' Reached from the loop end or any GoTo; the file is closed and the cursor released on each of
 ' these paths.
 EndModule:
 
@@ -239,7 +229,6 @@ EndModule:
 
         '解放
         If Runtime.InteropServices.Marshal.IsComObject(pCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
-        If Runtime.InteropServices.Marshal.IsComObject(pFeatureCur) Then Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
 
         ' lngFieldPos keeps its last value; with an empty table the loop never runs, it stays 0
         ' and the result is True with an empty file.
