@@ -124,17 +124,16 @@ Public Module mdlCos
                             cosIdx = cosIdx + 1
                         Else
                             ' The owner's fields go into rows 0 up to its last index, and the
-                            ' parcel key goes into the next row. With eight fields the key lands
-                            ' in row 8 (KEYFLD), and with seven it lands in row 7 (REMARKS). With
-                            ' more than eight, the index runs past row 8 and the wrapped error is
-                            ' raised.
+                            ' parcel key goes into row 8 (KEYFLD), or the next row when that is
+                            ' later. With seven fields REMARKS stays empty. With more than eight,
+                            ' the index runs past row 8 and the wrapped error is raised.
                             For n = 0 To UBound(WKCOS) + 1
                                 If n = UBound(WKCOS) + 1 Then
                                     ' cosIdx - 1 is the last parcel stored, so an owner line
                                     ' belongs to the nearest parcel line above it, even one at the
                                     ' end of the previous area file. An owner line before any
                                     ' parcel line gives index -1 and fails.
-                                    mstrCOSNField(n, cosNIdx) = mstrCOSField(6, cosIdx - 1)
+                                    mstrCOSNField(Math.Max(n, 8), cosNIdx) = mstrCOSField(6, cosIdx - 1)
                                 Else
                                     mstrCOSNField(n, cosNIdx) = WKCOS(n)
                                 End If
