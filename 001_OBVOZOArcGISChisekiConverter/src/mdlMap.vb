@@ -579,13 +579,13 @@ Public Module mdlMap
             pGeometrybag = New Polygon
 
 
-            ' CheckEmptyString is not called in this variant, so every corner column 2 to 9 must
-            ' hold a number, or CDbl throws.
-            pPoints(0).PutCoords(CDbl(mstrMAPField(3, lngRow)), CDbl(mstrMAPField(2, lngRow)))
-            pPoints(1).PutCoords(CDbl(mstrMAPField(5, lngRow)), CDbl(mstrMAPField(4, lngRow)))
-            pPoints(2).PutCoords(CDbl(mstrMAPField(7, lngRow)), CDbl(mstrMAPField(6, lngRow)))
-            pPoints(3).PutCoords(CDbl(mstrMAPField(9, lngRow)), CDbl(mstrMAPField(8, lngRow)))
-            pPoints(4).PutCoords(CDbl(mstrMAPField(3, lngRow)), CDbl(mstrMAPField(2, lngRow)))
+            ' CheckEmptyString is not called in this variant, so an empty corner column 2 to 9
+            ' gives 0 in the shape and Null in its field below.
+            pPoints(0).PutCoords(If(mstrMAPField(3, lngRow) = "", 0, CDbl(mstrMAPField(3, lngRow))), If(mstrMAPField(2, lngRow) = "", 0, CDbl(mstrMAPField(2, lngRow))))
+            pPoints(1).PutCoords(If(mstrMAPField(5, lngRow) = "", 0, CDbl(mstrMAPField(5, lngRow))), If(mstrMAPField(4, lngRow) = "", 0, CDbl(mstrMAPField(4, lngRow))))
+            pPoints(2).PutCoords(If(mstrMAPField(7, lngRow) = "", 0, CDbl(mstrMAPField(7, lngRow))), If(mstrMAPField(6, lngRow) = "", 0, CDbl(mstrMAPField(6, lngRow))))
+            pPoints(3).PutCoords(If(mstrMAPField(9, lngRow) = "", 0, CDbl(mstrMAPField(9, lngRow))), If(mstrMAPField(8, lngRow) = "", 0, CDbl(mstrMAPField(8, lngRow))))
+            pPoints(4).PutCoords(If(mstrMAPField(3, lngRow) = "", 0, CDbl(mstrMAPField(3, lngRow))), If(mstrMAPField(2, lngRow) = "", 0, CDbl(mstrMAPField(2, lngRow))))
 
             'Ringの閉合
             For lngIndex = 0 To 4
@@ -615,7 +615,7 @@ Public Module mdlMap
 
             'LLX
             intIndex = pFBuf.Fields.FindField("LLX")
-            If Not mstrMAPField(2, lngRow) = "" Then                   '属性値が空白でない時
+            If Not mstrMAPField(3, lngRow) = "" Then                   '属性値が空白でない時
                 pFBuf.Value(intIndex) = CDbl(mstrMAPField(3, lngRow))
             Else
                 pFBuf.Value(intIndex) = DBNull.Value
@@ -623,7 +623,7 @@ Public Module mdlMap
 
             'LLY
             intIndex = pFBuf.Fields.FindField("LLY")
-            If Not mstrMAPField(3, lngRow) = "" Then                 '属性値が空白でない時
+            If Not mstrMAPField(2, lngRow) = "" Then                 '属性値が空白でない時
                 pFBuf.Value(intIndex) = CDbl(mstrMAPField(2, lngRow))
             Else
                 pFBuf.Value(intIndex) = DBNull.Value
@@ -631,7 +631,7 @@ Public Module mdlMap
 
             'ULX
             intIndex = pFBuf.Fields.FindField("ULX")
-            If Not mstrMAPField(4, lngRow) = "" Then                   '属性値が空白でない時
+            If Not mstrMAPField(5, lngRow) = "" Then                   '属性値が空白でない時
                 pFBuf.Value(intIndex) = CDbl(mstrMAPField(5, lngRow))
             Else
                 pFBuf.Value(intIndex) = DBNull.Value
@@ -639,7 +639,7 @@ Public Module mdlMap
 
             'ULY
             intIndex = pFBuf.Fields.FindField("ULY")
-            If Not mstrMAPField(5, lngRow) = "" Then                   '属性値が空白でない時
+            If Not mstrMAPField(4, lngRow) = "" Then                   '属性値が空白でない時
                 pFBuf.Value(intIndex) = CDbl(mstrMAPField(4, lngRow))
             Else
                 pFBuf.Value(intIndex) = DBNull.Value
@@ -647,7 +647,7 @@ Public Module mdlMap
 
             'URX
             intIndex = pFBuf.Fields.FindField("URX")
-            If Not mstrMAPField(6, lngRow) = "" Then                   '属性値が空白でない時
+            If Not mstrMAPField(7, lngRow) = "" Then                   '属性値が空白でない時
                 pFBuf.Value(intIndex) = CDbl(mstrMAPField(7, lngRow))
             Else
                 pFBuf.Value(intIndex) = DBNull.Value
@@ -655,7 +655,7 @@ Public Module mdlMap
 
             'URY
             intIndex = pFBuf.Fields.FindField("URY")
-            If Not mstrMAPField(7, lngRow) = "" Then                   '属性値が空白でない時
+            If Not mstrMAPField(6, lngRow) = "" Then                   '属性値が空白でない時
                 pFBuf.Value(intIndex) = CDbl(mstrMAPField(6, lngRow))
             Else
                 pFBuf.Value(intIndex) = DBNull.Value
@@ -663,7 +663,7 @@ Public Module mdlMap
 
             'LRX
             intIndex = pFBuf.Fields.FindField("LRX")
-            If Not mstrMAPField(8, lngRow) = "" Then                   '属性値が空白でない時
+            If Not mstrMAPField(9, lngRow) = "" Then                   '属性値が空白でない時
                 pFBuf.Value(intIndex) = CDbl(mstrMAPField(9, lngRow))
             Else
                 pFBuf.Value(intIndex) = DBNull.Value
@@ -671,7 +671,7 @@ Public Module mdlMap
 
             'LRY
             intIndex = pFBuf.Fields.FindField("LRY")
-            If Not mstrMAPField(9, lngRow) = "" Then                   '属性値が空白でない時
+            If Not mstrMAPField(8, lngRow) = "" Then                   '属性値が空白でない時
                 pFBuf.Value(intIndex) = CDbl(mstrMAPField(8, lngRow))
             Else
                 pFBuf.Value(intIndex) = DBNull.Value
