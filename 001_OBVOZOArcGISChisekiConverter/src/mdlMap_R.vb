@@ -180,10 +180,12 @@ Public Module mdlMap_R
             pLR_POINT = CType(Polygon.Point(0), IClone).Clone
 
             '角データ座標設定
-            pLL_POINT.PutCoords(CDbl(rowPoly.Value(fldfacility.FindField("LLX"))), CDbl(rowPoly.Value(fldfacility.FindField("LLY"))))
-            pUL_POINT.PutCoords(CDbl(rowPoly.Value(fldfacility.FindField("ULX"))), CDbl(rowPoly.Value(fldfacility.FindField("ULY"))))
-            pUR_POINT.PutCoords(CDbl(rowPoly.Value(fldfacility.FindField("URX"))), CDbl(rowPoly.Value(fldfacility.FindField("URY"))))
-            pLR_POINT.PutCoords(CDbl(rowPoly.Value(fldfacility.FindField("LRX"))), CDbl(rowPoly.Value(fldfacility.FindField("LRY"))))
+            ' A Null corner field is taken as 0, as the import puts 0 in the shape for an empty
+            ' corner.
+            pLL_POINT.PutCoords(CornerValue(rowPoly.Value(fldfacility.FindField("LLX"))), CornerValue(rowPoly.Value(fldfacility.FindField("LLY"))))
+            pUL_POINT.PutCoords(CornerValue(rowPoly.Value(fldfacility.FindField("ULX"))), CornerValue(rowPoly.Value(fldfacility.FindField("ULY"))))
+            pUR_POINT.PutCoords(CornerValue(rowPoly.Value(fldfacility.FindField("URX"))), CornerValue(rowPoly.Value(fldfacility.FindField("URY"))))
+            pLR_POINT.PutCoords(CornerValue(rowPoly.Value(fldfacility.FindField("LRX"))), CornerValue(rowPoly.Value(fldfacility.FindField("LRY"))))
 
 
             '頂点初期設定（とりあえず一番大きい数値を入れる）
@@ -289,8 +291,9 @@ Public Module mdlMap_R
 
                     ' This is a one-to-many link, so every matching line row appends its own pair
                     ' of date columns. A sheet with no matching line row gets no date columns at
-                    ' all.
-                    If CStr(rowPoly.Value(fldMAPNO_P)) = CStr(rowLine.Value(fldMAPNO_N)) Then
+                    ' all. A Null key matches an empty one, as the import stores an empty MAPNO
+                    ' as "".
+                    If Convert.ToString(rowPoly.Value(fldMAPNO_P)) = Convert.ToString(rowLine.Value(fldMAPNO_N)) Then
                         '調査年月
                         intFLD = rowLine.Fields.FindField("CHOUSAYM")
                         If intFLD = -1 Then
@@ -381,6 +384,10 @@ Public Module mdlMap_R
         ' the file.
         GetMAPAttributes = IIf(intFLD = -1, False, True)
 
+    End Function
+
+    Private Function CornerValue(ByVal objValue As Object) As Double
+        Return If(IsDBNull(objValue), 0, CDbl(objValue))
     End Function
 
 End Module
