@@ -113,12 +113,17 @@ Public Module mdlPnt_R
             strValue = strValue & ","
 
             '座標値
+            ' A feature with no shape leaves all three coordinates empty.
+            If pPNT Is Nothing Then
+                strValue = strValue & ",,,"
+            Else
             strText = pPNT.Y
             AddScaleForCoords(strText, strValue)
             strText = pPNT.X
             AddScaleForCoords(strText, strValue)
             strText = pPNT.Z
             AddScaleForCoords(strText, strValue)
+            End If
 
             lngFieldPos = cKoutan.Fields.FindField("PNTK")
             If lngFieldPos = -1 Then

@@ -77,13 +77,18 @@ Public Module mdlTcp_R
                 strLine = strLine & Trim(CStr(TCPRow.Value(FieldIndex)))
             End If
             strLine = strLine & ","
-            ' Coordinates are written in Y, X, Z order.
+            ' Coordinates are written in Y, X, Z order. A feature with no shape leaves all three
+            ' empty.
+            If Pnt Is Nothing Then
+                strLine = strLine & ",,,"
+            Else
             strWork = CStr(Pnt.Y)
             Call AddScaleForCoords(strWork, strLine)
             strWork = CStr(Pnt.X)
             Call AddScaleForCoords(strWork, strLine)
             strWork = CStr(Pnt.Z)
             Call AddScaleForCoords(strWork, strLine)
+            End If
 
             '===================================
             ' 種別
