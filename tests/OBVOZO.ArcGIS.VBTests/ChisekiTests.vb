@@ -218,4 +218,55 @@ Public Class ChisekiTests
         Dim cos() As String = File.ReadAllLines(outPath & ".COS", sjis)
         Assert.Equal(File.ReadAllLines(Data("chiseki/CHIKU02.COS"), sjis).Skip(1), cos.Skip(3))
     End Sub
+
+    <Fact>
+    Public Sub OwnerLineWithoutRemarksAndEmptyMapCornerAreImportedAndExported()
+        ' S101 の行から最後の「,」(備考) を除き、MAP02 の左下の x (北) を空にする
+        Dim dir As String = NewDir()
+        Dim sjis As Encoding = Encoding.GetEncoding("shift_jis")
+        For Each kind As String In Kinds
+            File.Copy(Data("chiseki/CHIKU01." & kind), Path.Combine(dir, "CHIKU01." & kind))
+        Next
+        Dim cosPath As String = Path.Combine(dir, "CHIKU01.COS")
+        Dim lines() As String = File.ReadAllLines(cosPath, sjis)
+        lines(1) = lines(1).TrimEnd(","c)
+        File.WriteAllLines(cosPath, lines, sjis)
+        Dim mapPath As String = Path.Combine(dir, "CHIKU01.MAP")
+        lines = File.ReadAllLines(mapPath, sjis)
+        lines(0) = lines(0).Replace("MAP02,500,-1000.000,", "MAP02,500,,")
+        File.WriteAllLines(mapPath, lines, sjis)
+        Dim ws As String = NewWorkspace(NewDir(), "out.gdb")
+        Dim output As String = Nothing
+        Assert.Equal(0, Run(output, "chiseki2000toGeodatabase", dir, "#", ws, "false"))
+
+        Assert.Equal({"1012011-1", "1012011-1"}, Rows(ws, "COS_CHIKU01_N").Select(Function(r) CStr(Value(r, "KEYFLD"))).ToArray())
+        Dim map As IRow = Rows(ws, "MAP_CHIKU01")(0)
+        Assert.True(IsDBNull(Value(map, "LLY")))
+        Assert.Equal(2100.0, Value(map, "LLX"))
+        Dim outPath As String = Path.Combine(NewDir(), "CHIKU01")
+        Assert.Equal(0, Export(output, ws, "CHIKU01", outPath))
+        Assert.StartsWith("MAP02,500,0,2100.000,", File.ReadAllLines(outPath & ".MAP", sjis)(0))
+    End Sub
+
+    <Fact>
+    Public Sub ExportWritesNullKeysAndShapesAsEmpty()
+        ' 図郭線の KEYFLD、P1 と T1 の形を Null にする
+        Dim ws As String = Import("out.gdb", "false")
+        Dim mapN As IRow = Rows(ws, "MAP_CHIKU01_N").Single()
+        mapN.Value(mapN.Fields.FindField("KEYFLD")) = DBNull.Value
+        mapN.Store()
+        For Each name As String In {"PNT_CHIKU01", "TCP_CHIKU01"}
+            Dim pFeature As IFeature = Rows(ws, name)(0)
+            pFeature.Shape = Nothing
+            pFeature.Store()
+        Next
+        Dim outPath As String = Path.Combine(NewDir(), "CHIKU01")
+        Dim output As String = Nothing
+        Assert.Equal(0, Export(output, ws, "CHIKU01", outPath))
+
+        Dim sjis As Encoding = Encoding.GetEncoding("shift_jis")
+        Assert.EndsWith("千代田区,1,2", File.ReadAllLines(outPath & ".MAP", sjis)(1))
+        Assert.StartsWith("P1,,,,1,", File.ReadAllLines(outPath & ".PNT", sjis)(0))
+        Assert.StartsWith("T1,,,,1,", File.ReadAllLines(outPath & ".TCP", sjis)(0))
+    End Sub
 End Class
