@@ -1391,7 +1391,7 @@ class clsDM
             for (Int32 i = 0; i < pData.lstFmtStr.Count; i++)
             {
                 tmp = oString.ToSht(pData.lstFmtStr[i].Substring(1));
-                pData.lstDatStr.Add(st2.Substring(pos, (Int32)tmp));
+                pData.lstDatStr.Add(oString.SubStringB(st2, pos, (Int32)tmp));
 
                 pos = pos + (Int32)tmp;
             }

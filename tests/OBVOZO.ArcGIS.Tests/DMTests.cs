@@ -205,6 +205,13 @@ namespace OBVOZO.ArcGIS.Tests
             dm.ReadLine(true);
             Assert.Equal("E5", dm.ReadDataType());
             dm.CloseRead();
+
+            // 最後の属性が空で、行末の空白が落ちたデータ行
+            dm.OpenRead(WriteDM("E881 1         3 1 12  0  0   1   1                       A5I3   2301              1", "E1ABC"));
+            dm.ReadLine(true);
+            Assert.Equal(1, dm.ReadData(dm.ReadDataType()));
+            Assert.Equal(new[] { "E1ABC", "" }, dm.m_E8.lstDatStr);
+            dm.CloseRead();
         }
 
         [Fact]
