@@ -8,6 +8,8 @@ using ESRI.ArcGIS.DataSourcesGDB;
 using ESRI.ArcGIS.Geodatabase;
 using ESRI.ArcGIS.Geometry;
 using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Geoprocessing;
+using OBVOZO.ArcGIS.GPTool;
 using Xunit;
 
 namespace OBVOZO.ArcGIS.Tests
@@ -100,6 +102,27 @@ namespace OBVOZO.ArcGIS.Tests
             Directory.CreateDirectory(Path.Combine(dir, "plain"));
             Assert.Equal(1, ToolRun.Run(out output, "SXFtoGeodatabase", Path.Combine(dir, "plan01.sfc"), Path.Combine(dir, "plain"), "PARTS"));
             Assert.Contains("ERROR: パラメータ 1 (output_ws): 出力先にフォルダーは指定できません", output);
+        }
+
+        /// <summary>ダイアログは同じ入力のまま検証を繰り返す: 二度目の検証でも入力ファイルのエラーが残る</summary>
+        [Theory]
+        [InlineData("1plan.sfc")]
+        [InlineData("plan01.txt")]
+        public void SXFtoGeodatabaseKeepsTheInputErrorWhenValidatedAgain(string name)
+        {
+            string dir = ToolRun.NewDir();
+            File.WriteAllText(Path.Combine(dir, name), "x");
+            new FileGDBWorkspaceFactoryClass().Create(dir, "out.gdb", null, 0);
+            IGPFunction tool = new GPFunctionFactory().GetFunction("SXFtoGeodatabase");
+            IArray pars = tool.ParameterInfo;
+            string[] values = { Path.Combine(dir, name), Path.Combine(dir, "out.gdb"), "PARTS" };
+            for (int i = 0; i < values.Length; i++)
+            {
+                IGPParameterEdit p = (IGPParameterEdit)pars.get_Element(i);
+                p.Value = p.DataType.CreateValue(values[i]);
+            }
+            Assert.True(tool.Validate(pars, true, null).GetMessage(0).IsError());
+            Assert.True(tool.Validate(pars, true, null).GetMessage(0).IsError());
         }
 
         [Fact]

@@ -137,8 +137,8 @@ namespace OBVOZO.ArcGIS.GPTool
             IGPMessage message = (IGPMessage)messages;
 
             string strIn = pVarValue.GetAsText();
-            // Because the checks are skipped for an unchanged input, a custom error set on one
-            // pass is not set again on the next pass with the same path.
+            // The checks are skipped for an unchanged input that passed them. A path that fails is
+            // forgotten, so the next pass with the same path sets the custom error again.
             if (m_strIn != strIn)
             {
                 m_strIn = strIn;
@@ -149,6 +149,7 @@ namespace OBVOZO.ArcGIS.GPTool
                     {
                         messages.GetMessage(0).Type = esriGPMessageType.esriGPMessageTypeError;
                         messages.GetMessage(0).Description = "SFC,P21以外のファイルが指定されています。";
+                        m_strIn = "";
                     }
 
                     string filename = Path.GetFileName(strIn);
@@ -159,6 +160,7 @@ namespace OBVOZO.ArcGIS.GPTool
                     {
                         messages.GetMessage(0).Type = esriGPMessageType.esriGPMessageTypeError;
                         messages.GetMessage(0).Description = "数字で始まるファイル名は指定できません。";
+                        m_strIn = "";
                     }
                 }
             }
