@@ -8,8 +8,8 @@ using System.Runtime.InteropServices;
 using OBVOZO.ArcGIS.MOJImporter;
 
 /// <summary>
-/// Wraps one feature class and one table, each with its own cursor and buffer. A single cursor-type
-/// field is shared by both, so the last SetFC, SetTbl or select call decides it.
+/// Wraps one feature class and one table, each with its own cursor, buffer and cursor type, so
+/// ClearFC and ClearTbl each reopen their cursor in the mode it was last set to.
 /// </summary>
 public class GeodatabaseElement
 {
@@ -29,6 +29,7 @@ public class GeodatabaseElement
     ISpatialFilter m_pSFilter = new SpatialFilterClass();
     IQueryFilter m_pQFilter = new QueryFilterClass();
     private CursorType m_pCursorType = GeodatabaseElement.CursorType.SEARCH;
+    private CursorType m_pTblCursorType = GeodatabaseElement.CursorType.SEARCH;
 
     //カーソル種別列挙型
     public enum CursorType
@@ -112,7 +113,7 @@ public class GeodatabaseElement
         {
             if (Marshal.IsComObject(m_pCursor)) Marshal.FinalReleaseComObject(m_pCursor);
             m_pCursor = null;
-            m_pCursorType = GeodatabaseElement.CursorType.SEARCH;
+            m_pTblCursorType = GeodatabaseElement.CursorType.SEARCH;
         }
 
         if (m_pTbl != null)
@@ -486,7 +487,7 @@ public class GeodatabaseElement
         {
             if (Marshal.IsComObject(m_pCursor)) Marshal.FinalReleaseComObject(m_pCursor);
             m_pCursor = null;
-            m_pCursorType = GeodatabaseElement.CursorType.SEARCH;
+            m_pTblCursorType = GeodatabaseElement.CursorType.SEARCH;
         }
 
         if (m_pTbl != null)
@@ -506,7 +507,7 @@ public class GeodatabaseElement
                 m_pCursor = m_pTbl.Search(null, false);
             }
 
-            m_pCursorType = enmCursorType;
+            m_pTblCursorType = enmCursorType;
         }
     }
 
@@ -572,6 +573,6 @@ public class GeodatabaseElement
         if (Marshal.IsComObject(pTmpCur)) Marshal.FinalReleaseComObject(pTmpCur);
         pTmpCur = null;
 
-        SetTbl(m_pTbl, m_pCursorType);
+        SetTbl(m_pTbl, m_pTblCursorType);
     }
 }
