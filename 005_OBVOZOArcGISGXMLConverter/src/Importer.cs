@@ -618,11 +618,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
         {
             try
             {
-                // Starting scale: 0 unless Ver.2.0 checking is on. A file without unit attributes
-                // would then give all-zero coordinates.
+                // Starting scale: 1 whether or not Ver.2.0 checking is on, so a file without unit
+                // attributes keeps its coordinate values as written.
                 if (_checkVer20 == 0)
                 {
-                    m_Units = 0;
+                    m_Units = 1;
                 }
                 else
                 {
