@@ -572,15 +572,15 @@ namespace OBVOZO.ArcGIS.GXMLConverter
                 {
                     m_SpRef = ModMain.String2SpatialRefernce(spatrefStr);
 
-                    // Both branches set 0. A zero m_Units multiplies every X/Y to 0 until a unit
-                    // attribute sets a factor through SetMapUnits.
+                    // Both branches set 1, degrees or metres, until a unit attribute sets a factor
+                    // through SetMapUnits.
                     if (m_SpRef is IProjectedCoordinateSystem)
                     {
-                        m_Units = 0;
+                        m_Units = 1;
                     }
                     else
                     {
-                        m_Units = 0;
+                        m_Units = 1;
                     }
                     if (_checkVer20 != 0)
                     {

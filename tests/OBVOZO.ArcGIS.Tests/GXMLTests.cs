@@ -116,6 +116,7 @@ namespace OBVOZO.ArcGIS.Tests
         [InlineData("srsName=\"2451#JGD2000\" unit.location=\"m\"", "", "-5912.345,-35468.21", 2451, -5912.345, -35468.21)]
         [InlineData("spatialreferencesystem=\"JGD 2000 / 9 (X, Y)\" unit.location=\"m\"", " uom=\"mm#\"", "-5912345,-35468210", 2451, -5912.345, -35468.21)]
         [InlineData("", "", "-5912.345,-35468.21", 0, -5912.345, -35468.21)]
+        [InlineData("spatialreferencesystem=\"JGD 2000 / 9 (X, Y)\"", "", "-5912.345,-35468.21", 2451, -5912.345, -35468.21)]
         [InlineData("spatialreferencesystem=\"JGD 2000 / 9 (X, Y)\" unit.location=\"0.1m\"", "", "-59123.45,-354682.1", 2451, -5912.345, -35468.21)]
         [InlineData("spatialreferencesystem=\"JGD 2000 / (B, L)\" unit.location=\"sec\"", "", "503100,128700", 4612, 139.75, 35.75)]
         [InlineData("spatialreferencesystem=\"JGD 2000 / (B, L)\" unit.location=\"min\"", "", "8385,2145", 4612, 139.75, 35.75)]
