@@ -377,11 +377,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
             {
                 if (unit.Trim().Length > 0)
                 {
-                    // Only acts when '#' appears after position 1. The text before the '#' is
+                    // Only acts when '#' appears after position 1. The text after the '#' is
                     // passed on as the unit string.
                     if (unit.IndexOf('#') > 1)
                     {
-                        SetMapUnits(unit.Substring(0, unit.IndexOf('#')));
+                        SetMapUnits(unit.Substring(unit.IndexOf('#') + 1));
                     }
                 }
 

@@ -111,10 +111,10 @@ namespace OBVOZO.ArcGIS.Tests
             Assert.Null(((IWorkspace)ToolRun.OpenGdb(gdb)).get_Datasets(esriDatasetType.esriDTFeatureClass).Next());
         }
 
-        /// <summary>座標系 (srsName の '#' の前の番号) と座標単位 (uom の '#' の前、unit.location の倍率、秒・分、単位の指定がなければ 1 倍)</summary>
+        /// <summary>座標系 (srsName の '#' の前の番号) と座標単位 (uom の '#' の後、unit.location の倍率、秒・分、単位の指定がなければ 1 倍)</summary>
         [Theory]
         [InlineData("srsName=\"2451#JGD2000\" unit.location=\"m\"", "", "-5912.345,-35468.21", 2451, -5912.345, -35468.21)]
-        [InlineData("spatialreferencesystem=\"JGD 2000 / 9 (X, Y)\" unit.location=\"m\"", " uom=\"mm#\"", "-5912345,-35468210", 2451, -5912.345, -35468.21)]
+        [InlineData("spatialreferencesystem=\"JGD 2000 / 9 (X, Y)\" unit.location=\"m\"", " uom=\"units.xml#mm\"", "-5912345,-35468210", 2451, -5912.345, -35468.21)]
         [InlineData("", "", "-5912.345,-35468.21", 0, -5912.345, -35468.21)]
         [InlineData("spatialreferencesystem=\"JGD 2000 / 9 (X, Y)\"", "", "-5912.345,-35468.21", 2451, -5912.345, -35468.21)]
         [InlineData("spatialreferencesystem=\"JGD 2000 / 9 (X, Y)\" unit.location=\"0.1m\"", "", "-59123.45,-354682.1", 2451, -5912.345, -35468.21)]
