@@ -32,8 +32,9 @@ Public Class SIMAExporter
     ''' </summary>
     Private m_SigDecimal As Integer = 3
     ''' <summary>
-    ''' Each group opens and closes this itself. The nested E01, E03, F03, B01, B03 and B04
-    ''' writers use whichever writer the enclosing group has open.
+    ''' Each group opens and closes this itself, and Execute closes it when a group stops. The
+    ''' nested E01, E03, F03, B01, B03 and B04 writers use whichever writer the enclosing group
+    ''' has open.
     ''' </summary>
     Private m_fileWriter As StreamWriter = Nothing
 
@@ -155,11 +156,18 @@ Public Class SIMAExporter
 
             ExportToSim(InFCs, m_OutFile, m_SigDecimal)
 
-            Reset()
-
         Catch ex As Exception
             ' Rethrown as is, keeping the original stack trace.
             Throw
+        Finally
+            ' A group that stops leaves its writer open, so it is closed here before the
+            ' workspace is released.
+            If Not m_fileWriter Is Nothing Then
+                m_fileWriter.Close()
+                m_fileWriter.Dispose()
+                m_fileWriter = Nothing
+            End If
+            Reset()
         End Try
         Return True
     End Function

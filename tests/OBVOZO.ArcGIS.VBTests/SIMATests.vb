@@ -13,12 +13,12 @@ Imports Xunit
 Public Class SIMATests
 
     ''' <summary>
-    ''' tests/data/sima の simName を新しいジオデータベース (接頭語 SIMA、Z あり) へ取り込み、そのパスを返す
+    ''' tests/data/sima の simName (またはフルパスの SIMA ファイル) を新しいジオデータベース (接頭語 SIMA、Z あり) へ取り込み、そのパスを返す
     ''' </summary>
     Private Shared Function Import(ByVal wsName As String, Optional ByVal simName As String = "sample.sim") As String
         Dim ws As String = NewWorkspace(NewDir(), wsName)
         Dim output As String = Nothing
-        Assert.Equal(0, Run(output, "SIMAtoGeodatabase", Data("sima/" & simName), ws, "SIMA", "#", "true"))
+        Assert.Equal(0, Run(output, "SIMAtoGeodatabase", Path.Combine(Data("sima"), simName), ws, "SIMA", "#", "true"))
         Assert.Equal("", output)
         Return ws
     End Function
@@ -33,6 +33,15 @@ Public Class SIMATests
         Assert.Equal(0, Run(output, "GeodatabasetoSIMA", ws & "/SIMA_A01", d00, e01, "#", "#", "#", sim))
         Assert.Equal("", output)
         Return File.ReadAllLines(sim, Encoding.GetEncoding("shift_jis"))
+    End Function
+
+    ''' <summary>
+    ''' sample.sim の行を edit で書き換えた SIMA ファイルを作り、そのパスを返す
+    ''' </summary>
+    Private Shared Function EditedSample(ByVal edit As Func(Of String(), IEnumerable(Of String))) As String
+        Dim sim As String = Path.Combine(NewDir(), "edited.sim")
+        File.WriteAllLines(sim, edit(File.ReadAllLines(Data("sima/sample.sim"), Encoding.GetEncoding("shift_jis"))), Encoding.GetEncoding("shift_jis"))
+        Return sim
     End Function
 
     ''' <summary>
@@ -213,5 +222,19 @@ Public Class SIMATests
         Dim input() As String = File.ReadAllLines(Data("sima/sample.sim"), Encoding.GetEncoding("shift_jis"))
         Dim lines() As String = Export(d00:="SIMA_D00_Line", e01:="SIMA_E01")
         Assert.Equal(Block(input, "D00,2").Where(Function(l) l.StartsWith("E0")), Block(lines, "D00,2").Where(Function(l) l.StartsWith("E0")))
+    End Sub
+
+    <Fact>
+    Public Sub ExportAfterAFailedExportWritesTheSameFile()
+        ' 路線種別のない路線で書き出しが止まっても、出力ファイルは開いたまま残らず、同じファイルへ書き出し直せる
+        Dim ws As String = Import("out.gdb", EditedSample(Function(l) l.Select(Function(x) If(x.StartsWith("F00,"), "F00,1,1,市道１号線,,", x))))
+        Dim wsFixed As String = Import("out.gdb")
+        Dim sim As String = Path.Combine(NewDir(), "out.sim")
+        Dim output As String = Nothing
+        Assert.Equal(1, Run(output, "GeodatabasetoSIMA", ws & "/SIMA_A01", "#", "#", "#", "#", "#", sim))
+        Assert.Contains("「TYPE」がNULLです", output)
+
+        Assert.Equal(0, Run(output, "GeodatabasetoSIMA", wsFixed & "/SIMA_A01", "#", "#", "#", "#", "#", sim))
+        Assert.Equal("", output)
     End Sub
 End Class
