@@ -1184,6 +1184,10 @@ Class SIMAImporter
                     Call Table_D00(pTable, pCursor, strSIMFile, strOutPath)
                 End If
         End Select
+        'インサートカーソルFLUSH
+        pCursor.Flush()
+        If System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        pCursor = Nothing
         pTable = Nothing
         pFeatureWorkspace = Nothing
 

@@ -225,6 +225,13 @@ Public Class SIMATests
     End Sub
 
     <Fact>
+    Public Sub ImportWritesTheLastTableToTheWorkspaceFile()
+        ' 最後に書くのが表 (構成点のない画地 5 の D00_T) でも、取り込みが終わればその行はワークスペースのファイルにある
+        Dim ws As String = Import("out.gdb", EditedSample(Function(l) l.Take(29).Concat(l.Skip(60))))
+        Assert.Contains("""CHIBAN"": ""104""", File.ReadAllText(Path.Combine(ws, "workspace.json")))
+    End Sub
+
+    <Fact>
     Public Sub ExportAfterAFailedExportWritesTheSameFile()
         ' 路線種別のない路線で書き出しが止まっても、出力ファイルは開いたまま残らず、同じファイルへ書き出し直せる
         Dim ws As String = Import("out.gdb", EditedSample(Function(l) l.Select(Function(x) If(x.StartsWith("F00,"), "F00,1,1,市道１号線,,", x))))
