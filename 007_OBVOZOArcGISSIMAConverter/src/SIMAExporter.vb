@@ -118,7 +118,8 @@ Public Class SIMAExporter
 
     ''' <summary>
     ''' Opens the workspace for InType, writes the whole file, then releases the workspace
-    ''' through Reset. Returns False only when the workspace cannot be opened.
+    ''' through Reset. Returns False when the workspace cannot be opened or ExportToSim returns
+    ''' False.
     ''' </summary>
     Public Function Execute() As Boolean Implements OBVOZO.ArcGIS.SIMAConverter.IStrategyExporter.Execute
         Try
@@ -154,7 +155,7 @@ Public Class SIMAExporter
 
             End If
 
-            ExportToSim(InFCs, m_OutFile, m_SigDecimal)
+            Execute = ExportToSim(InFCs, m_OutFile, m_SigDecimal)
 
         Catch ex As Exception
             ' Rethrown as is, keeping the original stack trace.
@@ -169,7 +170,7 @@ Public Class SIMAExporter
             End If
             Reset()
         End Try
-        Return True
+        Return Execute
     End Function
 
     Public Function Reset() As Boolean Implements OBVOZO.ArcGIS.SIMAConverter.IStrategyExporter.Reset

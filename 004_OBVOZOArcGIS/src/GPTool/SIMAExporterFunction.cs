@@ -476,14 +476,18 @@ namespace OBVOZO.ArcGIS.GPTool
                     TrackCancel = null;
                 }
 
+                bool blnExecute;
                 if (InType == OBVOZO.ArcGIS.SIMAConverter.InTypeEnum.IN_SDE)
                 {
-                    pSIMAExporter.Execute(pInWorkspace.ConnectionProperties, InType, ref pFCHashTable, pOutFilePath);
+                    blnExecute = pSIMAExporter.Execute(pInWorkspace.ConnectionProperties, InType, ref pFCHashTable, pOutFilePath);
                 }
                 else
                 {
-                    pSIMAExporter.Execute(pInWorkspace.PathName, InType, ref pFCHashTable, pOutFilePath);
+                    blnExecute = pSIMAExporter.Execute(pInWorkspace.PathName, InType, ref pFCHashTable, pOutFilePath);
                 }
+                // False means the workspace could not be opened or the export stopped, so the
+                // file is missing or incomplete.
+                if (!blnExecute) throw new Exception("SIMA ファイルを出力できませんでした: " + pOutFilePath);
             }
             catch (Exception ex)
             {
