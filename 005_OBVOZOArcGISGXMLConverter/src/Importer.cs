@@ -377,11 +377,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
             {
                 if (unit.Trim().Length > 0)
                 {
-                    // Only acts when '#' appears after position 1. The text before the '#' is
+                    // Only acts when '#' appears after position 1. The text after the '#' is
                     // passed on as the unit string.
                     if (unit.IndexOf('#') > 1)
                     {
-                        SetMapUnits(unit.Substring(0, unit.IndexOf('#')));
+                        SetMapUnits(unit.Substring(unit.IndexOf('#') + 1));
                     }
                 }
 
@@ -572,15 +572,15 @@ namespace OBVOZO.ArcGIS.GXMLConverter
                 {
                     m_SpRef = ModMain.String2SpatialRefernce(spatrefStr);
 
-                    // Both branches set 0. A zero m_Units multiplies every X/Y to 0 until a unit
-                    // attribute sets a factor through SetMapUnits.
+                    // Both branches set 1, degrees or metres, until a unit attribute sets a factor
+                    // through SetMapUnits.
                     if (m_SpRef is IProjectedCoordinateSystem)
                     {
-                        m_Units = 0;
+                        m_Units = 1;
                     }
                     else
                     {
-                        m_Units = 0;
+                        m_Units = 1;
                     }
                     if (_checkVer20 != 0)
                     {
@@ -618,11 +618,11 @@ namespace OBVOZO.ArcGIS.GXMLConverter
         {
             try
             {
-                // Starting scale: 0 unless Ver.2.0 checking is on. A file without unit attributes
-                // would then give all-zero coordinates.
+                // Starting scale: 1 whether or not Ver.2.0 checking is on, so a file without unit
+                // attributes keeps its coordinate values as written.
                 if (_checkVer20 == 0)
                 {
-                    m_Units = 0;
+                    m_Units = 1;
                 }
                 else
                 {

@@ -32,8 +32,9 @@ Public Class SIMAExporter
     ''' </summary>
     Private m_SigDecimal As Integer = 3
     ''' <summary>
-    ''' Each group opens and closes this itself. The nested E01, E03, F03, B01, B03 and B04
-    ''' writers use whichever writer the enclosing group has open.
+    ''' Each group opens and closes this itself, and Execute closes it when a group stops. The
+    ''' nested E01, E03, F03, B01, B03 and B04 writers use whichever writer the enclosing group
+    ''' has open.
     ''' </summary>
     Private m_fileWriter As StreamWriter = Nothing
 
@@ -117,7 +118,8 @@ Public Class SIMAExporter
 
     ''' <summary>
     ''' Opens the workspace for InType, writes the whole file, then releases the workspace
-    ''' through Reset. Returns False only when the workspace cannot be opened.
+    ''' through Reset. Returns False when the workspace cannot be opened or ExportToSim returns
+    ''' False.
     ''' </summary>
     Public Function Execute() As Boolean Implements OBVOZO.ArcGIS.SIMAConverter.IStrategyExporter.Execute
         Try
@@ -153,15 +155,22 @@ Public Class SIMAExporter
 
             End If
 
-            ExportToSim(InFCs, m_OutFile, m_SigDecimal)
-
-            Reset()
+            Execute = ExportToSim(InFCs, m_OutFile, m_SigDecimal)
 
         Catch ex As Exception
             ' Rethrown as is, keeping the original stack trace.
             Throw
+        Finally
+            ' A group that stops leaves its writer open, so it is closed here before the
+            ' workspace is released.
+            If Not m_fileWriter Is Nothing Then
+                m_fileWriter.Close()
+                m_fileWriter.Dispose()
+                m_fileWriter = Nothing
+            End If
+            Reset()
         End Try
-        Return True
+        Return Execute
     End Function
 
     Public Function Reset() As Boolean Implements OBVOZO.ArcGIS.SIMAConverter.IStrategyExporter.Reset
