@@ -699,6 +699,13 @@ Public Module mdlCommon
     End Sub
 
     ''' <summary>
+    ''' A corner coordinate as a number: an empty text or a Null field gives 0.
+    ''' </summary>
+    Public Function CornerValue(ByVal objValue As Object) As Double
+        Return If(IsDBNull(objValue) OrElse CStr(objValue) = "", 0, CDbl(objValue))
+    End Function
+
+    ''' <summary>
     ''' Appends strPoint to strLine with exactly three decimals plus a trailing comma. Examples:
     ''' "12.3" gives "12.300,", "12.34" gives "12.340,", "12" gives "12.000,", and "12.34567" is
     ''' rounded to "12.346,".

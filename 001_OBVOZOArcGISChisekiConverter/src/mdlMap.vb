@@ -581,11 +581,11 @@ Public Module mdlMap
 
             ' CheckEmptyString is not called in this variant, so an empty corner column 2 to 9
             ' gives 0 in the shape and Null in its field below.
-            pPoints(0).PutCoords(If(mstrMAPField(3, lngRow) = "", 0, CDbl(mstrMAPField(3, lngRow))), If(mstrMAPField(2, lngRow) = "", 0, CDbl(mstrMAPField(2, lngRow))))
-            pPoints(1).PutCoords(If(mstrMAPField(5, lngRow) = "", 0, CDbl(mstrMAPField(5, lngRow))), If(mstrMAPField(4, lngRow) = "", 0, CDbl(mstrMAPField(4, lngRow))))
-            pPoints(2).PutCoords(If(mstrMAPField(7, lngRow) = "", 0, CDbl(mstrMAPField(7, lngRow))), If(mstrMAPField(6, lngRow) = "", 0, CDbl(mstrMAPField(6, lngRow))))
-            pPoints(3).PutCoords(If(mstrMAPField(9, lngRow) = "", 0, CDbl(mstrMAPField(9, lngRow))), If(mstrMAPField(8, lngRow) = "", 0, CDbl(mstrMAPField(8, lngRow))))
-            pPoints(4).PutCoords(If(mstrMAPField(3, lngRow) = "", 0, CDbl(mstrMAPField(3, lngRow))), If(mstrMAPField(2, lngRow) = "", 0, CDbl(mstrMAPField(2, lngRow))))
+            pPoints(0).PutCoords(CornerValue(mstrMAPField(3, lngRow)), CornerValue(mstrMAPField(2, lngRow)))
+            pPoints(1).PutCoords(CornerValue(mstrMAPField(5, lngRow)), CornerValue(mstrMAPField(4, lngRow)))
+            pPoints(2).PutCoords(CornerValue(mstrMAPField(7, lngRow)), CornerValue(mstrMAPField(6, lngRow)))
+            pPoints(3).PutCoords(CornerValue(mstrMAPField(9, lngRow)), CornerValue(mstrMAPField(8, lngRow)))
+            pPoints(4).PutCoords(CornerValue(mstrMAPField(3, lngRow)), CornerValue(mstrMAPField(2, lngRow)))
 
             'Ringの閉合
             For lngIndex = 0 To 4

@@ -386,8 +386,4 @@ Public Module mdlMap_R
 
     End Function
 
-    Private Function CornerValue(ByVal objValue As Object) As Double
-        Return If(IsDBNull(objValue), 0, CDbl(objValue))
-    End Function
-
 End Module

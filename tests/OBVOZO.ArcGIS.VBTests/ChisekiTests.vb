@@ -30,6 +30,17 @@ Public Class ChisekiTests
     End Function
 
     ''' <summary>
+    ''' CHIKU01 の全ファイルを新しいフォルダへ写し、そのパスを返す
+    ''' </summary>
+    Private Shared Function CopyChiku01() As String
+        Dim dir As String = NewDir()
+        For Each kind As String In Kinds
+            File.Copy(Data("chiseki/CHIKU01." & kind), Path.Combine(dir, "CHIKU01." & kind))
+        Next
+        Return dir
+    End Function
+
+    ''' <summary>
     ''' フィーチャの形の頂点 (X, Y の並び)
     ''' </summary>
     Private Shared Function Points(ByVal pRow As IRow) As Double()
@@ -176,11 +187,8 @@ Public Class ChisekiTests
     <Fact>
     Public Sub OnePointParcelAndEmptyCoordinatesAreImported()
         ' 1-2 の前に境界点が 1 点だけの筆 1-9 を入れ、座標が空の点 P7 を足す
-        Dim dir As String = NewDir()
+        Dim dir As String = CopyChiku01()
         Dim sjis As Encoding = Encoding.GetEncoding("shift_jis")
-        For Each kind As String In Kinds
-            File.Copy(Data("chiseki/CHIKU01." & kind), Path.Combine(dir, "CHIKU01." & kind))
-        Next
         Dim pol As String = Path.Combine(dir, "CHIKU01.POL")
         Dim lines As List(Of String) = File.ReadAllLines(pol, sjis).ToList()
         lines.InsertRange(6, {"101,201,千代田,一丁目,1-9,1", "P1,0"})
@@ -222,11 +230,8 @@ Public Class ChisekiTests
     <Fact>
     Public Sub OwnerLineWithoutRemarksAndEmptyMapCornerAreImportedAndExported()
         ' S101 の行から最後の「,」(備考) を除き、MAP02 の左下の x (北) を空にする
-        Dim dir As String = NewDir()
+        Dim dir As String = CopyChiku01()
         Dim sjis As Encoding = Encoding.GetEncoding("shift_jis")
-        For Each kind As String In Kinds
-            File.Copy(Data("chiseki/CHIKU01." & kind), Path.Combine(dir, "CHIKU01." & kind))
-        Next
         Dim cosPath As String = Path.Combine(dir, "CHIKU01.COS")
         Dim lines() As String = File.ReadAllLines(cosPath, sjis)
         lines(1) = lines(1).TrimEnd(","c)
