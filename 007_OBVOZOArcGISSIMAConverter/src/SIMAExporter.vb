@@ -376,7 +376,7 @@ EnbortLabel:
                     pntNoArr(i) = CStr(pPntF.Value(pPntFC.FindField("PNTNO")))
                 End If
 
-                If pPntFC.FindField("PNTNAME") < 0 Then
+                If pPntFC.FindField("PNTNAME") < 0 OrElse IsDBNull(pPntF.Value(pPntFC.FindField("PNTNAME"))) Then
                     pntNameArr(i) = ""
                 Else
                     pntNameArr(i) = pPntF.Value(pPntFC.FindField("PNTNAME"))
@@ -499,7 +499,7 @@ EnbortLabel:
                     kakuchiNo(i) = CStr(pD00Feature.Value(pD00FC.FindField("KAKUCHINO")))
                 End If
 
-                If pD00FC.FindField("CHIBAN") < 0 Then
+                If pD00FC.FindField("CHIBAN") < 0 OrElse IsDBNull(pD00Feature.Value(pD00FC.FindField("CHIBAN"))) Then
                     chibanNo(i) = ""
                 Else
                     chibanNo(i) = CStr(pD00Feature.Value(pD00FC.FindField("CHIBAN")))
@@ -716,7 +716,7 @@ ExitLoop:
                     End If
                 End If
 
-                If pF00FC.FindField("ROSENNAME") < 0 Then
+                If pF00FC.FindField("ROSENNAME") < 0 OrElse IsDBNull(pF00Feature.Value(pF00FC.FindField("ROSENNAME"))) Then
                     rosenname(i) = ""
                 Else
                     rosenname(i) = CStr(pF00Feature.Value(pF00FC.FindField("ROSENNAME")))
@@ -955,7 +955,7 @@ ExitLoop:
             m_lngID = m_lngID + 1
         Else
             PntNo = pF.Value(m_pFClassA01.FindField("PNTNO"))
-            If m_pFClassA01.FindField("PNTNAME") = -1 Then
+            If m_pFClassA01.FindField("PNTNAME") = -1 OrElse IsDBNull(pF.Value(m_pFClassA01.FindField("PNTNAME"))) Then
                 PntName = ""
             Else
                 PntName = pF.Value(m_pFClassA01.FindField("PNTNAME"))
@@ -1041,7 +1041,7 @@ ExitLoop:
                 m_lngID = m_lngID + 1
             Else
                 PntNo = pF.Value(m_pFClassA01.FindField("PNTNO"))
-                If m_pFClassA01.FindField("PNTNAME") = -1 Then
+                If m_pFClassA01.FindField("PNTNAME") = -1 OrElse IsDBNull(pF.Value(m_pFClassA01.FindField("PNTNAME"))) Then
                     PntName = ""
                 Else
                     PntName = pF.Value(m_pFClassA01.FindField("PNTNAME"))
@@ -1115,7 +1115,7 @@ ExitLoop:
             m_lngID = m_lngID + 1
         Else
             PntNo2 = pF2.Value(m_pFClassA01.FindField("PNTNO"))
-            If m_pFClassA01.FindField("PNTNAME") = -1 Then
+            If m_pFClassA01.FindField("PNTNAME") = -1 OrElse IsDBNull(pF2.Value(m_pFClassA01.FindField("PNTNAME"))) Then
                 PntName2 = ""
             Else
                 PntName2 = pF2.Value(m_pFClassA01.FindField("PNTNAME"))
@@ -1187,7 +1187,7 @@ ExitLoop:
                 m_lngID = m_lngID + 1
             Else
                 PntNo = pF.Value(m_pFClassA01.FindField("PNTNO"))
-                If m_pFClassA01.FindField("PNTNAME") = -1 Then
+                If m_pFClassA01.FindField("PNTNAME") = -1 OrElse IsDBNull(pF.Value(m_pFClassA01.FindField("PNTNAME"))) Then
                     PntName = ""
                 Else
                     PntName = pF.Value(m_pFClassA01.FindField("PNTNAME"))
@@ -1271,7 +1271,7 @@ ExitLoop:
                             Exit Function
                         Else
                             strNo = CStr(pFeature.Value(pFClass.FindField("APNTNO")))
-                            If pFClass.FindField("APNTNAME") = -1 Then
+                            If pFClass.FindField("APNTNAME") = -1 OrElse IsDBNull(pFeature.Value(pFClass.FindField("APNTNAME"))) Then
                                 strPntName = ""
                             Else
                                 strPntName = CStr(pFeature.Value(pFClass.FindField("APNTNAME")))
@@ -1298,7 +1298,7 @@ ExitLoop:
                             Exit Function
                         Else
                             strDNo = CStr(pFeature.Value(pFClass.FindField("BPNTNO")))
-                            If pFClass.FindField("BPNTNAME") < 0 Then
+                            If pFClass.FindField("BPNTNAME") < 0 OrElse IsDBNull(pFeature.Value(pFClass.FindField("BPNTNAME"))) Then
                                 strDPntName = ""
                             Else
                                 strDPntName = CStr(pFeature.Value(pFClass.FindField("BPNTNAME")))
@@ -1325,7 +1325,7 @@ ExitLoop:
                             Exit Function
                         Else
                             strCNo = CStr(pFeature.Value(pFClass.FindField("CPNTNO")))
-                            If pFClass.FindField("CPNTNAME") < 0 Then
+                            If pFClass.FindField("CPNTNAME") < 0 OrElse IsDBNull(pFeature.Value(pFClass.FindField("CPNTNAME"))) Then
                                 strCPntName = ""
                             Else
                                 strCPntName = CStr(pFeature.Value(pFClass.FindField("CPNTNAME")))
@@ -1621,7 +1621,7 @@ ExitLoop:
     ''' Writes a B04 line from the first row of table m_strB04 whose PNTNOB01 equals this A01
     ''' point's PNTNO. An empty m_strB04 turns B04 output off and returns True. The PNTNO is
     ''' converted with CInt, so it must be integral. A missing PNTNO, PNTNAME, DISTANCE or WIDTH
-    ''' column leaves that field empty.
+    ''' column, or a null value in it, leaves that field empty.
     ''' </summary>
     Private Function WriteB04Data(ByVal pFeatureA01 As IFeature) As Boolean
 
@@ -1651,13 +1651,13 @@ ExitLoop:
             pR = pC.NextRow
             If Not pR Is Nothing Then
                 If pTab.FindField("PNTNO") <> -1 Then
-                    If Not IsNothing(pR.Value(pTab.FindField("PNTNO"))) Then
+                    If Not IsDBNull(pR.Value(pTab.FindField("PNTNO"))) Then
                         strPoint = CStr(pR.Value(pTab.FindField("PNTNO")))
                     End If
                 End If
 
                 If pTab.FindField("PNTNAME") <> -1 Then
-                    If Not IsNothing(pR.Value(pTab.FindField("PNTNAME"))) Then
+                    If Not IsDBNull(pR.Value(pTab.FindField("PNTNAME"))) Then
                         strName = CStr(pR.Value(pTab.FindField("PNTNAME")))
                     End If
                 Else
@@ -1665,7 +1665,7 @@ ExitLoop:
                 End If
 
                 If pTab.FindField("DISTANCE") <> -1 Then
-                    If Not IsNothing(pR.Value(pTab.FindField("DISTANCE"))) Then
+                    If Not IsDBNull(pR.Value(pTab.FindField("DISTANCE"))) Then
                         strDistance = CStr(Math.Round(CDbl(pR.Value(pTab.FindField("DISTANCE"))), m_intScale))
                     End If
                 Else
@@ -1673,7 +1673,7 @@ ExitLoop:
                 End If
 
                 If pTab.FindField("WIDTH") <> -1 Then
-                    If Not IsNothing(pR.Value(pTab.FindField("WIDTH"))) Then
+                    If Not IsDBNull(pR.Value(pTab.FindField("WIDTH"))) Then
                         strWidth = CStr(Math.Round(CDbl(pR.Value(pTab.FindField("WIDTH"))), m_intScale))
                     End If
                 Else
@@ -1811,7 +1811,7 @@ ExitLoop:
                 Do Until pR Is Nothing
 
                     If pT.FindField("KAKUCHINO") <> -1 Then
-                        If Not IsNothing(pR.Value(pT.FindField("KAKUCHINO"))) Then
+                        If Not IsDBNull(pR.Value(pT.FindField("KAKUCHINO"))) Then
                             strKNo = RTrim(CStr(pR.Value(pT.FindField("KAKUCHINO"))))
                         Else
                             strKNo = ""
@@ -1826,12 +1826,12 @@ ExitLoop:
                     End If
 
                     strAzain = ""
-                    If pT.FindField("CHIBAN") <> -1 Then
+                    If pT.FindField("CHIBAN") <> -1 AndAlso Not IsDBNull(pR.Value(pT.FindField("CHIBAN"))) Then
                         strAzain = RTrim(CStr(pR.Value(pT.FindField("CHIBAN"))))
                     End If
 
                     If pT.FindField("TYPE") <> -1 Then
-                        If Not IsNothing(pR.Value(pT.FindField("TYPE"))) Then
+                        If Not IsDBNull(pR.Value(pT.FindField("TYPE"))) Then
                             strType = RTrim(CStr(pR.Value(pT.FindField("TYPE"))))
                         Else
                             strType = ""

@@ -244,4 +244,26 @@ Public Class SIMATests
         Assert.Equal(0, Run(output, "GeodatabasetoSIMA", wsFixed & "/SIMA_A01", "#", "#", "#", "#", "#", sim))
         Assert.Equal("", output)
     End Sub
+
+    <Fact>
+    Public Sub ExportWritesNullNamesAndValuesAsEmpty()
+        ' 点 1〜3 の点名 (点 3 は円弧の終点)、画地 1 の地番、路線名、三角形の点名、幅杭の表と画地 5 の表の値が Null でも、書き出しは止まらずその項目を空に書く
+        Dim ws As String = Import("out.gdb")
+        For Each fields() As String In {({"SIMA_A01", "PNTNAME"}), ({"SIMA_D00", "CHIBAN"}), ({"SIMA_F00", "ROSENNAME"}), ({"SIMA_E01", "APNTNAME", "BPNTNAME", "CPNTNAME"}),
+                                        ({"SIMA_B04", "PNTNO", "PNTNAME", "DISTANCE", "WIDTH"}), ({"SIMA_D00_T", "KAKUCHINO", "CHIBAN", "TYPE"})}
+            For Each pRow As IRow In Rows(ws, fields(0)).Take(If(fields(0) = "SIMA_A01", 3, 1))
+                For Each field As String In fields.Skip(1)
+                    pRow.Value(pRow.Fields.FindField(field)) = DBNull.Value
+                Next
+                pRow.Store()
+            Next
+        Next
+        Dim sim As String = Path.Combine(NewDir(), "out.sim")
+        Dim output As String = Nothing
+        Assert.Equal(0, Run(output, "GeodatabasetoSIMA", ws & "/SIMA_A01", "#", "#", "#", "#", "#", sim))
+        Dim lines() As String = File.ReadAllLines(sim, Encoding.GetEncoding("shift_jis")).Select(AddressOf Norm).ToArray()
+        For Each line As String In {"A01,2,,1040,2030,10.2", "D00,1,,1", "B01,2", "B01,3", "E01,5,,6,,7", "F00,1,1,,4", "B04", "D00"}
+            Assert.Contains(line, lines)
+        Next
+    End Sub
 End Class
