@@ -1386,10 +1386,8 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 
                 //項目定義
                 pFields = new FieldsClass();
-                // pWorkspace.GetType() returns the CLR type, not esriWorkspaceType, so this
-                // comparison is always unequal. An OID field is therefore added for every
-                // workspace, and the alias block below runs for every workspace too.
-                if (!pWorkspace.GetType().Equals(esriWorkspaceType.esriFileSystemWorkspace))
+                // A shapefile folder gets neither the OID field nor, below, the alias.
+                if (!pWorkspace.Type.Equals(esriWorkspaceType.esriFileSystemWorkspace))
                 {
                     //OBJECTIDフィールド（必要）
                     pFields2 = new FieldClass();
@@ -1450,7 +1448,7 @@ namespace OBVOZO.ArcGIS.GXMLConverter
 
                 //Aliasの登録(Descriptionが登録されていれば、Descriptionを、なければClassName)
                 string aliasStr = "";
-                if (!pWorkspace.GetType().Equals(esriWorkspaceType.esriFileSystemWorkspace))
+                if (!pWorkspace.Type.Equals(esriWorkspaceType.esriFileSystemWorkspace))
                 {
                     if (!(m_Description == null))
                     {
