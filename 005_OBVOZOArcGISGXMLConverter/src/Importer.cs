@@ -1273,18 +1273,19 @@ namespace OBVOZO.ArcGIS.GXMLConverter
                                     // feature's geometry handlers start a new geometry.
                                     return;
                                 }
-                                catch
+                                catch (Exception e)
                                 {
                                     //値のセットが正しく動作しない場合
+                                    clsCommon.Message.AddError(-1, e.ToString());
+                                    return;
                                 }
                             }
                             catch
                             {
                             }
 
-                            // Reached only when the lookup or the insert failed. If creation fails
-                            // this returns false, and the feature is dropped without being
-                            // inserted.
+                            // Reached only when the lookup failed. If creation fails this returns
+                            // false, and the feature is dropped without being inserted.
                             if (!gxmlGeometricFeature_err_create(className, geoType, out pFeatureClass))
                             {
                                 return;
